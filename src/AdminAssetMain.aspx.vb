@@ -85,14 +85,14 @@ Public Class AdminAssetMain
         DR = DS.Tables(0).NewRow()
         ' The current sort goes on in the query string, the same SF and SD that Page_Load reads
         ' back.
-        DR(0) = "SPANALL<IMG SRC='../images/plus.gif'><A HREF='AdminAssetEdit.aspx?SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>Add New Asset</A>"
+        DR(0) = "SPANALL<IMG SRC='../images/plus.gif'><A HREF='AssetEdit.aspx?SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>Add New Asset</A>"
         DS.Tables(0).Rows.Add(DR)
         DR = Nothing
 
         DA.Fill(DS.Tables(0))
 
         For intRow = 1 To DS.Tables(0).Rows.Count - 1
-            DS.Tables(0).Rows(intRow)(0) = "<A HREF='AdminAssetEdit.aspx?AID=" & DS.Tables(0).Rows(intRow)("AssetID") & "&SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>Edit</A>" &
+            DS.Tables(0).Rows(intRow)(0) = "<A HREF='AssetEdit.aspx?AstID=" & DS.Tables(0).Rows(intRow)("AssetID") & "&SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>Edit</A>" &
                       "&nbsp/&nbsp<A HREF='AdminAstLoanHistory.aspx?AID=" & DS.Tables(0).Rows(intRow)("AssetID") & "&SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>History</A>"
             ' For example, AssetID 42 shows as A000042 followed by GenAstChkSum(42).
             DS.Tables(0).Rows(intRow)("Asset ID") = "A" & Format(CInt(DS.Tables(0).Rows(intRow)("AssetID")), "000000") & GenAstChkSum(CInt(DS.Tables(0).Rows(intRow)("AssetID")))

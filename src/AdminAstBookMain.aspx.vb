@@ -96,14 +96,14 @@ Public Class AdminAstBookMain
             Case "WW" : dtEnd = dtStart.AddMonths(1)
             Case "M" : dtEnd = dtStart.AddYears(1)
         End Select
-        sqlFAMgmtFunctions.AddColumn("<a href='AdminAstBookEdit.aspx?DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&FT=" & cmbAstType.SelectedValue & "&VWH=" & Res & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/addbooking.gif border=0>Make new booking</a>", "", tbl)
+        sqlFAMgmtFunctions.AddColumn("<a href='UserAstBookEdit.aspx?DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&FT=" & cmbAstType.SelectedValue & "&VWH=" & Res & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/addbooking.gif border=0>Make new booking</a>", "", tbl)
         nCols = CInt(DateDiff(Res, dtStart, dtEnd))
         ReDim colColor(nCols + 1)
 
         For i = 0 To nCols
             dtNow = DateAdd(Res, i, dtStart)
 
-            strWeek = WeekdayName(Weekday(dtNow, FirstDayOfWeek.System), True, FirstDayOfWeek.System) & vbNewLine & Format(dtNow, "d MMM") & IIf(Res = "H", vbNewLine & Format(dtNow, "HH:mm"), "")
+            strWeek = WeekdayName(Weekday(dtNow, Microsoft.VisualBasic.FirstDayOfWeek.System), True, Microsoft.VisualBasic.FirstDayOfWeek.System) & vbNewLine & Format(dtNow, "d MMM") & IIf(Res = "H", vbNewLine & Format(dtNow, "HH:mm"), "")
             colColor(i + 1) = IIf(DatePart(IIf(Res = "D", DateInterval.WeekOfYear, Res), dtNow) Mod 2 > 0, "O", "E")
 
             sqlFAMgmtFunctions.AddColumn(strWeek, Format(dtNow, "d MMM yyyy"), tbl)
@@ -167,7 +167,7 @@ Public Class AdminAstBookMain
 
         If AppStatus = "P" And dtTo > Now Then strSpan = "<a href='AdminAstBookMain.aspx?APP=" & AstBookID & "&DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&VWH=" & Res & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/check.gif border=0></a>"
 
-        strSpan &= "<a href='AdminAstBookEdit.aspx?ABID=" & AstBookID & "&DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&FT=" & cmbAstType.SelectedValue & "&VWH=" & Res & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/edit.gif border=0></a>" & DispName & " (" & AstBookID & ")"
+        strSpan &= "<a href='UserAstBookEdit.aspx?ABID=" & AstBookID & "&DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&FT=" & cmbAstType.SelectedValue & "&VWH=" & Res & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/edit.gif border=0></a>" & DispName & " (" & AstBookID & ")"
         dr(0) = strSpan
         dr(1) = "[SPAN]|" & AppStatus & "|" & colStart & "|" & colEnd
         dt.Rows.Add(dr)

@@ -49,7 +49,7 @@ Public Class AdminAstLoanHistory
     Private DGPager As DGPaging
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim dfi As New Globalization.DateTimeFormatInfo
+        Dim dfi As New System.Globalization.DateTimeFormatInfo
 
         ' Dates are entered and shown as day, month number and year separated by spaces.
         dfi.DateSeparator = " "

@@ -25,7 +25,7 @@ Public Class AdminAstUseDetails
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
-        Main.PopUpWindowInit(Page)
+        IGWebAppSecure.Main.PopUpWindowInit(Page)
 
         ' Set on every request, postbacks included, because Page_Init creates a new connection
         ' each time and it must have this string before it is opened.

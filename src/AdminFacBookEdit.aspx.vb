@@ -123,7 +123,7 @@ Public Class AdminFacBookEdit
                     lblProcessedDate.Text = ""
                 End If
                 If Not IsDBNull(dtrFacBook("ProcessedBy")) Then
-                    lblProcessedBy.Text = Main.GetDisplayName(CInt(dtrFacBook("ProcessedBy")))
+                    lblProcessedBy.Text = IGWebAppSecure.Main.GetDisplayName(CInt(dtrFacBook("ProcessedBy")))
                 Else
                     lblProcessedBy.Text = ""
                 End If

@@ -102,7 +102,7 @@ Partial Public Class AdminFacBookMain2
         ReDim colColor(intNum + 1) 'initial 1 position for name column, the the number of dates
         For I = 0 To intNum
             dt = DateAdd(DateInterval.Day, I, dtStart)
-            strName = WeekdayName(Weekday(dt, FirstDayOfWeek.System), True, FirstDayOfWeek.System) & vbCrLf & Format(dt, "d MMM")
+            strName = WeekdayName(Weekday(dt, Microsoft.VisualBasic.FirstDayOfWeek.System), True, Microsoft.VisualBasic.FirstDayOfWeek.System) & vbCrLf & Format(dt, "d MMM")
             ' The parity of the week-of-year number sets the shading, so the colour flips each
             ' time a new week begins.
             colColor(I + 1) = CStr(IIf(DatePart(DateInterval.WeekOfYear, dt) Mod 2 > 0, "O", "E"))
@@ -214,13 +214,13 @@ Partial Public Class AdminFacBookMain2
             Do Until dr.Read = False
                 'Setting up the date start - end for the bookings
                 aiBktCol = CInt(DateDiff(DateInterval.Day, dtStart, CDate(dr.Item("DateFrom")), _
-                    FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1)
+                    Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1)
                 ' Bookings that began before the period are clipped to the first date column.
                 If aiBktCol < 1 Then aiBktCol = 1
                 intStart = aiBktCol
 
                 aiBktCol = CInt(DateDiff(DateInterval.Day, dtStart, CDate(dr.Item("DateTo")), _
-                    FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1)
+                    Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1)
                 ' Bookings running past the period are clipped to the last date column.
                 If aiBktCol > e.Item.Cells.Count - 1 Then aiBktCol = e.Item.Cells.Count - 1
                 intEnd = aiBktCol

@@ -50,7 +50,7 @@ Public Class AdminFacUseDetails
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
-        Main.PopUpWindowInit(Me)
+        IGWebAppSecure.Main.PopUpWindowInit(Me)
         SqlConnection1.ConnectionString = ConnStr
 
         If (Not Page.IsPostBack) Then

@@ -56,8 +56,8 @@ Public Class AdminFacilityEdit
         If FacilityID < 0 Then
             lblTitle.Text = "Add New Facility"
             lblFacilityID.Text = "New Facility"
-            txtTarget.Text = Configuration.ConfigurationManager.AppSettings("FA_DefFacilityUser")
-            txtAdminTarget.Text = Configuration.ConfigurationManager.AppSettings("FA_DefFacilityAdmin")
+            txtTarget.Text = System.Configuration.ConfigurationManager.AppSettings("FA_DefFacilityUser")
+            txtAdminTarget.Text = System.Configuration.ConfigurationManager.AppSettings("FA_DefFacilityAdmin")
         Else
             lblTitle.Text = "Edit Facility"
             lblFacilityID.Text = FacilityID

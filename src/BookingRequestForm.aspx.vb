@@ -30,7 +30,7 @@ Public Class BookingRequestForm
         End If
 
         If BookingType = "E" Then
-            Response.Redirect("ExamBooking.aspx?" & IIf(BookingID > 0, "BKID=" & BookingID, "DBKID=" & DupBookingID))
+            Response.Redirect("BookingRequestForm.aspx?" & IIf(BookingID > 0, "BKID=" & BookingID, "DBKID=" & DupBookingID))
             Exit Sub
         Else
             If Not IsPostBack Then
@@ -123,7 +123,7 @@ Public Class BookingRequestForm
             If ExecSQLDR(sql, dt) > 0 Then
                 r = dt.Rows(0)
                 If NZStr(r("BookingType"), "") = "E" Then
-                    Response.Redirect("ExamBooking.aspx?" & IIf(BookingID > 0, "BKID=" & BookingID, "DBKID=" & DupBookingID))
+                    Response.Redirect("BookingRequestForm.aspx?" & IIf(BookingID > 0, "BKID=" & BookingID, "DBKID=" & DupBookingID))
                     Exit Sub
                 Else
                     ViewState("Status") = NZStr(r("ApprovalStatus"), "")
@@ -264,7 +264,7 @@ Public Class BookingRequestForm
             Case "w"
                 di = DateInterval.Day
                 inc = 7 * NZInt(Mid(rblRepeatType.SelectedValue, 2), 1)
-                curDay = Weekday(curDateFrom, FirstDayOfWeek.Monday)
+                curDay = Weekday(curDateFrom, Microsoft.VisualBasic.FirstDayOfWeek.Monday)
             Case "m"
                 di = DateInterval.Month
                 inc = NZInt(Mid(rblRepeatType.SelectedValue, 2), 1)

@@ -48,7 +48,7 @@ Public Class FATracking
             End If
 
             'Load help text (if any) and set up grid
-            If Len(Configuration.ConfigurationManager.AppSettings("FA_ExtUserHelp")) > 0 Then lblHelp.Text = Configuration.ConfigurationManager.AppSettings("FA_ExtUserHelp")
+            If Len(System.Configuration.ConfigurationManager.AppSettings("FA_ExtUserHelp")) > 0 Then lblHelp.Text = System.Configuration.ConfigurationManager.AppSettings("FA_ExtUserHelp")
             GenGrid()
         End If
     End Sub

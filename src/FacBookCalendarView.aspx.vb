@@ -180,7 +180,7 @@ Public Class FacBookCalendarView
 
         e.Cancel = False
         ClientScript.RegisterStartupScript(Me.Page.GetType, "BRF", _
-        IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.htm?BKID=" & e.Appointment.ID, "Edit" & e.Appointment.ID, 800, 630, True, True, False, True), True)
+        IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, "Edit" & e.Appointment.ID, 800, 630, True, True, False, True), True)
         LoadData()
 
 

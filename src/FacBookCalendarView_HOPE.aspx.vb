@@ -166,7 +166,7 @@ Public Class FacBookCalendarView_HOPE
         e.Cancel = False
         ' An edit does not save on the scheduler. It opens the booking form in a popup, keyed by
         ' the appointment ID.
-        ClientScript.RegisterStartupScript(Me.Page.GetType, "BRF", JSPopupWindowCall("BookingRequestForm.htm?BKID=" & e.Appointment.ID, "Edit" & e.Appointment.ID, 800, 630, True, True, False, True), True)
+        ClientScript.RegisterStartupScript(Me.Page.GetType, "BRF", IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, "Edit" & e.Appointment.ID, 800, 630, True, True, False, True), True)
         ' Rebinds so that any move or resize the user made in the scheduler is replaced by the
         ' stored data.
         LoadData()

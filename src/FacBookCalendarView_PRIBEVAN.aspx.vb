@@ -142,7 +142,7 @@ Public Class FacBookCalendarView_PRIBEVAN
         ' Editing is done in a popup booking form rather than in the scheduler, and the booking ID
         ' is passed as BKID.
         ClientScript.RegisterStartupScript(Me.Page.GetType(), "BRF",
-                                        IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.htm?BKID=" & e.Appointment.ID, "Edit" & e.Appointment.ID, 800, 630, True, True, False, True),
+                                        IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, "Edit" & e.Appointment.ID, 800, 630, True, True, False, True),
                                         True)
 
         LoadData()

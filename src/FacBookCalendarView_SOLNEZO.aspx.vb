@@ -206,7 +206,7 @@ Public Class FacBookCalendarView_SOLNEZO
 
         e.Cancel = False
         ClientScript.RegisterStartupScript(Me.Page.GetType(), "BRF", _
-                                           JSPopupWindowCall("BookingRequestForm.htm?BKID=" & e.Appointment.ID, "Edit" & CStr(e.Appointment.ID), 800, 630, True, True, False, True), True)
+                                           IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, "Edit" & CStr(e.Appointment.ID), 800, 630, True, True, False, True), True)
 
         LoadData()
 

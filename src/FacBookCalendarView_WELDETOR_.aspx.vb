@@ -196,7 +196,7 @@ Public Class FacBookCalendarView_WELDETOR_
     Private Sub rsBookings_AppointmentUpdate(ByVal sender As Object, ByVal e As Telerik.Web.UI.AppointmentUpdateEventArgs) Handles rsBookings.AppointmentUpdate
         e.Cancel = False
         ClientScript.RegisterStartupScript(Page.GetType(), "BRF", _
-            IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.htm?BKID=" & e.Appointment.ID, _
+            IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, _
                         "Edit" & e.Appointment.ID, 800, 630, True, True, False, True), True)
         LoadData()
 

@@ -139,16 +139,16 @@ Public Class FacBookingTermSummary
         'Save start and end dates in tblSecLookup
 
         Dim strSQL As String = "DELETE FROM tblSecLookup WHERE LookupCat='FacBookTermPeriod' AND LookupKey=" &
-            SQLQuotes(Main.GetCurrentLoginID(), DBType.DBStringN) & "; " &
+            SQLQuotes(IGWebAppSecure.Main.GetCurrentLoginID(), DBType.DBStringN) & "; " &
             "INSERT INTO tblSecLookup (LookupCat, LookupKey, LookupValue) VALUES ('FacBookTermPeriod', " &
-            SQLQuotes(Main.GetCurrentLoginID(), DBType.DBStringN) & ", " &
+            SQLQuotes(IGWebAppSecure.Main.GetCurrentLoginID(), DBType.DBStringN) & ", " &
             SQLQuotes(Format(txtStartDate.xDate, "d MMM yyyy") & "|" & Format(txtEndDate.xDate, "d MMM yyyy"), DBType.DBStringN) & ")"
         ExecSQLNonQuery(strSQL, 240, False, "")
     End Sub
 
     Private Sub LoadSettings()
         Dim strSQL As String = "SELECT LookupValue FROM tblSecLookup WHERE LookupCat='FacBookTermPeriod' AND LookupKey=" &
-            SQLQuotes(Main.GetCurrentLoginID(), DBType.DBStringN)
+            SQLQuotes(IGWebAppSecure.Main.GetCurrentLoginID(), DBType.DBStringN)
         Dim strValue As String = CStr(ExecSQLScalar(strSQL, 240, False, ""))
 
         If Len(strValue) > 0 Then

@@ -42,14 +42,14 @@ Public Class LocationCheck
         End If
         ' Days forward from DateFrom to weekday Day, with 1 as Sunday. For example, DateFrom on a
         ' Wednesday (4) and Day 2 give (2 - 4 + 7) Mod 7 = 5, which is the next Monday.
-        Dim DayDiff As Integer = (Day - Weekday(DateFrom, FirstDayOfWeek.Sunday) + 7) Mod 7
+        Dim DayDiff As Integer = (Day - Weekday(DateFrom, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) + 7) Mod 7
         If Len(Request.QueryString("WD")) > 0 And NZInt(Request.QueryString("WD"), 0) = 0 Then
             ' This is DateTill's time of day on DateFrom's date. For example, 3 Mar 09:00 to 31
             ' Mar 11:00 gives 3 Mar 11:00, so each weekly slot keeps the same hours.
-            Dim EndDate As DateTime = DateAdd(DateInterval.Day, -DateDiff(DateInterval.Day, DateFrom, DateTill, FirstDayOfWeek.Sunday), DateTill)
+            Dim EndDate As DateTime = DateAdd(DateInterval.Day, -DateDiff(DateInterval.Day, DateFrom, DateTill, Microsoft.VisualBasic.FirstDayOfWeek.Sunday), DateTill)
             ' Step 7 gives one slot per week. A 28-day range gives i = 0, 7, 14, 21, 28, which is
             ' five slots.
-            For i As Integer = 0 To DateDiff(DateInterval.Day, DateFrom, DateTill, FirstDayOfWeek.Sunday) Step 7
+            For i As Integer = 0 To DateDiff(DateInterval.Day, DateFrom, DateTill, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) Step 7
                 DateFromTillWhereSQL &= " OR (DateFrom < " & SQLQuotes(DateAdd(DateInterval.Day, i + DayDiff, EndDate), DBType.DBDateTime) & " AND DateTo > " & _
                     SQLQuotes(DateAdd(DateInterval.Day, i + DayDiff, DateFrom), DBType.DBDateTime) & ")"
             Next

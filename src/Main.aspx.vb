@@ -69,13 +69,13 @@ Public Class Main
                     litFM1.Text = GenHTML("AF1", "Facility/AdminFacilityMain.aspx", "Setup / Manage Facilities", "Create and modify your facility listings here!", "images/facility.gif")
             End Select
         End If
-        If IGWebAppSecure.Main.CheckMyAccess("/FacAssetMgmt/Facility/AdminFacBookMain.aspx", True) Then
+        If IGWebAppSecure.Main.CheckMyAccess("/FacAssetMgmt/Facility/AdminFacBookMain3.aspx", True) Then
             AdminFacAccess += 1
             Select Case AdminFacAccess
                 Case 1
-                    litFM1.Text = GenHTML("AF2", "Facility/AdminFacBookMain.aspx", "Manage Facility Bookings", "Administer user facility bookings here!", "images/facbook.gif")
+                    litFM1.Text = GenHTML("AF2", "Facility/AdminFacBookMain3.aspx", "Manage Facility Bookings", "Administer user facility bookings here!", "images/facbook.gif")
                 Case 2
-                    litFM2.Text = GenHTML("AF2", "Facility/AdminFacBookMain.aspx", "Manage Facility Bookings", "Administer user facility bookings here!", "images/facbook.gif")
+                    litFM2.Text = GenHTML("AF2", "Facility/AdminFacBookMain3.aspx", "Manage Facility Bookings", "Administer user facility bookings here!", "images/facbook.gif")
             End Select
         End If
         If IGWebAppSecure.Main.CheckMyAccess("/FacAssetMgmt/FATracking.aspx", True) Then

@@ -414,8 +414,8 @@ Public Class ModuleAddSchedule
                         ' The time is carried as minutes past midnight on the base day and added
                         ' to the current day. For example, 09:30 is 570 minutes, giving StartDate
                         ' plus 9 h 30.
-                        RepeatFrom = DateAdd(DateInterval.Minute, DateDiff(DateInterval.Minute, "1 Jan 2000", TimeFrom), StartDate)
-                        RepeatTo = DateAdd(DateInterval.Minute, DateDiff(DateInterval.Minute, "1 Jan 2000", TimeTo), StartDate)
+                        RepeatFrom = DateAdd(DateInterval.Minute, DateDiff(DateInterval.Minute, #1/1/2000#, TimeFrom), StartDate)
+                        RepeatTo = DateAdd(DateInterval.Minute, DateDiff(DateInterval.Minute, #1/1/2000#, TimeTo), StartDate)
 
                         sSQL = "INSERT INTO tblFAFacilityBooking (FacilityID, CreatedBy, CreatedDate, DateFrom, DateTo, RequestDate, RequestedBy, RequestComments, ApprovalStatus, BookingTitle, RoomType, SeatingCapacity, EquipmentRequest, BookingType) VALUES (0, " & GetCurrentLoginID() & ", GETDATE(), " & SQLQuotes(RepeatFrom, DBType.DBDateTime) & ", " & SQLQuotes(RepeatTo, DBType.DBDateTime) & ", GETDATE(), " & GetCurrentLoginID() & ", " & SQLQuotes(txtRemarks.Text, DBType.DBStringN) & ", 'L', " & SQLQuotes("Module " & GetModuleTitleStr(), DBType.DBStringN) & ", " & SQLQuotes(ddlLRoomType.SelectedValue, DBType.DBStringN) & ", " & NZInt(txtLCapacity.Text, 0) & ", " & SQLQuotes(txtEqRequest.Text, DBType.DBStringN) & ", 'L'); SELECT SCOPE_IDENTITY() AS BookingID"
                         Dim excS As String = ""
@@ -472,8 +472,8 @@ Public Class ModuleAddSchedule
             Dim sSQL As String
 
             'Calculate Date From and Date To
-            DateFrom = DateAdd(DateInterval.Minute, DateDiff(DateInterval.Minute, "1 Jan 2000", TimeFrom), StartDate)
-            DateTo = DateAdd(DateInterval.Minute, DateDiff(DateInterval.Minute, "1 Jan 2000", TimeTo), StartDate)
+            DateFrom = DateAdd(DateInterval.Minute, DateDiff(DateInterval.Minute, #1/1/2000#, TimeFrom), StartDate)
+            DateTo = DateAdd(DateInterval.Minute, DateDiff(DateInterval.Minute, #1/1/2000#, TimeTo), StartDate)
 
             sSQL = "INSERT INTO tblFAFacilityBooking (FacilityID, CreatedBy, CreatedDate, DateFrom, DateTo, RequestDate, RequestedBy, RequestComments, ApprovalStatus, BookingTitle, RoomType, SeatingCapacity, EquipmentRequest, BookingType) VALUES (0, " & GetCurrentLoginID() & ", GETDATE(), " & SQLQuotes(DateFrom, DBType.DBDateTime) & ", " & SQLQuotes(DateTo, DBType.DBDateTime) & ", GETDATE(), " & GetCurrentLoginID() & ", " & SQLQuotes(txtRemarks.Text, DBType.DBStringN) & ", 'L', " & SQLQuotes("Module " & GetModuleTitleStr(), DBType.DBStringN) & ", " & SQLQuotes(ddlLRoomType.SelectedValue, DBType.DBStringN) & ", " & NZInt(txtLCapacity.Text, 0) & ", " & SQLQuotes(txtEqRequest.Text, DBType.DBStringN) & ", 'L'); SELECT SCOPE_IDENTITY() AS BookingID"
             Dim excS As String = ""

@@ -16,7 +16,7 @@ Partial Public Class ModuleScheduling
             ' Room types are limited to active facilities that match the current login as Target
             ' or AdminTarget.
             ddlRoomType.SQLString = "SELECT DISTINCT Description, LookupKey FROM tblFAFacilities INNER JOIN tblFALookup ON FacilityType = LookupKey AND LookupCat = 'FACTYPE' AND FacilityStatus = 'A' AND (" & _
-                Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID(), "Target") & " OR " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID(), "AdminTarget") & ") ORDER BY Description"
+                IGWebAppSecure.Main.GenerateRecipientQueryStringForLoginID(IGWebAppSecure.Main.GetCurrentLoginID(), "Target") & " OR " & IGWebAppSecure.Main.GenerateRecipientQueryStringForLoginID(IGWebAppSecure.Main.GetCurrentLoginID(), "AdminTarget") & ") ORDER BY Description"
             ddlRoomType.ConnectionString = ConnStr
             ddlRoomType.Populate(True, "- Select Fac Type -", "")
 
@@ -243,7 +243,7 @@ Partial Public Class ModuleScheduling
     Protected Sub btnAddSched_Click(sender As System.Object, e As System.EventArgs) Handles btnAddSched.Click
         ' The popup script is written straight into the response. It passes module and run only;
         ' the class is not sent.
-        HttpContext.Current.Response.Write("<script>" & Main.JSPopupWindowCall("../Facility/ModuleAddSchedule.aspx?MC=" & NZStr(ddlModule.SelectedValue, "") & "&MR=" & NZStr(ddlRun.SelectedValue, ""), "AddScheduleMC=" & NZStr(ddlModule.SelectedValue, "") & "MR=" & NZStr(ddlRun.SelectedValue, ""), 790, 500, True, True, True, True) & "</script>")
+        HttpContext.Current.Response.Write("<script>" & IGWebAppSecure.Main.JSPopupWindowCall("../Facility/ModuleAddSchedule.aspx?MC=" & NZStr(ddlModule.SelectedValue, "") & "&MR=" & NZStr(ddlRun.SelectedValue, ""), "AddScheduleMC=" & NZStr(ddlModule.SelectedValue, "") & "MR=" & NZStr(ddlRun.SelectedValue, ""), 790, 500, True, True, True, True) & "</script>")
     End Sub
 
     Protected Sub scbtnDel_Click(sender As System.Object, e As System.EventArgs) Handles scbtnDel.Click
@@ -252,7 +252,7 @@ Partial Public Class ModuleScheduling
 
     Protected Sub btnAssign_Click(sender As System.Object, e As System.EventArgs) Handles btnAssign.Click
         ' The assign popup receives module, run and class.
-        HttpContext.Current.Response.Write("<script>" & Main.JSPopupWindowCall("../Facility/ModuleAssignFacility.aspx?MC=" & NZStr(ddlModule.SelectedValue, "") & "&RC=" & NZStr(ddlRun.SelectedValue, "") & "&CC=" & NZStr(rblClass.SelectedValue, ""), "AssignFacilitiesMC=" & NZStr(ddlModule.SelectedValue, "") & "RC=" & NZStr(ddlRun.SelectedValue, "") & "CC=" & NZStr(rblClass.SelectedValue, ""), 900, 600, False, True, True, True) & "</script>")
+        HttpContext.Current.Response.Write("<script>" & IGWebAppSecure.Main.JSPopupWindowCall("../Facility/ModuleAssignFacility.aspx?MC=" & NZStr(ddlModule.SelectedValue, "") & "&RC=" & NZStr(ddlRun.SelectedValue, "") & "&CC=" & NZStr(rblClass.SelectedValue, ""), "AssignFacilitiesMC=" & NZStr(ddlModule.SelectedValue, "") & "RC=" & NZStr(ddlRun.SelectedValue, "") & "CC=" & NZStr(rblClass.SelectedValue, ""), 900, 600, False, True, True, True) & "</script>")
     End Sub
 
     Protected Sub scbtnUnassign_Click(sender As System.Object, e As System.EventArgs) Handles scbtnUnassign.Click

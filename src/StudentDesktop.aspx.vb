@@ -126,11 +126,11 @@ Partial Public Class StudentDesktop
         ' The count function gets the same date strings as the grid filter; they stay empty when
         ' no date was picked.
         If RegenBookingCount = True Then
-            strSQL_Count = "SELECT [dbo].[fnFA_GetCountFacStatusByDate] (" & SQLQuotes(Main.GetCurrentLoginID, DBType.DBNumeric) & ",'A'," & SQLQuotes(strDateFrom, DBType.DBStringN) & "," & SQLQuotes(strDateTo, DBType.DBStringN) & ");"
+            strSQL_Count = "SELECT [dbo].[fnFA_GetCountFacStatusByDate] (" & SQLQuotes(IGWebAppSecure.Main.GetCurrentLoginID, DBType.DBNumeric) & ",'A'," & SQLQuotes(strDateFrom, DBType.DBStringN) & "," & SQLQuotes(strDateTo, DBType.DBStringN) & ");"
 
             lblApprovedBookings.Text = NZStr(ExecSQLScalar(strSQL_Count, 240, False, ""), "")
 
-            strSQL_Count = "SELECT [dbo].[fnFA_GetCountFacStatusByDate] (" & SQLQuotes(Main.GetCurrentLoginID, DBType.DBNumeric) & ",'P'," & SQLQuotes(strDateFrom, DBType.DBStringN) & "," & SQLQuotes(strDateTo, DBType.DBStringN) & ");"
+            strSQL_Count = "SELECT [dbo].[fnFA_GetCountFacStatusByDate] (" & SQLQuotes(IGWebAppSecure.Main.GetCurrentLoginID, DBType.DBNumeric) & ",'P'," & SQLQuotes(strDateFrom, DBType.DBStringN) & "," & SQLQuotes(strDateTo, DBType.DBStringN) & ");"
             lblPendingBookings.Text = NZStr(ExecSQLScalar(strSQL_Count, 240, False, ""), "")
         End If
     End Sub

@@ -18,7 +18,7 @@ Partial Class StudentDesktop_WELDETOR_
             iContact.iContact.EnsureCurrentPersonRoleContact()
 
             'Name
-            txtName.Text = Main.GetCurrentDispName
+            txtName.Text = IGWebAppSecure.Main.GetCurrentDispName
 
             'Status
             With ddlStatus
@@ -115,7 +115,7 @@ Partial Class StudentDesktop_WELDETOR_
 
 
         ' Only bookings requested by the current login are ever listed.
-        DGPaging.strWhere = "RequestedBy = " & Main.GetCurrentLoginID() & strSQLWhere
+        DGPaging.strWhere = "RequestedBy = " & IGWebAppSecure.Main.GetCurrentLoginID() & strSQLWhere
 
         DGPaging.strKeyField = "FacilityBookingID"   'primary key field (can include alias, or expression)
         ' FacilityBookingID is added as a tie-breaker in the same direction, so rows with equal
@@ -138,12 +138,12 @@ Partial Class StudentDesktop_WELDETOR_
         '== Display total of approved/pending bookings
         If RegenBookingCount Then
             ' The counts use the same date range as the grid but ignore the status filter.
-            Dim strSQL As String = "SELECT [dbo].[fnFA_GetCountFacStatusByDate] (" & SQLQuotes(Main.GetCurrentLoginID(), DBType.DBNumeric) & ",'A',"
+            Dim strSQL As String = "SELECT [dbo].[fnFA_GetCountFacStatusByDate] (" & SQLQuotes(IGWebAppSecure.Main.GetCurrentLoginID(), DBType.DBNumeric) & ",'A',"
             strSQL += SQLQuotes(strDateFrom, DBType.DBStringN) & ","
             strSQL += SQLQuotes(strDateTo, DBType.DBStringN) & ");"
             lblApprovedBookings.Text = NZStr(ExecSQLScalar(strSQL), "")
 
-            strSQL = "SELECT [dbo].[fnFA_GetCountFacStatusByDate] (" & SQLQuotes(Main.GetCurrentLoginID(), DBType.DBNumeric) & ",'P',"
+            strSQL = "SELECT [dbo].[fnFA_GetCountFacStatusByDate] (" & SQLQuotes(IGWebAppSecure.Main.GetCurrentLoginID(), DBType.DBNumeric) & ",'P',"
             strSQL += SQLQuotes(strDateFrom, DBType.DBStringN) & ","
             strSQL += SQLQuotes(strDateTo, DBType.DBStringN) & ");"
             lblPendingBookings.Text = NZStr(ExecSQLScalar(strSQL), "")

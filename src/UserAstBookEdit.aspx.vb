@@ -80,7 +80,7 @@ Public Class UserAstBookEdit
         If AssetBookingID <= 0 Then
             lblAstBookID.Text = "New Asset Booking"
             lblReqDate.Text = Format(Now(), "d MMM yyyy, HH:mm")
-            lblReqBy.Text = Main.GetCurrentDispName()
+            lblReqBy.Text = IGWebAppSecure.Main.GetCurrentDispName()
             dtTimeFrom.xDateTime = Now()
             dtTimeTo.xDateTime = Now()
             btnUpdate.Text = "Submit Request"
@@ -98,12 +98,12 @@ Public Class UserAstBookEdit
                     lblProcessedDate.Text = ""
                 End If
                 If Not IsDBNull(dr("ProcessedBy")) Then
-                    lblProcessedBy.Text = Main.GetDisplayName(CInt(dr("ProcessedBy")))
+                    lblProcessedBy.Text = IGWebAppSecure.Main.GetDisplayName(CInt(dr("ProcessedBy")))
                 Else
                     lblProcessedBy.Text = ""
                 End If
                 lblReqDate.Text = Format(dr("RequestDate"), "d MMM yyyy, HH:mm")
-                lblReqBy.Text = Main.GetDisplayName(CInt(dr("RequestedBy")))
+                lblReqBy.Text = IGWebAppSecure.Main.GetDisplayName(CInt(dr("RequestedBy")))
                 cmbAsset.SelectedValue = NZStr(dr("AssetID"), "")
                 txtBookComments.Text = NZStr(dr("RequestComments"), "")
                 lblComments.Text = NZStr(dr("Comments"), "")

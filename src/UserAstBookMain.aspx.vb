@@ -132,11 +132,11 @@ Public Class UserAstBookMain
 
         ' The loop is inclusive, so there are TotalColumns + 1 date columns. For example, "H"
         ' gives 24, which makes 25 hourly columns from the start hour to the same hour next day.
-        TotalColumns = DateDiff(Res, dtStart, dtEnd, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+        TotalColumns = DateDiff(Res, dtStart, dtEnd, Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
         ReDim colColor(TotalColumns + 1)
         For i = 0 To TotalColumns
             dtDisp = DateAdd(Res, i, dtStart)
-            ColHead = WeekdayName(Weekday(dtDisp, FirstDayOfWeek.System), True, FirstDayOfWeek.System) + vbNewLine + Format(dtDisp, "d MMM") + IIf(Res = "H", vbNewLine + Format(dtDisp, "HH:mm"), "")
+            ColHead = WeekdayName(Weekday(dtDisp, Microsoft.VisualBasic.FirstDayOfWeek.System), True, Microsoft.VisualBasic.FirstDayOfWeek.System) + vbNewLine + Format(dtDisp, "d MMM") + IIf(Res = "H", vbNewLine + Format(dtDisp, "HH:mm"), "")
             ' In the day view, shading follows the week number so days of one week share a colour.
             ' Other views alternate every column.
             colColor(i + 1) = IIf(DatePart(IIf(Res = "D", DateInterval.WeekOfYear, Res), dtDisp) Mod 2 > 0, "O", "E")
@@ -216,10 +216,10 @@ Public Class UserAstBookMain
 
         ' For example, a booking starting two days after dtStart in the day view gives Col1 = 3.
         ' Bookings that began before the window are clamped to the first date column.
-        Col1 = DateDiff(Res, dtStart, dtFrom, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1     '+1 removes the column showing the names
+        Col1 = DateDiff(Res, dtStart, dtFrom, Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1     '+1 removes the column showing the names
         If Col1 < 1 Then Col1 = 1    '0 represents the name column, so dates must start at 1 position to right
 
-        ColLast = DateDiff(Res, dtStart, dtTo, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
+        ColLast = DateDiff(Res, dtStart, dtTo, Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
         ' Bookings running past the window are clamped to the last date column, which is
         ' TotalColumns + 1.
         If ColLast > dt.Columns.Count - 1 Then ColLast = dt.Columns.Count - 1

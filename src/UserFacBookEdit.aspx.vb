@@ -105,8 +105,8 @@ Public Class UserFacBookEdit
             rst = cmd.ExecuteReader(CommandBehavior.SingleRow)
             If rst.Read() Then
 
-                Call UpdPeterDateTime(rst.Item("DateFrom"), dtTimeFrom, dtFrom)
-                Call UpdPeterDateTime(rst.Item("DateTo"), dtTimeTo, dtTo)
+                Call UpdPeterDateTime(rst.Item("DateFrom"), dtTimeFrom, dtFrom, False)
+                Call UpdPeterDateTime(rst.Item("DateTo"), dtTimeTo, dtTo, False)
 
                 If Not IsDBNull(rst.Item("ProcessedDate")) Then
                     lblProcessedDate.Text = Format(rst.Item("ProcessedDate"), "d MMM yyyy, HH:mm")

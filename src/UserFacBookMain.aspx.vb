@@ -113,7 +113,7 @@ Public Class UserFacBookMain
         'Add first column showing a new request link
         sqlFAMgmtFunctions.AddColumn("<a href='UserFacBookEdit.aspx?DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&FT=" & cmbFacType.SelectedValue & "&VWH=" & Res & "&VWR=" & rblViewRecords.SelectedValue & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/addbooking.gif border=0>Make new booking request</a>", "", tbl)
 
-        iColCount = DateDiff(Res, dtStart, dtEnd, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+        iColCount = DateDiff(Res, dtStart, dtEnd, Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
         ' Slot 0 matches the first column and stays empty. Period i goes in slot i + 1, so the
         ' slots line up with the cell indexes in DataGrid1_ItemDataBound.
         ReDim colColor(iColCount + 1)
@@ -205,10 +205,10 @@ Public Class UserFacBookMain
 
         ' Columns are counted in whole periods from dtStart, plus 1 to skip the name column. A
         ' booking starting before dtStart gives a value below 1 and is pinned to the first period.
-        iColFrom = DateDiff(Res, dtStart, dtFrom, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
+        iColFrom = DateDiff(Res, dtStart, dtFrom, Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
         'The calc above will pin any bookings after the first dtCol from jumping to later columns, simply by rounding
         If iColFrom < 1 Then iColFrom = 1
-        iColTo = DateDiff(Res, dtStart, dtTo, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
+        iColTo = DateDiff(Res, dtStart, dtTo, Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
         ' A booking ending after the last column is cut off at the last column. For "D" from 1
         ' Mar, a booking from 27 Feb to 3 Mar spans columns 1 to 3.
         If iColTo > (dt.Columns.Count - 1) Then iColTo = (dt.Columns.Count - 1)

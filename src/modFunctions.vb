@@ -57,7 +57,7 @@ Public Class UserDesktop
             ' Weekday with Sunday first gives 1 for Sunday through 7 for Saturday, so adding 2 -
             ' Weekday lands on Monday. On a Wednesday (4) the offset is -2. On a Sunday (1) it is
             ' +1, the following Monday. The time of day from Now is kept.
-            txtDateStart.xDate = DateAdd(DateInterval.Day, 2 - Weekday(Now, FirstDayOfWeek.Sunday), Now) 'Beginning of this week
+            txtDateStart.xDate = DateAdd(DateInterval.Day, 2 - Weekday(Now, Microsoft.VisualBasic.FirstDayOfWeek.Sunday), Now) 'Beginning of this week
             txtDateEnd.xDate = txtDateStart.xDate.AddDays(30) 'A month ahead
 
             ddlStatus.ConnectionString = ConnStr

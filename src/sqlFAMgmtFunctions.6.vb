@@ -21,7 +21,7 @@ Partial Public Module sqlFAMgmtFunctions
                 ' Both the requester's login and role must resolve to positive IDs, or no message
                 ' is created.
                 If RequestorID > 0 And RequestorRoleID > 0 Then
-                    Dim msg As String = GetFileTextAndProcessTokens("FacAssetMgmt\FacBookingSubmitEmail.txt", {"{{DisplayName}}"}, {Main.GetCurrentDispName})
+                    Dim msg As String = GetFileTextAndProcessTokens("FacAssetMgmt\FacBookingSubmitEmail.txt", {"{{DisplayName}}"}, {IGWebAppSecure.Main.GetCurrentDispName})
                     iContact.iContact.CreateSingleContact2(CStr(RequestorID), , , , Format(Now, "d MMM yyyy HH:mm:ss"), iContact.iContact.GetDefaultEmailSettings.DefaultFromAddress, "Booking submit notification",
                                                   msg, "Email", , , "O", , CStr(iContact.iContact.GetCurrentRoleID()), , "P", , True, , , , , , , "Default", strError)
                 Else
@@ -37,15 +37,15 @@ Partial Public Module sqlFAMgmtFunctions
                     If GetFacBookStatus(FacilityBookingID) = "C" Then
                         msg = GetFileTextAndProcessTokens("FacAssetMgmt\FacBookingCancelledEmail.txt",
                                                   {"{{DisplayName}}", "{{RequestorName}}", "{{BookingLink}}"},
-                                                  {Main.GetCurrentDispName, Main.GetDisplayName(RequestorID), iContact.iContact.AppProtocol & iContact.iContact.AppIP & iContact.iContact.AppName & "/FacAssetMgmt/Facility/BookingRequestForm.aspx?BKID=" & CStr(FacilityBookingID)})
+                                                  {IGWebAppSecure.Main.GetCurrentDispName, IGWebAppSecure.Main.GetDisplayName(RequestorID), iContact.iContact.AppProtocol & iContact.iContact.AppIP & iContact.iContact.AppName & "/FacAssetMgmt/Facility/BookingRequestForm.aspx?BKID=" & CStr(FacilityBookingID)})
                     Else
                         msg = GetFileTextAndProcessTokens("FacAssetMgmt\FacBookingRequestEmail.txt",
                                                   {"{{DisplayName}}", "{{RequestorName}}", "{{BookingLink}}"},
-                                                  {Main.GetCurrentDispName, Main.GetDisplayName(RequestorID), iContact.iContact.AppProtocol & iContact.iContact.AppIP & iContact.iContact.AppName & "/FacAssetMgmt/Facility/BookingRequestForm.aspx?BKID=" & CStr(FacilityBookingID)})
+                                                  {IGWebAppSecure.Main.GetCurrentDispName, IGWebAppSecure.Main.GetDisplayName(RequestorID), iContact.iContact.AppProtocol & iContact.iContact.AppIP & iContact.iContact.AppName & "/FacAssetMgmt/Facility/BookingRequestForm.aspx?BKID=" & CStr(FacilityBookingID)})
                     End If
                     ' A single contact is shared by all admin roles. The per-role rows below are
                     ' added only when it was created.
-                    ContactID = iContact.iContact.CreateContact2(Main.GetCurrentLoginID, , , , Format(Now, "d MMM yyyy HH:mm:ss"), iContact.iContact.GetDefaultEmailSettings.DefaultFromAddress,
+                    ContactID = iContact.iContact.CreateContact2(IGWebAppSecure.Main.GetCurrentLoginID, , , , Format(Now, "d MMM yyyy HH:mm:ss"), iContact.iContact.GetDefaultEmailSettings.DefaultFromAddress,
                                                       "Facility Booking Notification", msg, "Email", , , "O", , AdminRolesAL.Count, , , , , , "P", "Default")
                     If ContactID > 0 Then
                         For i = 0 To AdminRolesAL.Count - 1
@@ -91,7 +91,7 @@ Partial Public Module sqlFAMgmtFunctions
                         ' Takes the text between the braces, for example positions 1 and 3 give
                         ' Mid(s, 2, 1) = "A".
                         Dim sDispName As String = Mid(AdminTarget, iPos1 + 1, iPos2 - iPos1 - 1)
-                        iLoginID = Main.GetLoginID(sDispName)
+                        iLoginID = IGWebAppSecure.Main.GetLoginID(sDispName)
                         If iLoginID > 0 Then
                             RoleID = iContact.iContact.GetRoleID(iLoginID)
                             If RoleID > 0 Then
@@ -101,7 +101,7 @@ Partial Public Module sqlFAMgmtFunctions
                             End If
                         Else
                             ' A name that is not a login is looked up as a group name.
-                            SecGroupID = Main.GetSecGroupID(sDispName)
+                            SecGroupID = IGWebAppSecure.Main.GetSecGroupID(sDispName)
                             Target = "SELECT LoginID FROM tblSecGroupPersons WHERE SecGroupID = " & SQLQuotes(SecGroupID, DBType.DBNumeric)
                             Dim dtAG As New DataTable
                             If ExecSQLDR(Target, dtAG) > 0 Then
@@ -290,7 +290,7 @@ L1: GoTo L0
 
                     Dim conn As New SqlConnection(ConnStr)
                     Dim sSQL As String = "INSERT INTO tblFAFacilityUse (FacilityID, UserID, FacilityBookingID, CheckIn, ProcessedChkInBy, FacilityDue, Comments) VALUES (" & FacilityID &
-                    ", " & UserID & ", " & IIf(MyBookingID > 0, MyBookingID, "NULL") & ", @CheckIn, " & Main.GetCurrentLoginID & ", @FacilityDue, @Comments); SELECT SCOPE_IDENTITY() AS FacilityUseID;"
+                    ", " & UserID & ", " & IIf(MyBookingID > 0, MyBookingID, "NULL") & ", @CheckIn, " & IGWebAppSecure.Main.GetCurrentLoginID & ", @FacilityDue, @Comments); SELECT SCOPE_IDENTITY() AS FacilityUseID;"
                     Dim cmd As New SqlCommand(sSQL, conn)
                     cmd.Parameters.Add(New SqlParameter("@CheckIn", StartUse))
                     ' An unset Due is stored as NULL rather than as the minimum date.
@@ -367,7 +367,7 @@ L1: GoTo L0
                 If FacStatus = "I" OrElse FacStatus = "O" Then 'In or Out
                     Dim conn As New SqlConnection(ConnStr)
                     Dim sSQL As String = "INSERT INTO tblFAAssetUse (AssetID, UserID, AssetBookingID, DateOut, ProcessedOutBy, AssetDue, Comments) VALUES (" & AssetID &
-                    ", " & UserID & ", " & IIf(MyBookingID > 0, MyBookingID, "NULL") & ", @DateOut, " & Main.GetCurrentLoginID & ", @AssetDue, @Comments); SELECT SCOPE_IDENTITY() AS FacilityUseID;"
+                    ", " & UserID & ", " & IIf(MyBookingID > 0, MyBookingID, "NULL") & ", @DateOut, " & IGWebAppSecure.Main.GetCurrentLoginID & ", @AssetDue, @Comments); SELECT SCOPE_IDENTITY() AS FacilityUseID;"
                     Dim cmd As New SqlCommand(sSQL, conn)
                     cmd.Parameters.Add(New SqlParameter("@DateOut", StartUse))
                     cmd.Parameters.Add(New SqlParameter("@AssetDue", DBNull.Value))
@@ -404,7 +404,7 @@ L1: GoTo L0
         Dim conn As New SqlConnection(ConnStr)
         ' The update touches only an open row. The SELECT still returns an already closed row, so
         ' repeating the call resets the status and reports on the stored CheckOut.
-        sSQL = "UPDATE tblFAFacilityUse SET CheckOut=@CheckOut, Comments=" & SQLQuotes(Comments, DBType.DBStringN) & ", ProcessedChkOutBy=" & Main.GetCurrentLoginID & " WHERE (FacilityUseID=" & FacilityUseID & ") AND (CheckOut IS NULL); SELECT UserID, CheckIn, CheckOut, FacilityDue, FacilityID FROM tblFAFacilityUse WHERE (FacilityUseID=" & FacilityUseID & ")"
+        sSQL = "UPDATE tblFAFacilityUse SET CheckOut=@CheckOut, Comments=" & SQLQuotes(Comments, DBType.DBStringN) & ", ProcessedChkOutBy=" & IGWebAppSecure.Main.GetCurrentLoginID & " WHERE (FacilityUseID=" & FacilityUseID & ") AND (CheckOut IS NULL); SELECT UserID, CheckIn, CheckOut, FacilityDue, FacilityID FROM tblFAFacilityUse WHERE (FacilityUseID=" & FacilityUseID & ")"
         Dim cmd As New SqlCommand(sSQL, conn)
         conn.Open()
         cmd.Parameters.Add(New SqlParameter("@CheckOut", EndUse))

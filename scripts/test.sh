@@ -1,0 +1,24 @@
+#!/usr/bin/env bash
+# Builds the program and its tests, starts what they need and runs them under Mono; prints "N passed, N failed".
+source "$(dirname "$0")/services.sh"
+TESTS="$ROOT/tests/FacAssetMgmt2.Tests"
+build_all
+dotnet build "$TESTS/FacAssetMgmt2.Tests.vbproj" -nologo -v q
+stop_all
+trap stop_all EXIT INT TERM
+start_pg
+load_db
+start_tds
+start_site
+RUNNER="$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe"
+set +e
+WEB_PORT="$WEB_PORT" TDS_PORT="$TDS_PORT" mono "$RUNNER" "$TESTS/bin/FacAssetMgmt2.Tests.dll" -noshadow -parallel none \
+  | tee "$RUN/tests.log"
+rc=${PIPESTATUS[0]}
+total=$(grep -Eo 'Total: [0-9]+' "$RUN/tests.log" | tail -1 | grep -Eo '[0-9]+')
+failed=$(grep -Eo 'Failed: [0-9]+' "$RUN/tests.log" | tail -1 | grep -Eo '[0-9]+')
+errors=$(grep -Eo 'Errors: [0-9]+' "$RUN/tests.log" | tail -1 | grep -Eo '[0-9]+')
+skipped=$(grep -Eo 'Skipped: [0-9]+' "$RUN/tests.log" | tail -1 | grep -Eo '[0-9]+')
+failed=$(( ${failed:-0} + ${errors:-0} ))
+echo "$(( ${total:-0} - failed - ${skipped:-0} )) passed, $failed failed"
+[ "${total:-0}" -gt 0 ] && [ "$rc" = 0 ]

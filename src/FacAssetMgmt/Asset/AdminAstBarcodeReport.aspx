@@ -1,0 +1,15 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FacAssetMgmt2.AdminAstBarcodeReport" %>
+<!DOCTYPE html>
+<html>
+<head>
+<title>AdminAstBarcodeReport</title>
+<link href="/css/BizCube.css" type="text/css" rel="stylesheet" />
+<link href="/css/FA/FAMgmt.css" type="text/css" rel="stylesheet" />
+</head>
+<body>
+<form id="form1" runat="server">
+<div><asp:DataGrid ID="DataGrid1" runat="server" /></div>
+
+</form>
+</body>
+</html>

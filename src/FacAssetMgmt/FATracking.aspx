@@ -1,0 +1,27 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FacAssetMgmt2.FATracking" %>
+<!DOCTYPE html>
+<html>
+<head>
+<title>FATracking</title>
+<link href="/css/BizCube.css" type="text/css" rel="stylesheet" />
+<link href="/css/FA/FAMgmt.css" type="text/css" rel="stylesheet" />
+<script type="text/javascript">
+function FocusControl(id) { var c = document.getElementById(id); if (c) { c.focus(); } }
+</script>
+</head>
+<body>
+<form id="form1" runat="server">
+<div><asp:DataGrid ID="Datagrid2" runat="server" /></div>
+<div><asp:DataGrid ID="Datagrid1" runat="server" /></div>
+<div><asp:Label ID="lblUserDetails" runat="server" /></div>
+<div><asp:Panel ID="pnlUI" runat="server" /></div>
+<div><asp:Label ID="lblStatus" runat="server" /></div>
+<div><asp:Label ID="lblHLink" runat="server" /></div>
+<div><asp:TextBox ID="txtInput" runat="server" AutoPostBack="true" /></div>
+<div><asp:Label ID="lblHelp" runat="server" /></div>
+<div><asp:Label ID="Label1" runat="server" /></div>
+<div><asp:Label ID="lblTitle" runat="server" /></div>
+
+</form>
+</body>
+</html>

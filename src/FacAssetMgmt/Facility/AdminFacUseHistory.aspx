@@ -1,0 +1,42 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FacAssetMgmt2.AdminFacUseHistory" %>
+<!DOCTYPE html>
+<html>
+<head>
+<title>AdminFacUseHistory</title>
+<link href="/css/BizCube.css" type="text/css" rel="stylesheet" />
+<link href="/css/FA/FAMgmt.css" type="text/css" rel="stylesheet" />
+</head>
+<body>
+<form id="form1" runat="server">
+<div><asp:DataGrid ID="DataGrid1" runat="server" AutoGenerateColumns="true" AllowSorting="true" DataKeyField="FacilityUseID" PageSize="20">
+<Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Literal ID="litPopup" runat="server" /></ItemTemplate></asp:TemplateColumn>
+</Columns>
+</asp:DataGrid></div>
+<div><asp:Label ID="lblNoRecords" runat="server" /></div>
+<div><asp:LinkButton ID="lnkDefault" runat="server" Text="Save as default" /></div>
+<div><asp:Button ID="btnGenerate" runat="server" Text="Show" /></div>
+<div><asp:CheckBox ID="chkUser" runat="server" AutoPostBack="true" Text="User" /></div>
+<div><date:DateTextBox ID="dtTo" runat="server" /></div>
+<div><date:DateTextBox ID="dtFrom" runat="server" /></div>
+<div><asp:RadioButtonList ID="rbShow" runat="server" RepeatDirection="Horizontal">
+<asp:ListItem Value="A" Selected="True">All</asp:ListItem>
+<asp:ListItem Value="I">Checked in</asp:ListItem>
+<asp:ListItem Value="O">Checked out</asp:ListItem>
+</asp:RadioButtonList></div>
+<div><asp:Button ID="btnBack" runat="server" Text="Back" /></div>
+<div><igwas:PersonPickerTextBox ID="txtUser" runat="server" /></div>
+<div><asp:CheckBox ID="chkFacility" runat="server" AutoPostBack="true" Text="Facility" /></div>
+<div><fam:FacilityPickerTextBox ID="txtFacility" runat="server" PickerImageUrl="../images/picker.gif" /></div>
+<div><asp:Panel ID="pnlPaging" runat="server">
+<asp:LinkButton ID="FirstPage" runat="server" Text="&lt;&lt;" />
+<asp:LinkButton ID="PreviousPage" runat="server" Text="&lt;" />
+<asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true" />
+<asp:LinkButton ID="NextPage" runat="server" Text="&gt;" />
+<asp:LinkButton ID="LastPage" runat="server" Text="&gt;&gt;" />
+<asp:Label ID="lblTotalPages" runat="server" />
+</asp:Panel></div>
+
+</form>
+</body>
+</html>

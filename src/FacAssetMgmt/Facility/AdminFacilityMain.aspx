@@ -1,0 +1,18 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FacAssetMgmt2.AdminFacilityMain" %>
+<!DOCTYPE html>
+<html>
+<head>
+<title>AdminFacilityMain</title>
+<link href="/css/BizCube.css" type="text/css" rel="stylesheet" />
+<link href="/css/FA/FAMgmt.css" type="text/css" rel="stylesheet" />
+</head>
+<body>
+<form id="form1" runat="server">
+<div><asp:Button ID="btnRefresh" runat="server" Text="Refresh" /></div>
+<div><asp:DataGrid ID="DataGrid1" runat="server" AllowSorting="true" /></div>
+<div><ic:iDropDownList ID="cmbFacType" runat="server" AutoPostBack="true" LookupCat="FACTYPE" /></div>
+<div><ic:iDropDownList ID="cmbFacStatus" runat="server" AutoPostBack="true" LookupCat="FACSTAT" /></div>
+
+</form>
+</body>
+</html>

@@ -1,0 +1,1 @@
+<%@ Application Inherits="FacAssetMgmt2.Global" Language="C#" %>
