@@ -599,7 +599,7 @@ Public Class Rewriter
     End Function
 
     ''' <summary>Spellings of names in T-SQL text: lower-case -> spelling. Aliases (after AS) win over other uses.</summary>
-    Public Shared Sub HarvestNames(sql As String, into As Dictionary(Of String, String), aliasesWin As Boolean)
+    Public Shared Sub HarvestNames(sql As String, into As IDictionary(Of String, String), aliasesWin As Boolean)
         Dim toks = Tokenize(sql)
         For j = 0 To toks.Count - 1
             Dim t = toks(j)

@@ -66,23 +66,21 @@ Public Class LibrariesTests
 
     <Fact>
     Public Sub BookingNotification_LandsInPickupFolderWithTokensFilled()
-        ' Site root: a scratch folder holding the templates, so the relative pickup folder is created under it.
-        Dim src = AppDomain.CurrentDomain.BaseDirectory
+        ' Outside a web host the site root is the test's output folder: the templates are copied there from src.
+        Dim root = AppDomain.CurrentDomain.BaseDirectory, src = root
         While Not String.IsNullOrEmpty(src) AndAlso Not File.Exists(Path.Combine(src, "src", "FacAssetMgmt", "FacBookingRequestEmail.txt"))
             src = Path.GetDirectoryName(src.TrimEnd("/"c, "\"c))
         End While
-        Assert.False(String.IsNullOrEmpty(src), "templates not found above " & AppDomain.CurrentDomain.BaseDirectory)
-        Dim root = Path.Combine(Path.GetTempPath(), "famtest-" & Guid.NewGuid().ToString("N"))
+        Assert.False(String.IsNullOrEmpty(src), "templates not found above " & root)
         Directory.CreateDirectory(Path.Combine(root, "FacAssetMgmt"))
         For Each f In Directory.GetFiles(Path.Combine(src, "src", "FacAssetMgmt"), "*.txt")
-            File.Copy(f, Path.Combine(root, "FacAssetMgmt", Path.GetFileName(f)))
+            File.Copy(f, Path.Combine(root, "FacAssetMgmt", Path.GetFileName(f)), True)
         Next
-        AppDomain.CurrentDomain.SetData(".appPath", root & "/")
         Dim smtp = CType(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), SmtpSection)
         Dim pickup = smtp.SpecifiedPickupDirectory.PickupDirectoryLocation.Replace("\", "/")
         If Not Path.IsPathRooted(pickup) Then pickup = Path.Combine(root, pickup)
 
-        ' No one is signed in (an HttpContext made here would switch Mono's configuration to the web's), so the
+        ' No one is signed in (an HttpContext or ".appPath" set here switches Mono's configuration to the web's), so the
         ' requester is not taken for an admin of facility 1 and the submitter's name ({{DisplayName}}) is empty.
         Dim id = CInt(Sql("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus, BookingTitle) " &
                           "VALUES (1, '2026-03-05 09:00', '2026-03-05 10:00', 2, 'P', 't-notify'); SELECT SCOPE_IDENTITY() AS ID;").Rows(0)(0))
@@ -97,13 +95,13 @@ Public Class LibrariesTests
             Dim mails = Directory.GetFiles(pickup, "*.eml").Except(before).ToArray()
             Assert.Single(mails)
             Dim mail = DecodeBody(File.ReadAllText(mails(0)))
+            File.Delete(mails(0))
             Assert.Contains("admin@example.org", mail)
             Assert.Contains("has submitted a facility booking request for Requester One.", mail)
             Assert.Contains("http://localhost/FacAssetMgmt/Facility/BookingRequestForm.aspx?BKID=" & id & """", mail)
             Assert.DoesNotContain("{{", mail)
         Finally
             Sql("DELETE FROM tblFAFacilityBooking WHERE FacilityBookingID = @id", "@id", id)
-            Directory.Delete(root, True)
         End Try
     End Sub
 

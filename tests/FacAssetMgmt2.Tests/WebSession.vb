@@ -56,10 +56,11 @@ Public Class WebSession
         Catch ex As WebException When ex.Response IsNot Nothing
             resp = CType(ex.Response, HttpWebResponse)
         End Try
-        Using resp, reader As New IO.StreamReader(resp.GetResponseStream())
+        Using reader As New IO.StreamReader(resp.GetResponseStream())
             Url = resp.ResponseUri.ToString()
             Html = reader.ReadToEnd()
         End Using
+        resp.Close()
         Return Html
     End Function
 
