@@ -20,10 +20,12 @@ Namespace BizCubeMain
             Return text
         End Function
 
-        ''' <summary>The site's root folder: the hosted application's path, else the AppDomain's ".appPath", else its base folder.</summary>
+        ''' <summary>
+        ''' The site's root folder: the hosted application's path during a request, else the AppDomain's base folder.
+        ''' (Outside a request HttpRuntime is not touched: under Mono that switches the configuration to the web's.)
+        ''' </summary>
         Friend Function SiteRoot() As String
-            Dim root = HttpRuntime.AppDomainAppPath
-            If String.IsNullOrEmpty(root) Then root = TryCast(AppDomain.CurrentDomain.GetData(".appPath"), String)
+            Dim root = If(HttpContext.Current Is Nothing, Nothing, HttpRuntime.AppDomainAppPath)
             If String.IsNullOrEmpty(root) Then root = AppDomain.CurrentDomain.BaseDirectory
             Return root
         End Function

@@ -293,21 +293,26 @@ Namespace iContact
             Query("UPDATE tblCtcContacts SET ContactedVia = @v, Status = @s WHERE ContactID = @c", "@v", Via, "@s", If(failed = 0, "S", "F"), "@c", ContactID)
         End Sub
 
-        ''' <summary>Sends through SmtpClient as configured in mailSettings; a relative pickup folder is taken from the site root.</summary>
+        ''' <summary>
+        ''' Sends through SmtpClient as web.config's mailSettings say. The pickup-folder settings are applied here (Mono's
+        ''' SmtpClient does not take them from the configuration); a relative pickup folder is taken from the site root.
+        ''' </summary>
         Private Sub SendMail(from As String, toAddr As String, subject As String, body As String)
             Using msg As New MailMessage(from, toAddr, subject, body), client As New SmtpClient()
                 msg.IsBodyHtml = Regex.IsMatch(body, "<[a-zA-Z/][^>]*>")
                 msg.BodyEncoding = Text.Encoding.UTF8
                 msg.SubjectEncoding = Text.Encoding.UTF8
-                If client.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
-                    Dim dir = If(client.PickupDirectoryLocation, "").Replace("\", "/")
+                Dim smtp = TryCast(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), SmtpSection)
+                If smtp IsNot Nothing AndAlso smtp.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                    Dim dir = If(smtp.SpecifiedPickupDirectory.PickupDirectoryLocation, "").Replace("\", "/")
                     If Not Path.IsPathRooted(dir) Then
-                        Dim root = HttpRuntime.AppDomainAppPath
-                        If String.IsNullOrEmpty(root) Then root = TryCast(AppDomain.CurrentDomain.GetData(".appPath"), String)
+                        ' The site root; outside a request HttpRuntime is not touched (under Mono that switches the configuration).
+                        Dim root = If(HttpContext.Current Is Nothing, Nothing, HttpRuntime.AppDomainAppPath)
                         If String.IsNullOrEmpty(root) Then root = AppDomain.CurrentDomain.BaseDirectory
                         dir = Path.GetFullPath(Path.Combine(root, dir))
                     End If
                     Directory.CreateDirectory(dir)
+                    client.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
                     client.PickupDirectoryLocation = dir
                 End If
                 client.Send(msg)
