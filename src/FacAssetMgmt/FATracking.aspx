@@ -11,8 +11,27 @@ function FocusControl(id) { var c = document.getElementById(id); if (c) { c.focu
 </head>
 <body>
 <form id="form1" runat="server">
-<div><asp:DataGrid ID="Datagrid2" runat="server" /></div>
-<div><asp:DataGrid ID="Datagrid1" runat="server" /></div>
+<div><asp:DataGrid ID="Datagrid2" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:BoundColumn DataField="[' ']" HeaderText=" " />
+<asp:BoundColumn DataField="Type" HeaderText="Type" />
+<asp:BoundColumn DataField="Description" HeaderText="Description" />
+<asp:BoundColumn DataField="Date From" HeaderText="Date From" />
+<asp:BoundColumn DataField="Date To" HeaderText="Date To" />
+<asp:BoundColumn DataField="Approved By" HeaderText="Approved By" />
+<asp:BoundColumn DataField="Comments" HeaderText="Comments" />
+</Columns>
+</asp:DataGrid></div>
+<div><asp:DataGrid ID="Datagrid1" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:BoundColumn DataField="[' ']" HeaderText=" " />
+<asp:BoundColumn DataField="Type" HeaderText="Type" />
+<asp:BoundColumn DataField="Description" HeaderText="Description" />
+<asp:BoundColumn DataField="Start Date" HeaderText="Start Date" />
+<asp:BoundColumn DataField="Due Date" HeaderText="Due Date" />
+<asp:BoundColumn DataField="Comments" HeaderText="Comments" />
+</Columns>
+</asp:DataGrid></div>
 <div><asp:Label ID="lblUserDetails" runat="server" /></div>
 <div><asp:Panel ID="pnlUI" runat="server" /></div>
 <div><asp:Label ID="lblStatus" runat="server" /></div>

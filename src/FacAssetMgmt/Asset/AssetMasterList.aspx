@@ -18,7 +18,7 @@
 <div><asp:Label ID="lblError" runat="server" /></div>
 <div><asp:Panel ID="pnlPaging" runat="server">
 <asp:LinkButton ID="FirstPage" runat="server" Text="&lt;&lt;" />
-<asp:LinkButton ID="PreviousPage" runat="server" Text="&lt;" />
+<asp:PlaceHolder ID="phPreviousPage" runat="server" />
 <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true" />
 <asp:LinkButton ID="NextPage" runat="server" Text="&gt;" />
 <asp:LinkButton ID="LastPage" runat="server" Text="&gt;&gt;" />

@@ -8,7 +8,15 @@
 </head>
 <body>
 <form id="form1" runat="server">
-<div><asp:DataGrid ID="DataGrid1" runat="server" AllowSorting="true" /></div>
+<div><asp:DataGrid ID="DataGrid1" runat="server" AutoGenerateColumns="false" AllowSorting="true">
+<Columns>
+<asp:BoundColumn DataField="[' ']" HeaderText=" " SortExpression="Cmd" />
+<asp:BoundColumn DataField="Facility ID" HeaderText="Facility ID" SortExpression="Facility ID" />
+<asp:BoundColumn DataField="Facility" HeaderText="Facility" SortExpression="Facility" />
+<asp:BoundColumn DataField="Location" HeaderText="Location" SortExpression="Location" />
+<asp:BoundColumn DataField="BarcodePrintQty" HeaderText="BarcodePrintQty" SortExpression="BarcodePrintQty" />
+</Columns>
+</asp:DataGrid></div>
 <div><asp:Button ID="btnRefresh" runat="server" Text="Refresh" /></div>
 <div><asp:Button ID="btnPrint" runat="server" Text="Print labels" /></div>
 <div><asp:Button ID="btnClear" runat="server" Text="Clear queue" /></div>

@@ -120,7 +120,7 @@ function ShowLocation() {
 <asp:ListItem Value="45">45</asp:ListItem>
 </asp:DropDownList></div>
 <div><asp:RequiredFieldValidator ID="RequiredFieldValidator2" runat="server" ControlToValidate="ddlFromHH" ErrorMessage="The field 'From' is required" EnableClientScript="false" /></div>
-<div>Area <ic:iDropDownList ID="ddlArea" runat="server" AutoPostBack="true" LookupCat="FACArea" /></div>
+<div>Area <ic:iDropDownList ID="ddlArea" runat="server" AutoPostBack="true" LookupCat="AREA" /></div>
 <div><asp:RequiredFieldValidator ID="RequiredFieldValidator3" runat="server" ControlToValidate="ddlArea" ErrorMessage="The field 'Area' is required" EnableClientScript="false" /></div>
 <div>Facility type <ic:iDropDownList ID="ddlRoomType" runat="server" /></div>
 <div><asp:RequiredFieldValidator ID="RequiredFieldValidator1" runat="server" ControlToValidate="ddlRoomType" ErrorMessage="The field 'Facility type' is required" EnableClientScript="false" /></div>

@@ -17,7 +17,7 @@ function RefreshSchedule() { document.getElementById('hRefresh').value = '1'; __
 <div><asp:SqlDataSource ID="FABookingsDataSource" runat="server" ConnectionString="<%$ ConnectionStrings:FacAssetMgmt %>" ProviderName="System.Data.SqlClient" /></div>
 <div><asp:SqlDataSource ID="RoomsDataSource" runat="server" ConnectionString="<%$ ConnectionStrings:FacAssetMgmt %>" ProviderName="System.Data.SqlClient" /></div>
 <div><div id="divCtrls" runat="server" ></div></div>
-<div><telerik:RadComboBox ID="rcbFacility" runat="server" AutoPostBack="true" DataSourceID="RoomsDataSource" DataTextField="Facility" DataValueField="FacilityID" /></div>
+<div><telerik:RadComboBox ID="rcbFacility" runat="server" AutoPostBack="true" DataTextField="Facility" DataValueField="FacilityID" /></div>
 <div><asp:Label ID="lblCookieFacility" runat="server" /></div>
 <div><asp:LinkButton ID="lbClearCookie" runat="server" Text="Clear saved facilities" /></div>
 <div><asp:CheckBox ID="cbxShowPending" runat="server" AutoPostBack="true" Text="Show pending" /></div>

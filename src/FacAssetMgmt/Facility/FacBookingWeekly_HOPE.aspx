@@ -19,7 +19,7 @@ function RefreshSchedule() { document.getElementById('hRefresh').value = '1'; __
 <div><div id="divCtrls" runat="server" ></div></div>
 <div><asp:CheckBox ID="cbxShowPending" runat="server" AutoPostBack="true" Text="Show pending" /></div>
 <div><asp:Label ID="lblShowPending" runat="server" /></div>
-<div><telerik:RadComboBox ID="rcbFacility" runat="server" AutoPostBack="true" DataSourceID="RoomsDataSource" DataTextField="Facility" DataValueField="FacilityID" /></div>
+<div><telerik:RadComboBox ID="rcbFacility" runat="server" AutoPostBack="true" DataTextField="Facility" DataValueField="FacilityID" /></div>
 <div><asp:Label ID="lblCookieFacility" runat="server" /></div>
 <div><asp:LinkButton ID="lbClearCookie" runat="server" Text="Clear saved facilities" /></div>
 <div><telerik:RadScheduler ID="rsBookings" runat="server" DataSourceID="FABookingsDataSource" DataKeyField="FacilityBookingID" DataSubjectField="DisplayText" DataStartField="DateFrom" DataEndField="DateTo" SelectedView="WeekView" DayStartTime="07:00:00" DayEndTime="22:00:00" AllowInsert="false">
