@@ -1,6 +1,7 @@
 -- Tables of the facility and asset management database (PostgreSQL 15, loaded after stubs/SqlServer/tsql.sql).
 -- Names are unquoted (stored lower-case); column names are spelled in CamelCase for the stand-in's SELECT * headers.
 -- Text is citext (case-insensitive like SQL Server's default collation); flags are integer 0/1; dates are timestamp.
+SET client_min_messages = warning;
 CREATE EXTENSION IF NOT EXISTS citext;
 
 -- ---------------------------------------------------------------- security / contacts
