@@ -54,7 +54,6 @@ INSERT INTO tblFALookup (LookupCat, LookupKey, Description, DefaultID) VALUES
   ('EQTYPE', 'LNS', 'Laptop', 3),
   ('FBTYPE', 'M', 'One-off booking', 1),
   ('FBTYPE', 'B', 'Block booking', 2),
-  ('FBTYPE', 'E', 'Exam booking', 3),
   ('FBTYPE', 'L', 'Module lesson', 4),
   ('FACSelectLocation', 'North', 'North Campus', 1),
   ('FACSelectLocation', 'South', 'South Campus', 2),

@@ -25,7 +25,7 @@ start_pg() {
   [ -n "$AS_PG" ] && chown postgres "$RUN/pg"
   $AS_PG "$PGBIN/initdb" -D "$RUN/pg/data" -U postgres -A trust -E UTF8 --locale=C.UTF-8 >"$RUN/pg/initdb.log"
   $AS_PG "$PGBIN/pg_ctl" -D "$RUN/pg/data" -l "$RUN/pg/server.log" -w \
-    -o "-p $PG_PORT -k $RUN/pg -c listen_addresses=127.0.0.1 -c DateStyle=ISO,MDY -c TimeZone=UTC" start >/dev/null
+    -o "-p $PG_PORT -k $RUN/pg -c listen_addresses=127.0.0.1 -c DateStyle=ISO,DMY -c TimeZone=UTC" start >/dev/null
   psql -h 127.0.0.1 -p "$PG_PORT" -U postgres -q -c "CREATE DATABASE facassetmgmt" postgres
 }
 

@@ -30,7 +30,7 @@ Public Class BookingRequestForm
         End If
 
         If BookingType = "E" Then
-            Response.Redirect("BookingRequestForm.aspx?" & IIf(BookingID > 0, "BKID=" & BookingID, "DBKID=" & DupBookingID))
+            Response.Redirect("ExamBooking.aspx?" & IIf(BookingID > 0, "BKID=" & BookingID, "DBKID=" & DupBookingID))
             Exit Sub
         Else
             If Not IsPostBack Then
@@ -123,7 +123,7 @@ Public Class BookingRequestForm
             If ExecSQLDR(sql, dt) > 0 Then
                 r = dt.Rows(0)
                 If NZStr(r("BookingType"), "") = "E" Then
-                    Response.Redirect("BookingRequestForm.aspx?" & IIf(BookingID > 0, "BKID=" & BookingID, "DBKID=" & DupBookingID))
+                    Response.Redirect("ExamBooking.aspx?" & IIf(BookingID > 0, "BKID=" & BookingID, "DBKID=" & DupBookingID))
                     Exit Sub
                 Else
                     ViewState("Status") = NZStr(r("ApprovalStatus"), "")

@@ -101,5 +101,5 @@ Partial Public Class FacilityReport
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents rptframe As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents rptframe As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 End Class

@@ -36,7 +36,7 @@ Public Class [Global]
             If prop IsNot Nothing AndAlso prop.PropertyType Is GetType(LinkButton) AndAlso prop.CanWrite Then
                 Dim lnk As New LinkButton()
                 lnk.ID = "PreviousPage"
-                lnk.Text = "&lt;"
+                lnk.Text = "Prev"
                 holder.Controls.Add(lnk)
                 prop.SetValue(pg, lnk, Nothing)
                 Exit Sub

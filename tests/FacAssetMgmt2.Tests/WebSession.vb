@@ -44,6 +44,7 @@ Public Class WebSession
         req.CookieContainer = Cookies
         req.AllowAutoRedirect = True
         req.Timeout = 120000
+        If Url <> "" Then req.Referer = Url
         If body IsNot Nothing Then
             req.Method = "POST"
             req.ContentType = "application/x-www-form-urlencoded"

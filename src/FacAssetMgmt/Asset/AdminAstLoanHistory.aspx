@@ -29,11 +29,11 @@
 <div><asp:CheckBox ID="chkUser" runat="server" AutoPostBack="true" Text="User" /></div>
 <div><asp:CheckBox ID="chkAsset" runat="server" AutoPostBack="true" Text="Asset" /></div>
 <div><asp:Panel ID="pnlPaging" runat="server">
-<asp:LinkButton ID="FirstPage" runat="server" Text="&lt;&lt;" />
+<asp:LinkButton ID="FirstPage" runat="server" Text="First" />
 <asp:PlaceHolder ID="phPreviousPage" runat="server" />
 <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true" />
-<asp:LinkButton ID="NextPage" runat="server" Text="&gt;" />
-<asp:LinkButton ID="LastPage" runat="server" Text="&gt;&gt;" />
+<asp:LinkButton ID="NextPage" runat="server" Text="Next" />
+<asp:LinkButton ID="LastPage" runat="server" Text="Last" />
 <asp:Label ID="lblTotalPages" runat="server" />
 </asp:Panel></div>
 

@@ -45,11 +45,11 @@ function SelectAll(id) {
 <div><ic:SingleClickConfirmationButton ID="btnAssignChecked" runat="server" Text="Assign checked to facility" ConfirmationMessage="Assign the checked bookings to the chosen facility?" /></div>
 <div><input type="hidden" id="hApprovalComments" runat="server" /></div>
 <div><asp:Panel ID="pnlPaging" runat="server">
-<asp:LinkButton ID="FirstPage" runat="server" Text="&lt;&lt;" />
+<asp:LinkButton ID="FirstPage" runat="server" Text="First" />
 <asp:PlaceHolder ID="phPreviousPage" runat="server" />
 <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true" />
-<asp:LinkButton ID="NextPage" runat="server" Text="&gt;" />
-<asp:LinkButton ID="LastPage" runat="server" Text="&gt;&gt;" />
+<asp:LinkButton ID="NextPage" runat="server" Text="Next" />
+<asp:LinkButton ID="LastPage" runat="server" Text="Last" />
 <asp:Label ID="lblTotalPages" runat="server" />
 </asp:Panel></div>
 <div><asp:Panel ID="pnBookings" runat="server" /></div>

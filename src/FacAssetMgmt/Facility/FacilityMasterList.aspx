@@ -16,11 +16,11 @@
 <div><asp:Button ID="btnGenerate" runat="server" Text="Search" /></div>
 <div><asp:Label ID="lblError" runat="server" /></div>
 <div><asp:Panel ID="pnlPaging" runat="server">
-<asp:LinkButton ID="FirstPage" runat="server" Text="&lt;&lt;" />
+<asp:LinkButton ID="FirstPage" runat="server" Text="First" />
 <asp:PlaceHolder ID="phPreviousPage" runat="server" />
 <asp:DropDownList ID="cmbPage" runat="server" AutoPostBack="true" />
-<asp:LinkButton ID="NextPage" runat="server" Text="&gt;" />
-<asp:LinkButton ID="LastPage" runat="server" Text="&gt;&gt;" />
+<asp:LinkButton ID="NextPage" runat="server" Text="Next" />
+<asp:LinkButton ID="LastPage" runat="server" Text="Last" />
 <asp:Label ID="lblTotalPages" runat="server" />
 </asp:Panel></div>
 <div><asp:Panel ID="pnBookings" runat="server" /></div>
