@@ -18,14 +18,14 @@ Namespace iControls
                         addBlank As Boolean, blankText As String, blankValue As String)
             Dim sql As String = sqlString
             If String.IsNullOrEmpty(sql) Then
-                sql = "SELECT LookupKey, Description FROM tblFALookup WHERE LookupCat = '" & Replace(lookupCat, "'", "''") &
-                      "' ORDER BY DefaultID, Description"
+                sql = "SELECT LookupKey, Description FROM tblFALookup WHERE LookupCat = @LookupCat ORDER BY DefaultID, Description"
             End If
             Dim cs As String = connectionString
             If String.IsNullOrEmpty(cs) Then cs = ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString
 
             Dim table As New DataTable()
             Using cn As New SqlConnection(cs), da As New SqlDataAdapter(sql, cn)
+                da.SelectCommand.Parameters.AddWithValue("@LookupCat", If(lookupCat, ""))
                 da.Fill(table)
             End Using
 
