@@ -212,9 +212,14 @@ CREATE TABLE tblFAFacilityBooking (
 );
 CREATE INDEX ixFAFacilityBookingSlot ON tblFAFacilityBooking (FacilityID, DateFrom, DateTo);
 
--- 'Room Type' is mapped to UDF8 ('FBFieldMappings'); keep it and the RoomType column the same.
+-- 'Room Type' is mapped to UDF8 ('FBFieldMappings'); keep it and the RoomType column the same (an update of one sets the other).
 CREATE FUNCTION fa_booking_sync() RETURNS trigger LANGUAGE plpgsql AS $$
 BEGIN
+  IF TG_OP = 'UPDATE' AND NEW.RoomType IS DISTINCT FROM OLD.RoomType THEN
+    NEW.UDF8 := NEW.RoomType;
+  ELSIF TG_OP = 'UPDATE' AND NEW.UDF8 IS DISTINCT FROM OLD.UDF8 THEN
+    NEW.RoomType := NEW.UDF8;
+  END IF;
   NEW.UDF8 := COALESCE(NULLIF(NEW.UDF8, ''), NEW.RoomType);
   NEW.RoomType := COALESCE(NULLIF(NEW.RoomType, ''), NEW.UDF8);
   RETURN NEW;

@@ -86,7 +86,7 @@ SELECT setval(pg_get_serial_sequence('tblctcroles', 'roleid'), 100);
 -- Pages Main.aspx shows a tile for when CheckMyAccess(path) finds the login in Target.
 INSERT INTO tblAccessLinks (LinkURL, Target) VALUES
   ('/FacAssetMgmt/Facility/AdminFacilityMain.aspx', '{Facility Admin}'),
-  ('/FacAssetMgmt/Facility/AdminFacBookMain.aspx', '{Facility Admin}'),
+  ('/FacAssetMgmt/Facility/AdminFacBookMain3.aspx', '{Facility Admin}'),
   ('/FacAssetMgmt/FATracking.aspx', '{Facility Admin}'),
   ('/FacAssetMgmt/Facility/AdminFacUseHistory.aspx', '{Facility Admin}'),
   ('/FacAssetMgmt/Asset/AdminAssetMain.aspx', '{Facility Admin}'),

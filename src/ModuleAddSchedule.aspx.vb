@@ -428,6 +428,7 @@ Public Class ModuleAddSchedule
                             lblError.Text = "Add Schedule failed - please check with your administrator!"
                             Exit Sub
                         End If
+                        AddBookingModules(FacilityBookingID)
                     End If
 
                     StartDate = DateAdd(DateInterval.Day, 1, StartDate)
@@ -482,6 +483,7 @@ Public Class ModuleAddSchedule
                 lblError.Text = "Add Schedule failed - please check with your administrator!"
                 Exit Sub
             End If
+            AddBookingModules(FacilityBookingID)
 #End Region
         End If
 
@@ -510,7 +512,7 @@ Public Class ModuleAddSchedule
     ''' <summary>
     ''' A row counts only when its Div is visible, its module and run boxes are disabled (set by a
     ''' successful check), and at least one class is ticked. The result has the form
-    ''' "Mod|Run|C1,C2||Mod|Run|C3". Here it is used only to test that at least one row qualifies.
+    ''' "Mod|Run|C1,C2||Mod|Run|C3". It must hold at least one row, and AddBookingModules writes it.
     ''' </summary>
     Private Function GetModuleStr() As String
         GetModuleStr = ""
@@ -647,6 +649,33 @@ Public Class ModuleAddSchedule
         End If
         Return GetModuleTitleStr
     End Function
+
+    ''' <summary>
+    ''' Links a new booking to each module, run and class of GetModuleStr (the FBM rows that
+    ''' ModuleScheduling, ModuleAssignFacility and the reports select by), and keeps the module
+    ''' string and the lesson type in UDF0 and UDF1.
+    ''' </summary>
+    Private Sub AddBookingModules(ByVal FacilityBookingID As Integer)
+        Using conn As New System.Data.SqlClient.SqlConnection(ConnStr)
+            conn.Open()
+            Dim cmd As New System.Data.SqlClient.SqlCommand("UPDATE tblFAFacilityBooking SET UDF0 = @Mods, UDF1 = @Type WHERE FacilityBookingID = @ID", conn)
+            cmd.Parameters.AddWithValue("@Mods", GetModuleStr())
+            cmd.Parameters.AddWithValue("@Type", ddlLLessonType.SelectedValue)
+            cmd.Parameters.AddWithValue("@ID", FacilityBookingID)
+            cmd.ExecuteNonQuery()
+            For Each ModRun As String In Split(GetModuleStr(), "||")
+                Dim Parts() As String = Split(ModRun, "|")
+                For Each ClassCode As String In Split(Parts(2), ",")
+                    cmd = New System.Data.SqlClient.SqlCommand("INSERT INTO tblFAFacilityBookingModules (FacilityBookingID, ModuleCode, RunCode, ClassCode) VALUES (@ID, @Mod, @Run, @Class)", conn)
+                    cmd.Parameters.AddWithValue("@ID", FacilityBookingID)
+                    cmd.Parameters.AddWithValue("@Mod", Parts(0))
+                    cmd.Parameters.AddWithValue("@Run", Parts(1))
+                    cmd.Parameters.AddWithValue("@Class", ClassCode)
+                    cmd.ExecuteNonQuery()
+                Next
+            Next
+        End Using
+    End Sub
 
     Private Function GetClassesStr(ByVal CBL As CheckBoxList) As String
         GetClassesStr = ""

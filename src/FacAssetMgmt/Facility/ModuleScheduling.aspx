@@ -22,7 +22,7 @@ function SelectAll(id) {
 <div><asp:Label ID="lblError" runat="server" /></div>
 <div><ic:iDropDownList ID="ddlModule" runat="server" AutoPostBack="true" /></div>
 <div><ic:iDropDownList ID="ddlRun" runat="server" AutoPostBack="true" /></div>
-<div><asp:RadioButtonList ID="rblClass" runat="server" AutoPostBack="true" RepeatDirection="Horizontal" /></div>
+<div><asp:RadioButtonList ID="rblClass" runat="server" AutoPostBack="true" RepeatDirection="Horizontal" DataTextField="ClassID" DataValueField="ClassID" /></div>
 <div><asp:LinkButton ID="lbReset" runat="server" Text="Reset" /></div>
 <div><asp:Label ID="lblModRemarks" runat="server" /></div>
 <div><asp:Label ID="lblSchedRemarks" runat="server" /></div>

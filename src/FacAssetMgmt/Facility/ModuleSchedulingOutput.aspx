@@ -12,7 +12,7 @@
 <div><ic:iDropDownList ID="ddlRun" runat="server" AutoPostBack="true" SQLString="SELECT DISTINCT RunCode FROM tblFAModulesLookup" /></div>
 <div><date:DateTextBox ID="txtStartDate" runat="server" /></div>
 <div><date:DateTextBox ID="txtEndDate" runat="server" /></div>
-<div><asp:CheckBoxList ID="chkModules" runat="server" RepeatDirection="Horizontal" /></div>
+<div><asp:CheckBoxList ID="chkModules" runat="server" RepeatDirection="Horizontal" DataTextField="ModuleCode" DataValueField="ModuleCode" /></div>
 <div><ic:SingleClickButton ID="btnGenerate" runat="server" Text="Generate" /></div>
 <div><asp:Button ID="btnExport" runat="server" Text="Export CSV" /></div>
 <div><asp:GridView ID="GridView1" runat="server" /></div>
