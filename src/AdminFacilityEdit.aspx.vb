@@ -51,9 +51,9 @@ Public Class AdminFacilityEdit
         Me.SqlConnection1.Open()
         Dim oRS As SqlClient.SqlDataReader
 
-        ' Only a negative ID shows the add defaults; a missing or non-numeric FID becomes 0 and
-        ' takes the edit branch.
-        If FacilityID < 0 Then
+        ' An ID of 0 or below (the Add link sends no FID, which becomes 0) shows the add defaults,
+        ' as btnUpdate inserts for such an ID.
+        If FacilityID <= 0 Then
             lblTitle.Text = "Add New Facility"
             lblFacilityID.Text = "New Facility"
             txtTarget.Text = System.Configuration.ConfigurationManager.AppSettings("FA_DefFacilityUser")

@@ -279,10 +279,10 @@ Public Class AssetPicker
         Dim str As String = "<script>"
         ' The tid and hid query values name the opener's fields. Encoding keeps quotes in those
         ' names or the asset name from ending the string literal early.
-        str = str & "window.opener.document.forms(0)['" & HttpUtility.JavaScriptStringEncode(Request.QueryString("tid")) & "'].value = '" & _
+        str = str & "window.opener.document.forms[0]['" & HttpUtility.JavaScriptStringEncode(Request.QueryString("tid")) & "'].value = '" & _
               HttpUtility.JavaScriptStringEncode(sText) & "';"
 
-        str = str & "window.opener.document.forms(0)['" & HttpUtility.JavaScriptStringEncode(Request.QueryString("hid")) & "'].value = '" & _
+        str = str & "window.opener.document.forms[0]['" & HttpUtility.JavaScriptStringEncode(Request.QueryString("hid")) & "'].value = '" & _
           id & "';"
 
 

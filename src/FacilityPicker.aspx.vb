@@ -239,8 +239,8 @@ Public Class FacilityPicker
         Dim sr As String = "<script>"
         ' tid and hid name fields on the opener's first form. They are encoded as quoted
         ' JavaScript strings.
-        sr &= "window.opener.document.forms(0)[" & HttpUtility.JavaScriptStringEncode(Request.QueryString("tid"), True) & "].value = " & HttpUtility.JavaScriptStringEncode(sText, True) & ";"
-        sr &= "window.opener.document.forms(0)[" & HttpUtility.JavaScriptStringEncode(Request.QueryString("hid"), True) & "].value = '" & id & "';"
+        sr &= "window.opener.document.forms[0][" & HttpUtility.JavaScriptStringEncode(Request.QueryString("tid"), True) & "].value = " & HttpUtility.JavaScriptStringEncode(sText, True) & ";"
+        sr &= "window.opener.document.forms[0][" & HttpUtility.JavaScriptStringEncode(Request.QueryString("hid"), True) & "].value = '" & id & "';"
         ' PostBack=y makes the opener post back so it can react to the picked facility.
         If Request.QueryString("PostBack") = "y" Then
             sr &= " window.opener.__doPostBack('','');"

@@ -62,8 +62,8 @@
 <div><asp:Label ID="lblTo" runat="server" /></div>
 <div><asp:Button ID="btnCancel" runat="server" Text="Cancel" /></div>
 <div><ic:iDropDownList ID="cmbType" runat="server" AutoPostBack="true" LookupCat="ASTTYPE" /></div>
-<div><date:TimeOfDayTextBox ID="dtTimeFrom" runat="server" /></div>
-<div><date:TimeOfDayTextBox ID="dtTimeTo" runat="server" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeFrom" runat="server" xDateTextBoxID="dtFrom" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeTo" runat="server" xDateTextBoxID="dtTo" /></div>
 
 </form>
 </body>

@@ -55,10 +55,10 @@
 <asp:ListItem Value="8">8</asp:ListItem>
 <asp:ListItem Value="9">9</asp:ListItem>
 </asp:DropDownList></div>
-<div><date:TimeOfDayTextBox ID="dtTimeTo" runat="server" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeTo" runat="server" xDateTextBoxID="dtTo" /></div>
 <div><date:DateTextBox ID="dtTo" runat="server" AutoPostBack="true" /></div>
 <div><asp:Label ID="lblTo" runat="server" /></div>
-<div><date:TimeOfDayTextBox ID="dtTimeFrom" runat="server" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeFrom" runat="server" xDateTextBoxID="dtFrom" /></div>
 <div><date:DateTextBox ID="dtFrom" runat="server" AutoPostBack="true" /></div>
 <div><asp:Label ID="lblFrom" runat="server" /></div>
 <div><ic:iDropDownList ID="cmbType" runat="server" AutoPostBack="true" LookupCat="FACTYPE" /></div>
