@@ -82,12 +82,11 @@ CREATE FUNCTION fnFA_GetFacBookCancellationRefund(p_id integer) RETURNS text LAN
   FROM tblFAFacilityBooking FB WHERE FB.FacilityBookingID = p_id
 $$;
 
--- 3 = overall facility admin, 2 = admin of this facility, 1 = ordinary user (booking type kept for the call shape).
+-- 1 = overall facility admin or admin of this facility (the booking form's admin rows), 2 = ordinary user
+-- (booking type kept for the call shape).
 CREATE FUNCTION fnFA_GetUserPermissionLevel(p_loginid integer, p_facilityid text, p_bookingtype text)
 RETURNS integer LANGUAGE sql STABLE AS $$
-  SELECT CASE WHEN fa_is_admin(p_loginid, -1) THEN 3
-              WHEN fa_is_admin(p_loginid, fa_int(p_facilityid)) THEN 2
-              ELSE 1 END
+  SELECT CASE WHEN fa_is_admin(p_loginid, fa_int(p_facilityid)) THEN 1 ELSE 2 END
 $$;
 
 -- Checks a booking slot before it is saved; '' when it may be saved, else the reasons (HTML lines).

@@ -122,7 +122,7 @@ Public Class UserFacBookMain
         ' from 1 Mar to 1 Apr, iColCount is 31 and 32 period columns follow the link column.
         For i = 0 To iColCount
             NextDate = DateAdd(Res, i, dtStart)
-            strHotlinkText = WeekdayName(Weekday(NextDate), True) & vbCrLf & Format(NextDate, "d MMM") & IIf(Res = "H", vbCrLf & Format(NextDate, "HH:mm"), "")
+            strHotlinkText = WeekdayName(Weekday(NextDate), True, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) & vbCrLf & Format(NextDate, "d MMM") & IIf(Res = "H", vbCrLf & Format(NextDate, "HH:mm"), "")
 
             ' Parity decides shading, so adjacent periods alternate colour. For "D" the week of
             ' year is used instead of the day, so whole weeks of days alternate rather than single

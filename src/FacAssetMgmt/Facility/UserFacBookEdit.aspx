@@ -17,8 +17,8 @@
 <div><ic:iDropDownList ID="cmbFacility" runat="server" /></div>
 <div><date:DateTextBox ID="dtFrom" runat="server" /></div>
 <div><date:DateTextBox ID="dtTo" runat="server" /></div>
-<div><date:TimeOfDayTextBox ID="dtTimeFrom" runat="server" /></div>
-<div><date:TimeOfDayTextBox ID="dtTimeTo" runat="server" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeFrom" runat="server" xDateTextBoxID="dtFrom" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeTo" runat="server" xDateTextBoxID="dtTo" /></div>
 <div><asp:Label ID="lblReqDate" runat="server" /></div>
 <div><asp:Label ID="lblReqBy" runat="server" /></div>
 <div><asp:Label ID="lblProcessedBy" runat="server" /></div>
@@ -26,7 +26,7 @@
 <div><asp:TextBox ID="txtBookComments" runat="server" TextMode="MultiLine" Rows="3" /></div>
 <div><asp:Label ID="lblComments" runat="server" /></div>
 <div><asp:RequiredFieldValidator ID="RequiredFieldValidator1" runat="server" ControlToValidate="cmbFacility" ErrorMessage="The field 'Facility' is required" EnableClientScript="false" /></div>
-<div><asp:Button ID="btnCancelRequest" runat="server" Text="Cancel request" CausesValidation="false" /></div>
+<div><asp:Button ID="btnCancelRequest" runat="server" Text="Cancel request" /></div>
 <div><asp:Label ID="lblErr" runat="server" /></div>
 <div><asp:Label ID="lblLocked" runat="server" /></div>
 <div><asp:CustomValidator ID="cValidate" runat="server" EnableClientScript="false" ErrorMessage="*" Display="Dynamic" /></div>
