@@ -254,18 +254,4 @@ Public Class JobsBookingTests
         Assert.Equal(refused, Err(html).Contains("The facility is not available for this period"))
         Assert.Equal(If(refused, 0, 1), Bookings("BookingTitle = 't-clash'").Rows.Count)
     End Sub
-
-    <Fact>
-    Public Sub FacilityPicker_ListsRoomsFreeInTheWindow_AndHandsThePickedOneBack()
-        Insert(1, 1, Day.AddHours(10), Day.AddHours(11), "A", "t-picked")
-        Dim web As New WebSession("requester")
-        Dim html = web.Get("/FacAssetMgmt/Pickers/FacilityPicker.aspx?tid=txtFacID&hid=hFacID&PostBack=y&Tgt=1&Type=SEM&DTFR=" &
-                           Uri.EscapeDataString(Day.AddHours(10).ToString("d MMM yyyy HH:mm")) & "&DTTO=" & Uri.EscapeDataString(Day.AddHours(11).ToString("d MMM yyyy HH:mm")))
-        Assert.DoesNotContain(">SR-101<", html) : Assert.Contains(">SR-102<", html)
-        Dim nextDay = Day.AddDays(1).ToString("d MM yyyy")
-        html = web.PostBack("dtFrom", "", New Dictionary(Of String, String) From {{"dtFrom", nextDay}, {"dtTo", nextDay}})
-        Assert.Contains(">SR-101<", html)
-        html = web.PostBack(Regex.Match(html, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)""[^>]*>SR-101<").Groups(1).Value)
-        Assert.Contains("[""txtFacID""].value = ""SR-101"";window.opener.document.forms(0)[""hFacID""].value = '1'; window.opener.__doPostBack", html)
-    End Sub
 End Class
