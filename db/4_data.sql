@@ -110,8 +110,8 @@ SELECT setval(pg_get_serial_sequence('tblfafacilities', 'facilityid'), 100);
 INSERT INTO tblFAAssets (AssetID, Asset, AssetQty, AssetStatus, AssetType, CanAssign, AutoApprove, FacilityID, DateIn, RefDoc,
                          Item, Details, Target, AdminTarget, UnitCost, CreatedBy, CreatedDate) VALUES
   (1, 'A0001', 1, 'A', 'PROJ', 1, 0, 1, '2026-01-05', 'PO-1001', 'Projector', 'Ceiling projector', '{Everyone}', '{Facility Admin}', 1200, 1, '2026-01-05'),
-  (2, 'A0002', 1, 'A', 'LAPTOP', 1, 0, NULL, '2026-01-05', 'PO-1001', 'Laptop', 'Loan laptop', '{Everyone}', '{Facility Admin}', 900, 1, '2026-01-05'),
-  (3, 'A0003', 1, 'A', 'CAM', 1, 1, NULL, '2026-02-10', 'PO-1002', 'Camera', 'Video camera', '{Everyone}', '{Facility Admin}', 650, 1, '2026-02-10');
+  (2, 'A0002', 1, 'I', 'LAPTOP', 1, 0, NULL, '2026-01-05', 'PO-1001', 'Laptop', 'Loan laptop', '{Everyone}', '{Facility Admin}', 900, 1, '2026-01-05'),
+  (3, 'A0003', 1, 'I', 'CAM', 1, 1, NULL, '2026-02-10', 'PO-1002', 'Camera', 'Video camera', '{Everyone}', '{Facility Admin}', 650, 1, '2026-02-10');
 SELECT setval(pg_get_serial_sequence('tblfaassets', 'assetid'), 100);
 
 -- ---------------------------------------------------------------- course modules

@@ -245,7 +245,7 @@ Public Class AdminAstBookMain
         GenGrid()
     End Sub
 
-    Private Sub cmbAstType_SelectedIndexChanged(sender As Object, e As EventArgs)
+    Private Sub cmbAstType_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbAstType.SelectedIndexChanged
         GenGrid()
     End Sub
 End Class

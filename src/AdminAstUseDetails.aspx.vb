@@ -78,9 +78,9 @@ Public Class AdminAstUseDetails
             ' A date shown as "-" gets no "Processed by" suffix, since no one processed a step
             ' that has no date.
             lblDateOut.Text = strDate & IIf(StrComp(strDate, "-") = 0, "", " (Processed by:" & Server.HtmlEncode(NZStr(oLib("ProcOutBy"), "")) & ")")
-            strDate = GetDateStr(CDate(oLib("DateIn")))
+            strDate = GetDateStr(NZDate(oLib("DateIn")))
             lblDateIn.Text = strDate & IIf(StrComp(strDate, "-") = 0, "", " (Processed by:" & Server.HtmlEncode(NZStr(oLib("ProcInBy"), "")) & ")")
-            lblDateDue.Text = GetDateStr(CDate(oLib("AssetDue")))
+            lblDateDue.Text = GetDateStr(NZDate(oLib("AssetDue")))
             ' Encode first, then turn line breaks into <br>. Reversing the order would escape the
             ' inserted tags.
             lblLoanComments.Text = Replace(Server.HtmlEncode(NZStr(oLib("LoanComments"), "")), vbCrLf, "<br>")
@@ -97,7 +97,7 @@ Public Class AdminAstUseDetails
                 ' The status comes from a separate lookup by booking ID, not from this query's
                 ' row.
                 lblStatus.Text = GetAstBookStatus(ABID, True)
-                strDate = GetDateStr(CDate(oLib("ProcessedDate")))
+                strDate = GetDateStr(NZDate(oLib("ProcessedDate")))
                 lblProcOn.Text = strDate & IIf(StrComp(strDate, "-") = 0, "", " (Processed by:" & Server.HtmlEncode(NZStr(oLib("BookingProcBy"), "")) & ")")
                 lblAdminComments.Text = Replace(Server.HtmlEncode(NZStr(oLib("AdminRequestComments"), "")), vbCrLf, "<br>")
             Else

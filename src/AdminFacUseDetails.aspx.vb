@@ -112,9 +112,9 @@ Public Class AdminFacUseDetails
             backStr = GetDateStr(CDate(reader("CheckIn")))
             ' When GetDateStr returns "-" the "Processed by" suffix is left off.
             lblChkInDate.Text = backStr & IIf(StrComp(backStr, "-") = 0, "", " (Processed by:" & Server.HtmlEncode(NZStr(reader("ProcChkInBy"), "")) & ")")
-            backStr = GetDateStr(CDate(reader("CheckOut")))
+            backStr = GetDateStr(NZDate(reader("CheckOut")))
             lblChkOutDate.Text = backStr & IIf(StrComp(backStr, "-") = 0, "", " (Processed by:" & Server.HtmlEncode(NZStr(reader("ProcChkOutBy"), "")) & ")")
-            lblDateDue.Text = GetDateStr(CDate(reader("FacilityDue")))
+            lblDateDue.Text = GetDateStr(NZDate(reader("FacilityDue")))
             ' Encode first, then turn line breaks into <br>. In the other order the inserted tags
             ' would be encoded and shown as text.
             lblUseComments.Text = Replace(Server.HtmlEncode(NZStr(reader("UseComments"), "")), vbNewLine, "<br>")
@@ -129,8 +129,8 @@ Public Class AdminFacUseDetails
                 lblTo.Text = GetDateStr(CDate(reader("DateTo")))
                 lblReqOn.Text = GetDateStr(CDate(reader("RequestDate")))
                 lblReqComments.Text = Replace(Server.HtmlEncode(NZStr(reader("RequestComments"), "")), vbNewLine, "<br>")
-                lblStatus.Text = GetAstBookStatus(FacBookID, True)
-                backStr = GetDateStr(CDate(reader("ProcessedDate")))
+                lblStatus.Text = GetFacBookStatus(FacBookID, True)
+                backStr = GetDateStr(NZDate(reader("ProcessedDate")))
                 lblProcOn.Text = backStr & IIf(StrComp(backStr, "-") = 0, "", " (Processed by:" & Server.HtmlEncode(NZStr(reader("BookingProcBy"), "")) & ")")
                 lblAdminComments.Text = Replace(Server.HtmlEncode(NZStr(reader("AdminRequestComments"), "")), vbNewLine, "<br>")
             Else

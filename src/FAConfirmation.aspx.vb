@@ -200,7 +200,7 @@ Public Class FAConfirmation
         objConnection = Nothing
     End Sub
 
-    Private Sub cValidator_ServerValidate(ByVal source As Object, ByVal args As System.Web.UI.WebControls.ServerValidateEventArgs)
+    Private Sub cValidator_ServerValidate(ByVal source As Object, ByVal args As System.Web.UI.WebControls.ServerValidateEventArgs) Handles cValidator.ServerValidate
         If Len(dtTime.Text) > 0 Then
             If dtTime.xDateTime = #12:00:00 AM# Then
                 args.IsValid = False

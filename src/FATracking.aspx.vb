@@ -269,13 +269,13 @@ Public Class FATracking
         ' checked in or loaned twice.
         Select Case Type
             Case "Facility"
-                If FacInUse(FABookID, Now) > 0 Then
+                If FacInUse(FAID, Now) > 0 Then
                     dr(0) = "&nbsp&nbspIn use"
                 Else
                     dr(0) = "&nbsp&nbsp<a href='FAConfirmation.aspx?FUNC=ChkIn&UID=" & UserID & "&FacID=" & FAID & "&FBID=" & FABookID & "'><B>Check-in</B></a>"
                 End If
             Case "Asset"
-                If AstInUse(FABookID, Now) > 0 Then
+                If AstInUse(FAID, Now) > 0 Then
                     dr(0) = "&nbsp&nbspItem out"
                 Else
                     dr(0) = "&nbsp&nbsp<a href='FAConfirmation.aspx?FUNC=Loan&UID=" & UserID & "&AstID=" & FAID & "&ABID=" & FABookID & "'><B>Loan item</B></a>"

@@ -226,7 +226,7 @@ Public Class UserAstBookMain
 
         row = dt.NewRow
         If LoginID = IGWebAppSecure.Main.GetCurrentLoginID() Then
-            sEditLink = "<a href='UserAstBookEdit.aspx?FBID=" & AstBookID & _
+            sEditLink = "<a href='UserAstBookEdit.aspx?ABID=" & AstBookID & _
                             "&DF=" & Format(dtStart, "d MMM yyyy") & _
                             "&SF=" & cmbSort.SelectedValue & _
                             "&FT=" & cmbAstType.SelectedValue & _
@@ -336,7 +336,7 @@ Public Class UserAstBookMain
         GenGrid()
     End Sub
 
-    Private Sub cmbAstType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbAstType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbAstType.SelectedIndexChanged
         GenGrid()
     End Sub
 

@@ -20,7 +20,7 @@
 <div><asp:RangeValidator ID="RangeValidator1" runat="server" ControlToValidate="txtFee" Type="Double" MinimumValue="0" MaximumValue="1000000" ErrorMessage="Invalid fee" EnableClientScript="false" /></div>
 <div><asp:Label ID="lblFee" runat="server" /></div>
 <div><date:DateTextBox ID="dtDate" runat="server" /></div>
-<div><date:TimeOfDayTextBox ID="dtTime" runat="server" /></div>
+<div><date:TimeOfDayTextBox ID="dtTime" runat="server" xDateTextBoxID="dtDate" /></div>
 <div><asp:Label ID="lblDate" runat="server" /></div>
 <div><asp:CustomValidator ID="cValidator" runat="server" EnableClientScript="false" ErrorMessage="*" Display="Dynamic" /></div>
 <div><asp:RangeValidator ID="RangeValidator2" runat="server" ControlToValidate="txtDeposit" Type="Double" MinimumValue="0" MaximumValue="1000000" ErrorMessage="Invalid deposit" EnableClientScript="false" /></div>
