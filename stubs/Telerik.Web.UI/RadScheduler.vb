@@ -282,7 +282,46 @@ Namespace Telerik.Web.UI
             If _bound AndAlso _boundRange <> RangeKey() AndAlso (DataSourceID.Length > 0 OrElse DataSource IsNot Nothing) Then DataBind()
             MyBase.OnPreRender(e)
             ViewState("Appointments") = Pack(Appointments)
+            If _resourceNames Is Nothing Then _resourceNames = UnpackResources(ViewState("Resources"))
+            If _resourceNames Is Nothing Then LoadResourceNames()
+            ViewState("Resources") = PackResources(_resourceNames)
         End Sub
+
+        ''' <summary>
+        ''' After an insert, update or delete, a scheduler bound through DataSourceID shows its data again,
+        ''' unless it was bound in this request or its SqlDataSource has no query yet (pages set it only when they load data).
+        ''' </summary>
+        Private Sub RebindAfterEdit()
+            If _bound OrElse DataSourceID.Length = 0 OrElse NamingContainer Is Nothing Then Return
+            Dim sds As SqlDataSource = TryCast(NamingContainer.FindControl(DataSourceID), SqlDataSource)
+            If sds Is Nothing OrElse sds.SelectCommand.Length > 0 Then RequiresDataBinding = True
+        End Sub
+
+        ''' <summary>The resource rows as last read, kept in ViewState so a postback that binds nothing still shows them.</summary>
+        Private Shared Function PackResources(names As Dictionary(Of String, List(Of Resource))) As ArrayList
+            Dim result As New ArrayList()
+            For Each kv As KeyValuePair(Of String, List(Of Resource)) In names
+                Dim rows As New ArrayList()
+                For Each r As Resource In kv.Value
+                    rows.Add(New Pair(r.Key, r.Text))
+                Next
+                result.Add(New Pair(kv.Key, rows))
+            Next
+            Return result
+        End Function
+
+        Private Shared Function UnpackResources(saved As Object) As Dictionary(Of String, List(Of Resource))
+            If saved Is Nothing Then Return Nothing
+            Dim names As New Dictionary(Of String, List(Of Resource))(StringComparer.OrdinalIgnoreCase)
+            For Each p As Pair In CType(saved, ArrayList)
+                Dim list As New List(Of Resource)
+                For Each row As Pair In CType(p.Second, ArrayList)
+                    list.Add(New Resource(CStr(p.First), row.First, CStr(row.Second)))
+                Next
+                names(CStr(p.First)) = list
+            Next
+            Return names
+        End Function
 
         Private Shared Function Pack(list As List(Of Appointment)) As ArrayList
             Dim result As New ArrayList()
@@ -336,6 +375,7 @@ Namespace Telerik.Web.UI
                 Case "delete"
                     Dim a As Appointment = FindAppointment(args(0))
                     If AllowDelete AndAlso a.AllowEdit Then RaiseEvent AppointmentDelete(Me, New SchedulerCancelEventArgs(a))
+                    RebindAfterEdit()
                 Case "update"
                     Dim a As Appointment = FindAppointment(args(0))
                     If Not (AllowEdit AndAlso a.AllowEdit) OrElse args.Length < 3 Then Return
@@ -343,6 +383,7 @@ Namespace Telerik.Web.UI
                     m.Start = ParseTime(args(1))
                     m.End = ParseTime(args(2))
                     RaiseEvent AppointmentUpdate(Me, New AppointmentUpdateEventArgs(a, m))
+                    RebindAfterEdit()
                 Case "insert"
                     If Not AllowInsert OrElse args.Length < 3 Then Return
                     Dim a As New Appointment With {.Start = ParseTime(args(0)), .End = ParseTime(args(1)), .Subject = args(2)}
@@ -350,6 +391,7 @@ Namespace Telerik.Web.UI
                         a.Resources.Add(New Resource(_resourceTypes(0).Name, args(3), args(3)))
                     End If
                     RaiseEvent AppointmentInsert(Me, New SchedulerCancelEventArgs(a))
+                    RebindAfterEdit()
             End Select
         End Sub
 

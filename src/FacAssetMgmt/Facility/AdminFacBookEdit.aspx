@@ -14,10 +14,10 @@
 <div><asp:Label ID="lblProcessedBy" runat="server" /></div>
 <div><asp:Label ID="lblStatus" runat="server" /></div>
 <div><asp:TextBox ID="txtBookComments" runat="server" TextMode="MultiLine" Rows="3" /></div>
-<div><date:TimeOfDayTextBox ID="dtTimeTo" runat="server" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeTo" runat="server" xDateTextBoxID="dtTo" /></div>
 <div><date:DateTextBox ID="dtTo" runat="server" /></div>
 <div><asp:Label ID="lblErr" runat="server" /></div>
-<div><date:TimeOfDayTextBox ID="dtTimeFrom" runat="server" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeFrom" runat="server" xDateTextBoxID="dtFrom" /></div>
 <div><date:DateTextBox ID="dtFrom" runat="server" /></div>
 <div><ic:iDropDownList ID="cmbFacility" runat="server" /></div>
 <div><asp:RequiredFieldValidator ID="RequiredFieldValidator1" runat="server" ControlToValidate="cmbFacility" ErrorMessage="The field 'Facility' is required" EnableClientScript="false" /></div>
@@ -30,7 +30,7 @@
 <div><asp:Label ID="lblErr3" runat="server" /></div>
 <div><asp:CustomValidator ID="cValidate" runat="server" EnableClientScript="false" ErrorMessage="*" Display="Dynamic" /></div>
 <div><asp:Label ID="lblProcessedDate" runat="server" /></div>
-<div><date:TimeOfDayTextBox ID="dtTimeReq" runat="server" /></div>
+<div><date:TimeOfDayTextBox ID="dtTimeReq" runat="server" xDateTextBoxID="dtReq" /></div>
 <div><igwas:PersonPickerTextBox ID="txtReqBy" runat="server" /></div>
 <div><asp:Label ID="lblErr4" runat="server" /></div>
 <div><asp:Label ID="Label1" runat="server" /></div>
