@@ -84,7 +84,8 @@ Public Class WebSession
         Next
         For Each m As Match In Regex.Matches(page, "<textarea\b[^>]*>(.*?)</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim name = Attr(m.Value, "name")
-            If name <> "" Then form(name) = WebUtility.HtmlDecode(m.Groups(1).Value)
+            ' A browser drops the line break that follows the opening tag.
+            If name <> "" Then form(name) = WebUtility.HtmlDecode(Regex.Replace(m.Groups(1).Value, "^\r?\n", ""))
         Next
         Return form
     End Function
