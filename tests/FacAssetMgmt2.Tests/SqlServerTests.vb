@@ -86,6 +86,19 @@ Public Class SqlServerTests
     End Sub
 
     <Fact>
+    Public Sub ModDataRoundTripsThroughTheStandIn()
+        Dim name = NewName(), msg As String = ""
+        Dim id = NZInt(ExecSQLScalar("INSERT INTO tblSqlServerTest (Name, Qty) VALUES (" & SQLQuotes(name, modData.DBType.DBStringN) & ", 1); SELECT SCOPE_IDENTITY()"))
+        Assert.True(id > 0)
+        Assert.Equal(1, ExecSQLNonQuery("UPDATE tblSqlServerTest SET Qty = 5 WHERE ID = " & id))
+        Dim dt As DataTable = Nothing
+        Assert.Equal(1, ExecSQLDR("SELECT Name, Qty FROM tblSqlServerTest WHERE ID = " & id, dt))
+        Assert.Equal(5, dt.Rows(0)("Qty"))
+        Assert.Equal(-1, ExecSQLNonQuery("UPDATE tblSqlServerTest SET NoSuchColumn = 1", 240, False, msg))
+        Assert.Contains("nosuchcolumn", msg.ToLowerInvariant())
+    End Sub
+
+    <Fact>
     Public Sub ParameterisedCommandsMatchWithoutCaseAndCountChangedRows()
         Dim name = NewName()
         Exec("INSERT INTO tblSqlServerTest (Name, Qty) VALUES (@Name, 1); INSERT INTO tblSqlServerTest (Name, Qty) VALUES (@Name, 2)", "@Name", name)
