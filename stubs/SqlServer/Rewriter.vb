@@ -61,36 +61,11 @@ Public Class Rewriter
                 i = If(e < 0, n, e + 2)
             ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso i + 1 < n AndAlso sql(i + 1) = "'"c) Then
                 If c <> "'"c Then i += 1
-                Dim sb As New StringBuilder("'")
                 i += 1
-                While i < n
-                    If sql(i) = "'"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = "'"c Then
-                            sb.Append("''") : i += 2
-                        Else
-                            i += 1 : Exit While
-                        End If
-                    Else
-                        sb.Append(sql(i)) : i += 1
-                    End If
-                End While
-                r.Add(New Tok(TK.Str, sb.Append("'").ToString()))
+                r.Add(New Tok(TK.Str, "'" & ReadQuoted(sql, i, "'"c).Replace("'", "''") & "'"))
             ElseIf c = "["c OrElse c = """"c Then
-                Dim close = If(c = "["c, "]"c, """"c)
-                Dim sb As New StringBuilder
                 i += 1
-                While i < n
-                    If sql(i) = close Then
-                        If i + 1 < n AndAlso sql(i + 1) = close Then
-                            sb.Append(close) : i += 2
-                        Else
-                            i += 1 : Exit While
-                        End If
-                    Else
-                        sb.Append(sql(i)) : i += 1
-                    End If
-                End While
-                r.Add(New Tok(TK.Quoted, sb.ToString()))
+                r.Add(New Tok(TK.Quoted, ReadQuoted(sql, i, If(c = "["c, "]"c, """"c))))
             ElseIf c = "$"c AndAlso Regex.IsMatch(sql.Substring(i), "^\$[A-Za-z_]*\$") Then
                 ' PostgreSQL dollar-quoted body (DO / CREATE FUNCTION sent as-is)
                 Dim tag = Regex.Match(sql.Substring(i), "^\$[A-Za-z_]*\$").Value
@@ -143,6 +118,23 @@ Public Class Rewriter
             End If
         End While
         Return r
+    End Function
+
+    ''' <summary>The text from i up to the closing mark, a doubled mark read as one; i is left after the closing mark.</summary>
+    Private Shared Function ReadQuoted(sql As String, ByRef i As Integer, close As Char) As String
+        Dim sb As New StringBuilder
+        While i < sql.Length
+            If sql(i) = close Then
+                If i + 1 < sql.Length AndAlso sql(i + 1) = close Then
+                    sb.Append(close) : i += 2
+                Else
+                    i += 1 : Exit While
+                End If
+            Else
+                sb.Append(sql(i)) : i += 1
+            End If
+        End While
+        Return sb.ToString()
     End Function
 
     Private Shared Function IsWordChar(c As Char) As Boolean

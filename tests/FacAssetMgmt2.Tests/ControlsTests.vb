@@ -1,7 +1,5 @@
 ' Tests (namespace FacAssetMgmt2.Tests, the project's root namespace) of the rules the pages rest on in the stand-ins for the outside web controls.
 Imports System.Collections.Specialized
-Imports System.Configuration
-Imports System.Data.SqlClient
 Imports System.Globalization
 Imports System.Web.UI.WebControls
 Imports iControls
@@ -40,12 +38,8 @@ Public Class ControlsTests
     <InlineData("", "FBStatus")>
     <InlineData("SELECT Description, LookupKey FROM tblFALookup WHERE LookupCat = 'FBStatus' ORDER BY DefaultID, Description", "")>
     Public Sub Populate_FillsFromDatabaseAfterBlankItem(sql As String, lookupCat As String)
-        Dim cs As String = ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString
-        Dim expected As New DataTable()
-        Using da As New SqlDataAdapter("SELECT LookupKey, Description FROM tblFALookup WHERE LookupCat = 'FBStatus' ORDER BY DefaultID, Description", cs)
-            da.Fill(expected)
-        End Using
-        Dim ddl As New iDropDownList() With {.ConnectionString = cs, .SQLString = sql, .LookupCat = lookupCat}
+        Dim expected = Query("SELECT LookupKey, Description FROM tblFALookup WHERE LookupCat = 'FBStatus' ORDER BY DefaultID, Description")
+        Dim ddl As New iDropDownList() With {.ConnectionString = ConnStr, .SQLString = sql, .LookupCat = lookupCat}
         ddl.Populate(True, "Any", "")
 
         Assert.True(expected.Rows.Count > 0)

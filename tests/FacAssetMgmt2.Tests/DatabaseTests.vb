@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' The booking rules of the database routines (db/3_routines.sql), called through the SQL Server stand-in
 ''' in the T-SQL shape the program sends (JSON.ashx, sqlFAMgmtFunctions.4/.5/.7). Seed logins: 1 = admin
@@ -15,16 +12,6 @@ Public Class DatabaseTests
     Private Shared ReadOnly Rnd As New Random()
     Private ReadOnly Created As New List(Of Integer)
     Private ReadOnly Day As Date = New Date(2045, 1, 2).AddDays(Rnd.Next(0, 20000))
-
-    Private Shared Function Query(sql As String) As DataTable
-        Dim dt As New DataTable()
-        Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString)
-            Using da As New SqlDataAdapter(sql, cn)
-                da.Fill(dt)
-            End Using
-        End Using
-        Return dt
-    End Function
 
     Private Shared Function Q(value As Object) As String
         If TypeOf value Is Date Then value = CDate(value).ToString("yyyy-MM-dd HH:mm:ss")
@@ -161,7 +148,7 @@ Public Class DatabaseTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Created.Count > 0 Then
-            Query("DELETE FROM tblFAFacilityBooking WHERE FacilityBookingID IN (" & String.Join(",", Created) & ")")
+            Exec("DELETE FROM tblFAFacilityBooking WHERE FacilityBookingID IN (" & String.Join(",", Created) & ")")
         End If
     End Sub
 

@@ -1,5 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports System.Text.RegularExpressions
@@ -17,33 +15,19 @@ Public Class JobsBookingTests
     Private Shared Counter As Integer
     Private ReadOnly Day As Date = Base.AddDays(70 * Threading.Interlocked.Increment(Counter))
 
-    Private Shared Function Sql(query As String, ParamArray args As Object()) As DataTable
-        Dim dt As New DataTable()
-        Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString),
-              da As New SqlDataAdapter(query, cn)
-            For i = 0 To args.Length - 1 : da.SelectCommand.Parameters.AddWithValue("@p" & i, args(i)) : Next
-            da.Fill(dt)
-        End Using
-        Return dt
-    End Function
-
     Private Function Bookings(Optional where As String = "1=1") As DataTable
-        Return Sql("SELECT FacilityBookingID, FacilityID, DateFrom, DateTo, ApprovalStatus, BookingTitle FROM tblFAFacilityBooking " &
+        Return Query("SELECT FacilityBookingID, FacilityID, DateFrom, DateTo, ApprovalStatus, BookingTitle FROM tblFAFacilityBooking " &
                    "WHERE DateFrom >= @p0 AND DateFrom < @p1 AND " & where & " ORDER BY DateFrom", Day, Day.AddDays(70))
     End Function
 
     Private Function Insert(facility As Integer, login As Integer, dFrom As Date, dTill As Date, status As String, title As String) As Integer
-        Return CInt(Sql("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus, BookingTitle, BookingType) " &
+        Return CInt(Query("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus, BookingTitle, BookingType) " &
                         "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, 'M'); SELECT SCOPE_IDENTITY() AS ID;", facility, dFrom, dTill, login, status, title).Rows(0)(0))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Sql("DELETE FROM tblFAFacilityBooking WHERE DateFrom >= @p0 AND DateFrom < @p1", Day, Day.AddDays(70))
+        Exec("DELETE FROM tblFAFacilityBooking WHERE DateFrom >= @p0 AND DateFrom < @p1", Day, Day.AddDays(70))
     End Sub
-
-    Private Shared Function Err(html As String) As String
-        Return Regex.Match(html, "<span id=""lblError"">(.*?)</span>", RegexOptions.Singleline).Groups(1).Value
-    End Function
 
     ''' <summary>Fills BookingRequestForm as a browser does: the slot, then the facility (its change posts back), then the rest.</summary>
     Private Function Book(web As WebSession, dFrom As Date, dTill As Date, facility As String, title As String,
@@ -90,8 +74,8 @@ Public Class JobsBookingTests
         Assert.Single(adminMail)
         Assert.DoesNotContain("PickFacility('SR-101')", web.Get(checkUrl))   ' a pending booking holds the room
 
-        Assert.Contains("The facility is not available for this period", Err(Book(web, dFrom, dTill, "SR-101", "t-job8 again")))
-        Assert.Contains("Booking Title is required.", Err(Book(web, dFrom.AddHours(2), dTill.AddHours(2), "SR-101", "")))
+        Assert.Contains("The facility is not available for this period", WebSession.Label(Book(web, dFrom, dTill, "SR-101", "t-job8 again"), "lblError"))
+        Assert.Contains("Booking Title is required.", WebSession.Label(Book(web, dFrom.AddHours(2), dTill.AddHours(2), "SR-101", ""), "lblError"))
         Assert.Equal(1, Bookings().Rows.Count)
 
         web.Get("/FacAssetMgmt/Facility/StudentDesktop.aspx")
@@ -235,7 +219,7 @@ Public Class JobsBookingTests
         For Each d In days.Split({","c}, StringSplitOptions.RemoveEmptyEntries) : more("cblDays$" & (CInt(d) - 1)) = d : Next
         Dim html = Book(New WebSession(login), Day.AddHours(14), Day.AddDays(lastDay).AddHours(15), "LT-A", "t-repeat", more,
                         If(login = "admin", "btnASubmit", "btnSubmit"))
-        Assert.Equal("", Err(html))
+        Assert.Equal("", WebSession.Label(html, "lblError"))
         Dim made = Bookings().Rows.Cast(Of DataRow).Select(Function(r) (CDate(r("DateFrom")) - Day).Days & If(CDate(r("DateTo")).Date > CDate(r("DateFrom")).Date, "-" & (CDate(r("DateTo")) - Day).Days, ""))
         Assert.Equal(expected, String.Join(" ", made))
         Assert.All(Bookings().Rows.Cast(Of DataRow), Sub(r) Assert.Equal({14, 15, 3}, {CDate(r("DateFrom")).Hour, CDate(r("DateTo")).Hour, CInt(r("FacilityID"))}))
@@ -251,7 +235,7 @@ Public Class JobsBookingTests
     Public Sub BookingForm_RefusesOnlyOverlappingSlotsOfLiveBookings(existing As String, fromHour As Integer, tillHour As Integer, refused As Boolean)
         Insert(2, 1, Day.AddHours(10), Day.AddHours(11), existing, "t-existing")
         Dim html = Book(New WebSession("requester"), Day.AddHours(fromHour), Day.AddHours(tillHour), "SR-102", "t-clash")
-        Assert.Equal(refused, Err(html).Contains("The facility is not available for this period"))
+        Assert.Equal(refused, WebSession.Label(html, "lblError").Contains("The facility is not available for this period"))
         Assert.Equal(If(refused, 0, 1), Bookings("BookingTitle = 't-clash'").Rows.Count)
     End Sub
 End Class

@@ -1,5 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Text.RegularExpressions
 
@@ -13,36 +11,16 @@ Public Class JobsFrontDeskTests
     Implements IDisposable
 
     Private ReadOnly Tag As String = "T11" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper()
-    Private ReadOnly AssetID As Integer = CInt(Db("INSERT INTO tblFAAssets (Asset, AssetStatus, AssetType, CanAssign, AutoApprove, Item, Target, AdminTarget, CreatedBy) " &
+    Private ReadOnly AssetID As Integer = CInt(Scalar("INSERT INTO tblFAAssets (Asset, AssetStatus, AssetType, CanAssign, AutoApprove, Item, Target, AdminTarget, CreatedBy) " &
         "VALUES (@p0, 'I', 'MIC', 1, 0, 'Microphone', '{Everyone}', '{Facility Admin}', 1); SELECT SCOPE_IDENTITY();", Tag))
-    Private ReadOnly FacilityID As Integer = CInt(Db("INSERT INTO tblFAFacilities (Facility, FacilityStatus, FacilityType, Target, AdminTarget, CreatedBy) " &
+    Private ReadOnly FacilityID As Integer = CInt(Scalar("INSERT INTO tblFAFacilities (Facility, FacilityStatus, FacilityType, Target, AdminTarget, CreatedBy) " &
         "VALUES (@p0, 'A', 'SEM', '{Everyone}', '{Facility Admin}', 1); SELECT SCOPE_IDENTITY();", Tag))
     Private ReadOnly Day As Date = Date.Today.AddDays(400)
 
-    Private Shared Function Db(sql As String, ParamArray args() As Object) As Object
-        Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString)
-            Using cmd As New SqlCommand(sql, cn)
-                For i = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, args(i))
-                Next
-                cn.Open()
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
-        Db("DELETE FROM tblFAAssetUse WHERE AssetID=@p0; DELETE FROM tblFAAssetBooking WHERE AssetID=@p0; DELETE FROM tblFAAssets WHERE AssetID=@p0", AssetID)
-        Db("DELETE FROM tblFAFacilityUse WHERE FacilityID=@p0; DELETE FROM tblFAFacilityBooking WHERE FacilityID=@p0; DELETE FROM tblFAFacilities WHERE FacilityID=@p0", FacilityID)
+        Exec("DELETE FROM tblFAAssetUse WHERE AssetID=@p0; DELETE FROM tblFAAssetBooking WHERE AssetID=@p0; DELETE FROM tblFAAssets WHERE AssetID=@p0", AssetID)
+        Exec("DELETE FROM tblFAFacilityUse WHERE FacilityID=@p0; DELETE FROM tblFAFacilityBooking WHERE FacilityID=@p0; DELETE FROM tblFAFacilities WHERE FacilityID=@p0", FacilityID)
     End Sub
-
-    Private Shared Function Lbl(html As String, id As String) As String
-        Return Regex.Match(html, "<span id=""" & id & """>(.*?)</span>", RegexOptions.Singleline).Groups(1).Value
-    End Function
-
-    Private Shared Function Field(name As String, value As String) As Dictionary(Of String, String)
-        Return New Dictionary(Of String, String) From {{name, value}}
-    End Function
 
     Private Shared Function Link(html As String, pattern As String) As String
         Dim m = Regex.Match(html, "href='(" & pattern & "[^']*)'")
@@ -51,17 +29,17 @@ Public Class JobsFrontDeskTests
     End Function
 
     Private Function Booking(from As Date, till As Date, status As String) As Integer
-        Return CInt(Db("INSERT INTO tblFAAssetBooking (AssetID, DateFrom, DateTo, RequestedBy, RequestDate, ApprovalStatus) " &
+        Return CInt(Scalar("INSERT INTO tblFAAssetBooking (AssetID, DateFrom, DateTo, RequestedBy, RequestDate, ApprovalStatus) " &
                        "VALUES (@p0, @p1, @p2, 2, GETDATE(), @p3); SELECT SCOPE_IDENTITY();", AssetID, from, till, status))
     End Function
 
     ''' <summary>An open loan of the test's asset and a closed use of its facility under a booking in planning, both the requester's.</summary>
     Private Function AddUses(ByRef useID As Integer) As Integer
-        Dim fb = Db("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus) VALUES (@p0, @p1, @p2, 2, 'L'); SELECT SCOPE_IDENTITY();",
+        Dim fb = Scalar("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus) VALUES (@p0, @p1, @p2, 2, 'L'); SELECT SCOPE_IDENTITY();",
                     FacilityID, Now.AddHours(-3), Now.AddHours(-1))
-        useID = CInt(Db("INSERT INTO tblFAFacilityUse (FacilityID, UserID, FacilityBookingID, CheckIn, CheckOut, FacilityDue, Comments, ProcessedChkInBy) " &
+        useID = CInt(Scalar("INSERT INTO tblFAFacilityUse (FacilityID, UserID, FacilityBookingID, CheckIn, CheckOut, FacilityDue, Comments, ProcessedChkInBy) " &
                         "VALUES (@p0, 2, @p1, @p2, @p3, @p3, @p4, 1); SELECT SCOPE_IDENTITY();", FacilityID, fb, Now.AddHours(-3), Now.AddHours(-1), "room " & Tag))
-        Return CInt(Db("INSERT INTO tblFAAssetUse (AssetID, UserID, DateOut, AssetDue, Comments, ProcessedOutBy) VALUES (@p0, 2, @p1, @p2, @p3, 1); SELECT SCOPE_IDENTITY();",
+        Return CInt(Scalar("INSERT INTO tblFAAssetUse (AssetID, UserID, DateOut, AssetDue, Comments, ProcessedOutBy) VALUES (@p0, 2, @p1, @p2, @p3, 1); SELECT SCOPE_IDENTITY();",
                        AssetID, Now.AddHours(-2), Now.AddDays(3), "loan " & Tag))
     End Function
 
@@ -69,24 +47,24 @@ Public Class JobsFrontDeskTests
     Public Sub FrontDesk_LoansAndChecksIn_ByScannedCodes_ThenReturnsAndChecksOut()
         Dim astCode = "A" & AssetID & GenAstChkSum(AssetID), facCode = "F" & FacilityID & GenFacChkSum(FacilityID)
         Booking(Day.AddHours(10), Day.AddHours(12), "A")
-        Db("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus) VALUES (@p0, @p1, @p2, 2, 'A')", FacilityID, Day.AddHours(10), Day.AddHours(12))
+        Exec("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus) VALUES (@p0, @p1, @p2, 2, 'A')", FacilityID, Day.AddHours(10), Day.AddHours(12))
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/FATracking.aspx")
-        web.PostBack("txtInput", "", Field("txtInput", "requester"))
-        Assert.Equal("Requester One", Lbl(web.Html, "lblUserDetails"))
-        web.PostBack("txtInput", "", Field("txtInput", astCode))
+        web.PostBack("txtInput", "", WebSession.Fields("txtInput", "requester"))
+        Assert.Equal("Requester One", WebSession.Label(web.Html, "lblUserDetails"))
+        web.PostBack("txtInput", "", WebSession.Fields("txtInput", astCode))
         Assert.Contains("FUNC=Loan", web.Url)
-        web.PostBack(fields:=Field("dtDate", Format(Date.Today.AddDays(-1), "d MM yyyy")), button:="btnUpdate")
+        web.PostBack(fields:=WebSession.Fields("dtDate", Format(Date.Today.AddDays(-1), "d MM yyyy")), button:="btnUpdate")
         Assert.Contains("has to be a future date", web.Html)
         web.Get(web.Url)
-        web.PostBack(fields:=Field("txtComments", "loan " & Tag), button:="btnUpdate")
-        Assert.StartsWith("Sucessfully loaned out asset", Lbl(web.Html, "lblStatus"))
-        web.PostBack("txtInput", "", Field("txtInput", facCode))
+        web.PostBack(fields:=WebSession.Fields("txtComments", "loan " & Tag), button:="btnUpdate")
+        Assert.StartsWith("Sucessfully loaned out asset", WebSession.Label(web.Html, "lblStatus"))
+        web.PostBack("txtInput", "", WebSession.Fields("txtInput", facCode))
         web.PostBack(button:="btnUpdate")
-        Assert.StartsWith("Sucessfully checked-in to facility", Lbl(web.Html, "lblStatus"))
+        Assert.StartsWith("Sucessfully checked-in to facility", WebSession.Label(web.Html, "lblStatus"))
         ' Due dates come from FA_DefAssetLoanDuration (7 days) and FA_DefFacilityLoanDuration (2 hours).
-        Assert.InRange(CDate(Db("SELECT AssetDue FROM tblFAAssetUse WHERE AssetID=@p0", AssetID)), Now.AddDays(7).AddMinutes(-5), Now.AddDays(7))
-        Assert.InRange(CDate(Db("SELECT FacilityDue FROM tblFAFacilityUse WHERE FacilityID=@p0", FacilityID)), Now.AddHours(2).AddMinutes(-5), Now.AddHours(2))
+        Assert.InRange(CDate(Scalar("SELECT AssetDue FROM tblFAAssetUse WHERE AssetID=@p0", AssetID)), Now.AddDays(7).AddMinutes(-5), Now.AddDays(7))
+        Assert.InRange(CDate(Scalar("SELECT FacilityDue FROM tblFAFacilityUse WHERE FacilityID=@p0", FacilityID)), Now.AddHours(2).AddMinutes(-5), Now.AddHours(2))
         Dim held = Regex.Match(web.Html, "id=""Datagrid1"".*?</table>", RegexOptions.Singleline).Value
         Assert.Matches("(?s)<td>Facility</td><td>" & Tag & "</td>.*<td>Asset</td><td>" & Tag & "</td>", held)
         ' The upcoming bookings of the same facility and asset show them as taken, not as a link to check in or loan.
@@ -94,22 +72,22 @@ Public Class JobsFrontDeskTests
         Assert.Matches("In use</td><td>Facility</td><td>" & Tag & "</td>", booked)
         Assert.Matches("Item out</td><td>Asset</td><td>" & Tag & "</td>", booked)
 
-        web.PostBack("txtInput", "", Field("txtInput", astCode))
+        web.PostBack("txtInput", "", WebSession.Fields("txtInput", astCode))
         Assert.Contains("FUNC=Return", web.Url)
         web.PostBack(button:="btnUpdate")
-        Assert.Equal("Returned asset successfully", Lbl(web.Html, "lblStatus"))
-        web.PostBack("txtInput", "", Field("txtInput", facCode))
+        Assert.Equal("Returned asset successfully", WebSession.Label(web.Html, "lblStatus"))
+        web.PostBack("txtInput", "", WebSession.Fields("txtInput", facCode))
         Assert.Contains("FUNC=ChkOut", web.Url)
         web.PostBack(button:="btnUpdate")
-        Assert.Equal("Checked-out from facility successfully", Lbl(web.Html, "lblStatus"))
-        Assert.Equal(0, CInt(Db("SELECT COUNT(*) FROM tblFAAssetUse WHERE AssetID=@p0 AND DateIn IS NULL", AssetID)))
-        Assert.Equal(0, CInt(Db("SELECT COUNT(*) FROM tblFAFacilityUse WHERE FacilityID=@p0 AND CheckOut IS NULL", FacilityID)))
-        Assert.Equal("I", CStr(Db("SELECT AssetStatus FROM tblFAAssets WHERE AssetID=@p0", AssetID)))
+        Assert.Equal("Checked-out from facility successfully", WebSession.Label(web.Html, "lblStatus"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblFAAssetUse WHERE AssetID=@p0 AND DateIn IS NULL", AssetID)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblFAFacilityUse WHERE FacilityID=@p0 AND CheckOut IS NULL", FacilityID)))
+        Assert.Equal("I", CStr(Scalar("SELECT AssetStatus FROM tblFAAssets WHERE AssetID=@p0", AssetID)))
 
         Dim fresh As New WebSession("admin")
         fresh.Get("/FacAssetMgmt/FATracking.aspx")
-        fresh.PostBack("txtInput", "", Field("txtInput", "Z" & FacilityID & "Q"))
-        Assert.Equal("Unrecognised Username/FacilityID/AssetID - please try again", Lbl(fresh.Html, "lblStatus"))
+        fresh.PostBack("txtInput", "", WebSession.Fields("txtInput", "Z" & FacilityID & "Q"))
+        Assert.Equal("Unrecognised Username/FacilityID/AssetID - please try again", WebSession.Label(fresh.Html, "lblStatus"))
     End Sub
 
     <Fact>
@@ -118,8 +96,8 @@ Public Class JobsFrontDeskTests
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Main.aspx")
         web.Get("/FacAssetMgmt/Asset/AdminAstLoanHistory.aspx")
-        web.PostBack("chkUser", "", Field("chkUser", "on"))
-        web.PostBack(fields:=Field("txtUser", "requester"), button:="btnGenerate")
+        web.PostBack("chkUser", "", WebSession.Fields("chkUser", "on"))
+        web.PostBack(fields:=WebSession.Fields("txtUser", "requester"), button:="btnGenerate")
         Assert.Contains("<td>loan " & Tag & "</td>", web.Html)
         web.PostBack("lnkDefault")
         web.Get("/FacAssetMgmt/Asset/AdminAstLoanHistory.aspx")
@@ -127,13 +105,13 @@ Public Class JobsFrontDeskTests
         Assert.Contains("value=""Requester One"" name=""txtUser""", web.Html)
 
         web.Get("/FacAssetMgmt/Asset/AdminAstUseDetails.aspx?AUID=" & astUse)
-        Assert.Equal("-", Lbl(web.Html, "lblDateIn"))
-        Assert.Equal("loan " & Tag, Lbl(web.Html, "lblLoanComments"))
+        Assert.Equal("-", WebSession.Label(web.Html, "lblDateIn"))
+        Assert.Equal("loan " & Tag, WebSession.Label(web.Html, "lblLoanComments"))
         web.Get("/FacAssetMgmt/Facility/AdminFacUseHistory.aspx?FID=" & FacilityID)
         Assert.Contains("<td>room " & Tag & "</td>", web.Html)
         web.Get("/FacAssetMgmt/Facility/AdminFacUseDetails.aspx?FUID=" & facUse)
-        Assert.Equal("Layout/Planning", Lbl(web.Html, "lblStatus"))
-        Assert.Equal("-", Lbl(web.Html, "lblProcOn"))
+        Assert.Equal("Layout/Planning", WebSession.Label(web.Html, "lblStatus"))
+        Assert.Equal("-", WebSession.Label(web.Html, "lblProcOn"))
     End Sub
 
     <Fact>
@@ -152,30 +130,30 @@ Public Class JobsFrontDeskTests
         Dim req As New WebSession("requester")
         req.Get(main)
         req.Get("/FacAssetMgmt/Asset/" & Link(req.Html, "UserAstBookEdit\.aspx\?DF="))
-        Dim f = Field("cmbAsset", CStr(AssetID))
+        Dim f = WebSession.Fields("cmbAsset", CStr(AssetID))
         f("dtFrom") = Format(Day, "d MM yyyy") : f("dtTimeFrom") = "09:00" : f("dtTo") = f("dtFrom") : f("dtTimeTo") = "17:00"
         f("txtBookComments") = "talk " & Tag
         req.PostBack(fields:=f, button:="btnUpdate")
-        Dim id = CInt(Db("SELECT AssetBookingID FROM tblFAAssetBooking WHERE AssetID=@p0", AssetID))
-        Assert.Equal(Day.AddHours(9), CDate(Db("SELECT DateFrom FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
+        Dim id = CInt(Scalar("SELECT AssetBookingID FROM tblFAAssetBooking WHERE AssetID=@p0", AssetID))
+        Assert.Equal(Day.AddHours(9), CDate(Scalar("SELECT DateFrom FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
 
         req.Get(main)
         Dim edit = "/FacAssetMgmt/Asset/" & Link(req.Html, "UserAstBookEdit\.aspx\?ABID=" & id & "&")
         req.Get(edit)
-        Assert.Equal("Pending", Lbl(req.Html, "lblStatus"))
+        Assert.Equal("Pending", WebSession.Label(req.Html, "lblStatus"))
         req.PostBack(button:="btnCancelRequest")
-        Assert.Equal("C", CStr(Db("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
+        Assert.Equal("C", CStr(Scalar("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
         req.Get(edit)
-        Assert.Equal("Cancelled", Lbl(req.Html, "lblStatus"))
-        req.PostBack(fields:=Field("dtTimeTo", "18:00"), button:="btnUpdate")
-        Assert.Equal("P", CStr(Db("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
+        Assert.Equal("Cancelled", WebSession.Label(req.Html, "lblStatus"))
+        req.PostBack(fields:=WebSession.Fields("dtTimeTo", "18:00"), button:="btnUpdate")
+        Assert.Equal("P", CStr(Scalar("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
 
         Dim admin As New WebSession("admin")
         admin.Get(main.Replace("UserAstBookMain", "AdminAstBookMain"))
         admin.Get("/FacAssetMgmt/Asset/" & Link(admin.Html, "AdminAstBookMain\.aspx\?APP=" & id & "&"))
-        Assert.Equal("BookingID " & id & " successfully approved", Lbl(admin.Html, "lblResultMsg"))
-        Assert.Equal("A", CStr(Db("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
-        admin.PostBack("cmbAstType", "", Field("cmbAstType", "MIC"))
+        Assert.Equal("BookingID " & id & " successfully approved", WebSession.Label(admin.Html, "lblResultMsg"))
+        Assert.Equal("A", CStr(Scalar("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
+        admin.PostBack("cmbAstType", "", WebSession.Fields("cmbAstType", "MIC"))
         Assert.Matches("Requester One \(" & id & "\)</td><td colspan=""1"" style=""background-color:Green;"">", admin.Html)
     End Sub
 
@@ -198,16 +176,16 @@ Public Class JobsFrontDeskTests
     <InlineData(-2, True)>
     <InlineData(2, False)>
     Public Sub Loan_IsOverdueOnlyAfterItsDueDate(dueInDays As Integer, late As Boolean)
-        Dim use = CInt(Db("INSERT INTO tblFAAssetUse (AssetID, UserID, DateOut, AssetDue, ProcessedOutBy) VALUES (@p0, 2, @p1, @p2, 1); SELECT SCOPE_IDENTITY();",
+        Dim use = CInt(Scalar("INSERT INTO tblFAAssetUse (AssetID, UserID, DateOut, AssetDue, ProcessedOutBy) VALUES (@p0, 2, @p1, @p2, 1); SELECT SCOPE_IDENTITY();",
                           AssetID, Now.AddDays(-3), Now.AddDays(dueInDays)))
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/FATracking.aspx")
         web.Get("/FacAssetMgmt/Asset/AdminAstLoanHistory.aspx?AID=" & AssetID)
         Assert.Contains("<tr class=""" & If(late, "DGOutLate", "DGOut") & """>", web.Html)
         web.Get("/FacAssetMgmt/FAConfirmation.aspx?FUNC=Return&AUID=" & use)
-        Assert.Equal(If(late, "Warning: Late return!", ""), Lbl(web.Html, "lblMsg"))
+        Assert.Equal(If(late, "Warning: Late return!", ""), WebSession.Label(web.Html, "lblMsg"))
         web.PostBack(button:="btnUpdate")
-        Assert.Equal(late, Lbl(web.Html, "lblStatus").StartsWith("Late return from asset"))
+        Assert.Equal(late, WebSession.Label(web.Html, "lblStatus").StartsWith("Late return from asset"))
     End Sub
 
     <Theory>
@@ -227,8 +205,8 @@ Public Class JobsFrontDeskTests
         Dim approved = Booking(Day.AddHours(10), Day.AddHours(12), "A"), pending = Booking(Day.AddHours(11), Day.AddHours(13), "P")
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Asset/AdminAstBookMain.aspx?APP=" & pending)
-        Assert.StartsWith("Booking not approved because<br>BookingID: " & pending & " clashes", Lbl(web.Html, "lblResultMsg"))
-        Assert.Contains("BookingID: " & approved & " booked by: Requester One", Lbl(web.Html, "lblResultMsg"))
-        Assert.Equal("P", CStr(Db("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", pending)))
+        Assert.StartsWith("Booking not approved because<br>BookingID: " & pending & " clashes", WebSession.Label(web.Html, "lblResultMsg"))
+        Assert.Contains("BookingID: " & approved & " booked by: Requester One", WebSession.Label(web.Html, "lblResultMsg"))
+        Assert.Equal("P", CStr(Scalar("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", pending)))
     End Sub
 End Class

@@ -1,5 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Text.RegularExpressions
 
@@ -14,25 +12,13 @@ Public Class JobsMasterDataTests
     Private ReadOnly Tag As String = "T10" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper()
     Private ReadOnly Tomorrow As Date = Date.Today.AddDays(1)
 
-    Private Shared Function Db(sql As String, ParamArray args() As Object) As Object
-        Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString)
-            Using cmd As New SqlCommand(sql, cn)
-                For i = 0 To args.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, args(i))
-                Next
-                cn.Open()
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
     Private Function NewFacility(name As String, type As String) As Integer
-        Return CInt(Db("INSERT INTO tblFAFacilities (Facility, FacilityType, FacilityStatus, Target, AdminTarget, CreatedBy) " &
+        Return CInt(Scalar("INSERT INTO tblFAFacilities (Facility, FacilityType, FacilityStatus, Target, AdminTarget, CreatedBy) " &
                        "VALUES (@p0, @p1, 'A', '{Everyone}', '{Facility Admin}', 1); SELECT SCOPE_IDENTITY();", name, type))
     End Function
 
     Private Shared Function Booking(facilityID As Integer, from As Date, till As Date, status As String) As Object
-        Return Db("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, ApprovalStatus, RequestedBy) VALUES (@p0, @p1, @p2, @p3, 2)",
+        Return Scalar("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, ApprovalStatus, RequestedBy) VALUES (@p0, @p1, @p2, @p3, 2)",
                   facilityID, from, till, status)
     End Function
 
@@ -40,14 +26,10 @@ Public Class JobsMasterDataTests
         Return WebUtility.HtmlDecode(Regex.Match(html, "id=""" & id & """[^>]*>(.*?)</", RegexOptions.Singleline).Groups(1).Value)
     End Function
 
-    Private Shared Function Dict(ParamArray kv() As String) As Dictionary(Of String, String)
-        Return Enumerable.Range(0, kv.Length \ 2).ToDictionary(Function(i) kv(2 * i), Function(i) kv(2 * i + 1))
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
-        Db("DELETE FROM tblFAFacilityBooking WHERE FacilityID IN (SELECT FacilityID FROM tblFAFacilities WHERE Facility LIKE @p0)", Tag & "%")
-        Db("DELETE FROM tblFAAssets WHERE RefDoc LIKE @p0 OR FacilityID IN (SELECT FacilityID FROM tblFAFacilities WHERE Facility LIKE @p0)", "%" & Tag & "%")
-        Db("DELETE FROM tblFAFacilities WHERE Facility LIKE @p0", Tag & "%")
+        Exec("DELETE FROM tblFAFacilityBooking WHERE FacilityID IN (SELECT FacilityID FROM tblFAFacilities WHERE Facility LIKE @p0)", Tag & "%")
+        Exec("DELETE FROM tblFAAssets WHERE RefDoc LIKE @p0 OR FacilityID IN (SELECT FacilityID FROM tblFAFacilities WHERE Facility LIKE @p0)", "%" & Tag & "%")
+        Exec("DELETE FROM tblFAFacilities WHERE Facility LIKE @p0", Tag & "%")
     End Sub
 
     ' Job 7: add a facility in the popup (campus and block go to the fields tblFALookup maps), find it, edit it.
@@ -55,25 +37,25 @@ Public Class JobsMasterDataTests
     Public Sub FacilityEdit_AddsAFacilityThatTheMasterListFindsAndEdits()
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Facility/FacilityEdit.aspx")
-        Dim html = web.PostBack(, , Dict("txtFacID", Tag, "ddlRoomType", "SEM", "txtCampus", "North", "txtBlock", "B9", "txtCapacity", "25", "txtDetails", "Test room"), "btnSubmit")
+        Dim html = web.PostBack(, , WebSession.Fields("txtFacID", Tag, "ddlRoomType", "SEM", "txtCampus", "North", "txtBlock", "B9", "txtCapacity", "25", "txtDetails", "Test room"), "btnSubmit")
         Assert.Contains("Facility saved.", html)
-        Dim id = CInt(Db("SELECT FacilityID FROM tblFAFacilities WHERE Facility = @p0 AND UDF1 = 'North' AND UDF2 = 'B9' AND Location = 'North\B9'", Tag))
+        Dim id = CInt(Scalar("SELECT FacilityID FROM tblFAFacilities WHERE Facility = @p0 AND UDF1 = 'North' AND UDF2 = 'B9' AND Location = 'North\B9'", Tag))
 
         web.Get("/FacAssetMgmt/Facility/FacilityMasterList.aspx")
-        html = web.PostBack(, , Dict("txtFacID", Tag), "btnGenerate")
+        html = web.PostBack(, , WebSession.Fields("txtFacID", Tag), "btnGenerate")
         Assert.Contains("FacilityEdit.aspx?FacID=" & id & "'", html)
 
         web.Get("/FacAssetMgmt/Facility/FacilityEdit.aspx?FacID=" & id)
         Assert.Equal("North", WebSession.FormFields(web.Html)("txtCampus"))
-        Assert.Contains("Facility updated.", web.PostBack(, , Dict("txtBlock", "B10", "txtDetails", "Edited"), "btnSubmit"))
-        Assert.Equal("B10", Db("SELECT UDF2 FROM tblFAFacilities WHERE FacilityID = @p0", id))
+        Assert.Contains("Facility updated.", web.PostBack(, , WebSession.Fields("txtBlock", "B10", "txtDetails", "Edited"), "btnSubmit"))
+        Assert.Equal("B10", Scalar("SELECT UDF2 FROM tblFAFacilities WHERE FacilityID = @p0", id))
     End Sub
 
     <Fact>
     Public Sub FacilityEdit_EmptyNameGivesThePagesMessage()
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Facility/FacilityEdit.aspx")
-        Dim html = web.PostBack(, , Dict("txtFacID", "", "ddlRoomType", "SEM", "txtCampus", "North", "txtBlock", "B9"), "btnSubmit")
+        Dim html = web.PostBack(, , WebSession.Fields("txtFacID", "", "ddlRoomType", "SEM", "txtCampus", "North", "txtBlock", "B9"), "btnSubmit")
         Assert.Contains("The field 'Facility ID' is required", html)
         Assert.DoesNotContain("Facility saved.", html)
     End Sub
@@ -85,16 +67,16 @@ Public Class JobsMasterDataTests
         Dim html = web.Get("/FacAssetMgmt/Facility/AdminFacilityMain.aspx")
         web.Get("/FacAssetMgmt/Facility/" & WebUtility.HtmlDecode(Regex.Match(html, "HREF='([^']*)'>Add New Facility").Groups(1).Value))
         Assert.Equal("Add New Facility", Text(web.Html, "lblTitle"))
-        web.PostBack(, , Dict("txtFacility", Tag, "cmbFacType", "MTG", "txtLocation", "South\C", "txtDetails", "Old page", "txtPrintQty", "1"), "btnUpdate")
+        web.PostBack(, , WebSession.Fields("txtFacility", Tag, "cmbFacType", "MTG", "txtLocation", "South\C", "txtDetails", "Old page", "txtPrintQty", "1"), "btnUpdate")
         Assert.Contains("AdminFacilityMain.aspx", web.Url)
-        Assert.Equal("{Everyone}|{Facility Admin}|1", Db("SELECT Target + '|' + AdminTarget + '|' + CAST(BarcodePrintQty AS varchar) FROM tblFAFacilities WHERE Facility = @p0", Tag))
+        Assert.Equal("{Everyone}|{Facility Admin}|1", Scalar("SELECT Target + '|' + AdminTarget + '|' + CAST(BarcodePrintQty AS varchar) FROM tblFAFacilities WHERE Facility = @p0", Tag))
     End Sub
 
     <Fact>
     Public Sub FacilityReport_FramesTheReportForTheDates()
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Facility/FacilityReport.aspx")
-        Dim html = WebUtility.HtmlDecode(web.PostBack(, , Dict("RID", "FACUSE", "txtdatefrom", "1 12 2026", "txtdateto", "31 12 2026"), "btnGen"))
+        Dim html = WebUtility.HtmlDecode(web.PostBack(, , WebSession.Fields("RID", "FACUSE", "txtdatefrom", "1 12 2026", "txtdateto", "31 12 2026"), "btnGen"))
         Assert.Matches("<iframe[^>]*Src=""[^""]*RID%3DFACUSE[^""]*&@DateFrom=1 12 2026&@DateTo=31 12 2026""", html)
     End Sub
 
@@ -105,15 +87,15 @@ Public Class JobsMasterDataTests
         Dim web As New WebSession("admin")
         For Each item In {"first", "second"}
             web.Get("/FacAssetMgmt/Asset/AssetEdit.aspx")
-            Assert.Contains("Asset saved.", web.PostBack(, , Dict("ddlAssetType", "PROJ", "txtItem", Tag & " " & item, "txtDetails", "", "txtRemarks", "",
+            Assert.Contains("Asset saved.", web.PostBack(, , WebSession.Fields("ddlAssetType", "PROJ", "txtItem", Tag & " " & item, "txtDetails", "", "txtRemarks", "",
                 "txtUnitCost", "100", "txtPORef", Tag, "txtPODate", Tomorrow.ToString("d MM yyyy"), "txtFacilityID", Tag, "ddlStatus", "A"), "btnSubmit"))
         Next
-        Dim id = CInt(Db("SELECT AssetID FROM tblFAAssets WHERE Item = @p0 AND FacilityID = @p1", Tag & " first", facility))
+        Dim id = CInt(Scalar("SELECT AssetID FROM tblFAAssets WHERE Item = @p0 AND FacilityID = @p1", Tag & " first", facility))
         web.Get("/FacAssetMgmt/Asset/AssetEdit.aspx?AstID=" & id)
-        Assert.Contains("Asset updated.", web.PostBack(, , Dict("txtRemarks", "Needs a new lamp", "txtDetails", ""), "btnSubmit"))
+        Assert.Contains("Asset updated.", web.PostBack(, , WebSession.Fields("txtRemarks", "Needs a new lamp", "txtDetails", ""), "btnSubmit"))
 
         web.Get("/FacAssetMgmt/Asset/AssetMasterList.aspx")
-        Dim html = web.PostBack(, , Dict("txtFacID", Tag), "btnGenerate")
+        Dim html = web.PostBack(, , WebSession.Fields("txtFacID", Tag), "btnGenerate")
         Assert.Contains(Tag & " second", html)
         Assert.Contains("Needs a new lamp", html)
         Dim file = web.Get("/FacAssetMgmt/Asset/" & WebUtility.HtmlDecode(Regex.Match(html, "href=&#39;(AMLDownload\.aspx[^&]*(&amp;[^&]*)*?)&#39;").Groups(1).Value))
@@ -127,15 +109,15 @@ Public Class JobsMasterDataTests
         NewFacility(Tag, "SEM")
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Asset/MassAssetAdd.aspx")
-        web.PostBack(, , Dict("txtPORef", Tag, "txtPODate", Tomorrow.ToString("d MM yyyy"), "ddlAssetType", "LAPTOP", "txtItem", "Laptop",
+        web.PostBack(, , WebSession.Fields("txtPORef", Tag, "txtPODate", Tomorrow.ToString("d MM yyyy"), "ddlAssetType", "LAPTOP", "txtItem", "Laptop",
                               "txtDetails", "", "txtRemarks", "", "txtFacilityID", Tag, "txtUnitCost", "500", "txtQty", "3"), "btnAdd")
         Assert.Contains("3/3 asset record(s) saved.", web.PostBack(, , , "btnSubmit"))
-        Assert.Equal(3, CInt(Db("SELECT COUNT(DISTINCT Asset) FROM tblFAAssets WHERE RefDoc = @p0", Tag)))
+        Assert.Equal(3, CInt(Scalar("SELECT COUNT(DISTINCT Asset) FROM tblFAAssets WHERE RefDoc = @p0", Tag)))
     End Sub
 
     <Fact>
     Public Sub AdminAssetMain_ListsAssetsWithTheirCodeAndEditLink()
-        Dim id = CInt(Db("INSERT INTO tblFAAssets (Asset, AssetType, AssetStatus, RefDoc, Item) VALUES (@p0, 'CAM', 'A', @p0, 'Camera'); SELECT SCOPE_IDENTITY();", Tag))
+        Dim id = CInt(Scalar("INSERT INTO tblFAAssets (Asset, AssetType, AssetStatus, RefDoc, Item) VALUES (@p0, 'CAM', 'A', @p0, 'Camera'); SELECT SCOPE_IDENTITY();", Tag))
         Dim web As New WebSession("admin")
         Dim html = web.Get("/FacAssetMgmt/Asset/AdminAssetMain.aspx")
         Assert.Contains("<td>A" & id.ToString("000000") & sqlFAMgmtFunctions.GenAstChkSum(id) & "</td><td>" & Tag & "</td>", html)
@@ -147,24 +129,24 @@ Public Class JobsMasterDataTests
     <Fact>
     Public Sub BarcodeLabels_PrintCodesThatFATrackingTakes()
         Dim facility = NewFacility(Tag, "SEM")
-        Dim asset = CInt(Db("INSERT INTO tblFAAssets (Asset, AssetType, AssetStatus, RefDoc, FacilityID, BarcodePrintQty) VALUES (@p0, 'CAM', 'A', @p0, @p1, 2); SELECT SCOPE_IDENTITY();", Tag, facility))
+        Dim asset = CInt(Scalar("INSERT INTO tblFAAssets (Asset, AssetType, AssetStatus, RefDoc, FacilityID, BarcodePrintQty) VALUES (@p0, 'CAM', 'A', @p0, @p1, 2); SELECT SCOPE_IDENTITY();", Tag, facility))
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Facility/AdminFacilityMain.aspx")
         web.Get("/FacAssetMgmt/Facility/AdminFacilityEdit.aspx?FID=" & facility)
-        web.PostBack(, , Dict("txtPrintQty", "2", "txtDetails", ""), "btnUpdate")
+        web.PostBack(, , WebSession.Fields("txtPrintQty", "2", "txtDetails", ""), "btnUpdate")
 
         For Each page In {"Facility/AdminFacBarcodes.aspx", "Asset/AdminAstBarcodes.aspx"}
             web.Get("/FacAssetMgmt/" & page)
             Dim label = Regex.Match(web.PostBack(, , , "btnPrint"), "<td>\*([AF]\d+[A-Z])\*</td><td>" & Tag & " - ").Groups(1).Value
             Dim scan As New WebSession("admin")
             scan.Get("/FacAssetMgmt/FATracking.aspx")
-            scan.PostBack("txtInput", , Dict("txtInput", "requester"))
-            scan.PostBack("txtInput", , Dict("txtInput", label))
+            scan.PostBack("txtInput", , WebSession.Fields("txtInput", "requester"))
+            scan.PostBack("txtInput", , WebSession.Fields("txtInput", label))
             Assert.EndsWith(If(page.StartsWith("Facility"), "FUNC=ChkIn&UID=2&FacID=" & facility, "FUNC=Loan&UID=2&AstID=" & asset), scan.Url)
             web.Get("/FacAssetMgmt/" & page)
             Assert.DoesNotContain(">" & Tag & "<", web.PostBack(, , , "btnClear"))
         Next
-        Assert.Equal(0, CInt(Db("SELECT F.BarcodePrintQty + A.BarcodePrintQty FROM tblFAFacilities F, tblFAAssets A WHERE F.FacilityID = @p0 AND A.AssetID = @p1", facility, asset)))
+        Assert.Equal(0, CInt(Scalar("SELECT F.BarcodePrintQty + A.BarcodePrintQty FROM tblFAFacilities F, tblFAAssets A WHERE F.FacilityID = @p0 AND A.AssetID = @p1", facility, asset)))
     End Sub
 
     ' The pickers, opened from their text boxes: a facility free tomorrow morning goes back to the opener.
@@ -176,10 +158,10 @@ Public Class JobsMasterDataTests
         web.Get("/FacAssetMgmt/Main.aspx")
         Dim opener = web.Get("/FacAssetMgmt/Facility/AdminFacUseHistory.aspx")
         web.Get(WebUtility.HtmlDecode(Regex.Match(opener, "window.open\(&#39;(/FacAssetMgmt/Pickers/FacilityPicker.aspx[^&]*(&amp;[^&]*)*?)&#39;").Groups(1).Value))
-        web.PostBack("cmbType", , Dict("cmbType", "LAB"))
-        web.PostBack("chkAvail", , Dict("chkAvail", "on"))
+        web.PostBack("cmbType", , WebSession.Fields("cmbType", "LAB"))
+        web.PostBack("chkAvail", , WebSession.Fields("chkAvail", "on"))
         Dim day = Tomorrow.ToString("d MM yyyy")
-        Dim html = web.PostBack("dtFrom", , Dict("dtFrom", day, "dtTimeFrom", "09:00", "dtTo", day, "dtTimeTo", "12:00"))
+        Dim html = web.PostBack("dtFrom", , WebSession.Fields("dtFrom", day, "dtTimeFrom", "09:00", "dtTo", day, "dtTimeTo", "12:00"))
         Assert.DoesNotContain(">" & Tag & "B<", html)
         Dim link = Regex.Match(html, "__doPostBack\(&#39;([^&]*lnkBtn)&#39;,&#39;&#39;\)"">" & Tag & "A<").Groups(1).Value
         html = web.PostBack(link)
@@ -187,16 +169,16 @@ Public Class JobsMasterDataTests
         Assert.Contains("forms[0][""txtFacility_hfld""].value = '" & free & "';", html)
 
         web.Get("/FacAssetMgmt/Facility/AdminFacUseHistory.aspx")
-        web.PostBack("lnkDefault", , Dict("txtFacility$hfld", CStr(free), "txtFacility$txtDisplay", Tag & "A", "chkFacility", "on"))
+        web.PostBack("lnkDefault", , WebSession.Fields("txtFacility$hfld", CStr(free), "txtFacility$txtDisplay", Tag & "A", "chkFacility", "on"))
         Assert.Contains("FHFacility=" & free & "&", web.Cookies.GetCookies(New Uri(WebSession.Base))("FAMGMT1").Value)
     End Sub
 
     <Fact>
     Public Sub AssetPicker_PicksByTypeAndFirstLetter()
-        Dim asset = CInt(Db("INSERT INTO tblFAAssets (Asset, AssetType, AssetStatus, RefDoc) VALUES (@p0, 'MIC', 'A', @p0); SELECT SCOPE_IDENTITY();", "Z" & Tag))
+        Dim asset = CInt(Scalar("INSERT INTO tblFAAssets (Asset, AssetType, AssetStatus, RefDoc) VALUES (@p0, 'MIC', 'A', @p0); SELECT SCOPE_IDENTITY();", "Z" & Tag))
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Pickers/AssetPicker.aspx?tid=txtAsset_txtDisplay&hid=txtAsset_hfld&Tgt=0&Type=MIC")
-        Dim html = web.PostBack("cmbAlpha", , Dict("cmbAlpha", "Z"))
+        Dim html = web.PostBack("cmbAlpha", , WebSession.Fields("cmbAlpha", "Z"))
         Assert.DoesNotMatch(">[^Z<][^<]*</a>", Regex.Match(html, "id=""DataGrid1"".*?</table>", RegexOptions.Singleline).Value)
         html = web.PostBack(Regex.Match(html, "__doPostBack\(&#39;([^&]*lnkBtn)&#39;,&#39;&#39;\)"">Z" & Tag & "<").Groups(1).Value)
         Assert.Contains("forms[0]['txtAsset_txtDisplay'].value = 'Z" & Tag & "';window.opener.document.forms[0]['txtAsset_hfld'].value = '" & asset & "';", html)

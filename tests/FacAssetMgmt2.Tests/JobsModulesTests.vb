@@ -1,5 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
 Imports System.Text.RegularExpressions
 
 ''' <summary>
@@ -27,22 +25,6 @@ Public Class JobsModulesTests
         Exec("DELETE FROM tblFAFacilityBookingModules WHERE ModuleCode = @p0", ModCode)
         Exec("DELETE FROM tblFAModulesLookup WHERE ModuleCode = @p0", ModCode)
         Exec("DELETE FROM tblSecLookup WHERE LookupCat = 'FacBookTermPeriod' AND LookupKey = '1'")
-    End Sub
-
-    Private Shared Function Query(sql As String, ParamArray values() As Object) As DataTable
-        Dim dt As New DataTable()
-        Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString),
-              cmd As New SqlCommand(sql, cn), da As New SqlDataAdapter(cmd)
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            da.Fill(dt)
-        End Using
-        Return dt
-    End Function
-
-    Private Shared Sub Exec(sql As String, ParamArray values() As Object)
-        Query(sql, values)
     End Sub
 
     Private Shared Function D(value As Date) As String

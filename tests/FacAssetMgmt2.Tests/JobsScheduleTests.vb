@@ -1,5 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Net
@@ -12,37 +10,23 @@ Public Class JobsScheduleTests
     Private Shared ReadOnly Day As Date = Date.Today.AddDays(9)
     Private Const F = "/FacAssetMgmt/Facility/"
 
-    Private Shared Function Sql(text As String, ParamArray args() As Object) As Object
-        Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString), cmd As New SqlCommand(text, cn)
-            For i = 0 To args.Length - 1 : cmd.Parameters.AddWithValue("@p" & i, args(i)) : Next
-            cn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     ''' <summary>A booking of facility fac from Day + hour for the given hours; returns its ID.</summary>
     Private Shared Function Book(fac As Integer, hour As Double, hours As Double, status As String, title As String,
                                  Optional by As Integer = 2, Optional purpose As String = Nothing) As Integer
-        Return CInt(Sql("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, CreatedBy, ApprovalStatus, BookingTitle, BookingType, Purpose, RequestComments) " &
+        Return CInt(Scalar("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, CreatedBy, ApprovalStatus, BookingTitle, BookingType, Purpose, RequestComments) " &
                         "VALUES (@p0, @p1, @p2, @p3, @p3, @p4, @p5, 'M', @p6, @p5); SELECT SCOPE_IDENTITY();",
                         fac, Day.AddHours(hour), Day.AddHours(hour + hours), by, status, title, If(purpose, CObj(DBNull.Value))))
     End Function
 
     Private Shared Sub Drop(ParamArray ids() As Integer)
-        For Each id In ids : Sql("DELETE FROM tblFAFacBookDontShowMonthly WHERE FacilityBookingID = @p0; DELETE FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id) : Next
+        For Each id In ids : Exec("DELETE FROM tblFAFacBookDontShowMonthly WHERE FacilityBookingID = @p0; DELETE FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id) : Next
     End Sub
 
     Private Shared ReadOnly Tag As Func(Of String) = Function() "t9" & Guid.NewGuid().ToString("N").Substring(0, 8)
-    Private Shared ReadOnly Status As Func(Of Integer, String) = Function(id) CStr(Sql("SELECT ApprovalStatus FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id))
+    Private Shared ReadOnly Status As Func(Of Integer, String) = Function(id) CStr(Scalar("SELECT ApprovalStatus FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id))
     ' The appointment IDs a scheduler shows; a listing's row of one booking.
     Private Shared ReadOnly Shown As Func(Of String, List(Of String)) = Function(html) Regex.Matches(html, "click:(\w+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
     Private Shared ReadOnly Row As Func(Of String, Integer, String) = Function(html, id) Regex.Match(html, "<tr>(?:(?!</tr>).)*?</td><td>" & id & "</td>.*?</tr>", RegexOptions.Singleline).Value
-
-    Private Shared Function D(ParamArray kv() As String) As Dictionary(Of String, String)
-        Dim r As New Dictionary(Of String, String)
-        For i = 0 To kv.Length - 2 Step 2 : r(kv(i)) = kv(i + 1) : Next
-        Return r
-    End Function
 
     ''' <summary>Posts a listing page back with the row of booking id ticked; the requestor box is posted empty, as a browser sends it.</summary>
     Private Shared Sub Post(web As WebSession, target As String, id As Integer, Optional more As Dictionary(Of String, String) = Nothing)
@@ -53,7 +37,7 @@ Public Class JobsScheduleTests
     End Sub
 
     Private Shared Sub Filter(web As WebSession, title As String)
-        Post(web, "btnGenerate", 0, D("txtTitle", title, "ddlStatus", ""))
+        Post(web, "btnGenerate", 0, WebSession.Fields("txtTitle", title, "ddlStatus", ""))
     End Sub
 
     ''' <summary>Moves a scheduler page on to the week or month (or, for a day view, the day) of Day.</summary>
@@ -72,7 +56,7 @@ Public Class JobsScheduleTests
             web.Get(F & "BookingListing.aspx")
             Filter(web, t)
             Post(web, "btnApproveChecked", a)
-            Post(web, "btnRejectChecked", b, D("hApprovalComments", "Room taken"))
+            Post(web, "btnRejectChecked", b, WebSession.Fields("hApprovalComments", "Room taken"))
             Assert.Contains("<td>Approved</td>", Row(web.Html, a))
             Assert.Contains("<td>Denied</td>", Row(web.Html, b))
             Dim mail = AppDomain.CurrentDomain.BaseDirectory   ' the site's pickup folder: .run/mail beside src (web.config)
@@ -94,8 +78,8 @@ Public Class JobsScheduleTests
             web.Get(F & "AdminFacBookMain3.aspx") : GoToDay(web, "Main3")
             Dim fmt = "yyyy-MM-dd HH:mm"
             web.PostBack("rsBookings", "update:" & a & "|" & Day.AddHours(21).ToString(fmt) & "|" & Day.AddHours(22).ToString(fmt))
-            Assert.Equal(Day.AddHours(21), CDate(Sql("SELECT DateFrom FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", a)))
-            Assert.Equal(Day.AddHours(22), CDate(Sql("SELECT DateTo FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", a)))
+            Assert.Equal(Day.AddHours(21), CDate(Scalar("SELECT DateFrom FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", a)))
+            Assert.Equal(Day.AddHours(22), CDate(Scalar("SELECT DateTo FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", a)))
             Assert.Contains("21:00-22:00", web.Html)
         Finally
             Drop(a, b)
@@ -111,9 +95,9 @@ Public Class JobsScheduleTests
             Dim web As New WebSession("admin")
             web.Get(F & page)
             Filter(web, t)
-            Post(web, button, id, D("ddlFac", "2"))
+            Post(web, button, id, WebSession.Fields("ddlFac", "2"))
             Assert.Equal(expected, Status(id))
-            Assert.Equal(If(button = "btnAssignChecked", 2, 3), CInt(If(Sql("SELECT FacilityID FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id), 3)))
+            Assert.Equal(If(button = "btnAssignChecked", 2, 3), CInt(If(Scalar("SELECT FacilityID FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id), 3)))
             Assert.Equal("P", Status(other))
         Finally
             Drop(id, other)
@@ -149,11 +133,11 @@ Public Class JobsScheduleTests
             web.Get(F & "BookingListing.aspx")
             web.Get(F & "AdminFacBookEdit.aspx?FBID=" & id)
             Assert.Equal(Day.ToString("d MM yyyy"), WebSession.FormFields(web.Html)("dtFrom"))
-            web.PostBack("", "", D("txtStaffComments", "See you there", "txtBookComments", ""), "btnApprove")
+            web.PostBack("", "", WebSession.Fields("txtStaffComments", "See you there", "txtBookComments", ""), "btnApprove")
             Assert.Contains("BookingListing.aspx", web.Url)
             Assert.Equal("A", Status(id))
-            Assert.Equal("See you there", CStr(Sql("SELECT Comments FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id)))
-            Assert.Equal(Day.AddHours(8), CDate(Sql("SELECT DateFrom FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id)))
+            Assert.Equal("See you there", CStr(Scalar("SELECT Comments FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id)))
+            Assert.Equal(Day.AddHours(8), CDate(Scalar("SELECT DateFrom FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id)))
         Finally
             Drop(id)
         End Try
@@ -169,16 +153,16 @@ Public Class JobsScheduleTests
             Assert.NotEqual("", link)
             web.Get("/FacAssetMgmt/" & link) : GoToDay(web, "Main3")
             Assert.Contains(id.ToString(), Shown(web.Html))
-            web.PostBack("iddlCategory", "", D("iddlCategory", "LT"))
-            web.PostBack("iddlLocation", "", D("iddlLocation", "South\A"))
+            web.PostBack("iddlCategory", "", WebSession.Fields("iddlCategory", "LT"))
+            web.PostBack("iddlLocation", "", WebSession.Fields("iddlLocation", "South\A"))
             Assert.Contains("value=""LT-""", web.Html)
-            web.PostBack("iddlLevel", "", D("iddlLevel", "LT-"))
+            web.PostBack("iddlLevel", "", WebSession.Fields("iddlLevel", "LT-"))
             Assert.Equal({"LT-A"}, Regex.Matches(web.Html, "class=""rsResource"">([^<]*)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
             web.PostBack("rsBookings", "insert:" & Day.AddHours(10).ToString("yyyy-MM-dd HH:mm") & "|" & Day.AddHours(11).ToString("yyyy-MM-dd HH:mm") & "|" & t & "new|3")
-            made = Sql("SELECT FacilityBookingID FROM tblFAFacilityBooking WHERE RequestComments = @p0 AND FacilityID = 3 AND DateFrom = @p1", t & "new", Day.AddHours(10))
+            made = Scalar("SELECT FacilityBookingID FROM tblFAFacilityBooking WHERE RequestComments = @p0 AND FacilityID = 3 AND DateFrom = @p1", t & "new", Day.AddHours(10))
             Assert.Contains(CStr(made), Shown(web.Html))
             web.PostBack("rsBookings", "delete:" & CStr(made))
-            Assert.Null(Sql("SELECT FacilityBookingID FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", made))
+            Assert.Null(Scalar("SELECT FacilityBookingID FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", made))
             Assert.DoesNotContain(CStr(made), Shown(web.Html))
             web.PostBack("", "", Nothing, web.FieldName("btnExportExl"))
             Assert.Contains("<td>" & t & "</td>", web.Html)
@@ -201,7 +185,7 @@ Public Class JobsScheduleTests
             web.Get(F & page & "?Date=" & Day.AddDays(-1).ToString("yyyy-MM-dd"))
             web.PostBack("lbnNext")
             Assert.Equal({a.ToString()}, Shown(web.Html).Where(Function(x) x = a.ToString() OrElse x = p.ToString()).ToArray())
-            web.PostBack("cbxShowPending", "", D("cbxShowPending", "on"))
+            web.PostBack("cbxShowPending", "", WebSession.Fields("cbxShowPending", "on"))
             Assert.Contains(p.ToString(), Shown(web.Html))
             web.PostBack("rsBookings", "delete:" & a)
             Assert.DoesNotContain("Exception", web.Html)
@@ -217,7 +201,7 @@ Public Class JobsScheduleTests
         Try
             Dim web As New WebSession("admin")
             web.Get(F & "FacBookingWeekly.aspx") : GoToDay(web, "Weekly")
-            web.PostBack("rcbFacility", "", D("rcbFacility", "SR-102"))
+            web.PostBack("rcbFacility", "", WebSession.Fields("rcbFacility", "SR-102"))
             Assert.Equal({a.ToString()}, Shown(web.Html).Intersect({a.ToString(), b.ToString()}).ToArray())
             Assert.Contains("SR-102", web.Cookies.GetCookies(New Uri(WebSession.Base))("FilterFacilityID").Value)
             web.Get(F & "FacBookingMonthly.aspx") : GoToDay(web, "Monthly")
@@ -237,8 +221,8 @@ Public Class JobsScheduleTests
             web.Get(F & "BookingListing.aspx")
             Filter(web, t)
             Assert.Equal(admin, Row(web.Html, id) <> "")
-            Dim login_id = CInt(Sql("SELECT LoginID FROM tblSecLogins WHERE LoginName = @p0", login))
-            Sql("DECLARE @ReturnMsg nvarchar(800), @Success BIT;EXEC [dbo].[spFA_FacBooking_Approve] " & id & "," & login_id & ",N'',@Success OUTPUT,@ReturnMsg OUTPUT; SELECT @Success AS Success, @ReturnMsg AS ReturnMsg;")
+            Dim login_id = CInt(Scalar("SELECT LoginID FROM tblSecLogins WHERE LoginName = @p0", login))
+            Exec("DECLARE @ReturnMsg nvarchar(800), @Success BIT;EXEC [dbo].[spFA_FacBooking_Approve] " & id & "," & login_id & ",N'',@Success OUTPUT,@ReturnMsg OUTPUT; SELECT @Success AS Success, @ReturnMsg AS ReturnMsg;")
             Assert.Equal(If(admin, "A", "P"), Status(id))
         Finally
             Drop(id)
@@ -263,10 +247,10 @@ Public Class JobsScheduleTests
         ' The booking is the admin's, on a facility whose AdminTarget leaves the requester out.
         Dim id = Book(2, 12, 1, "A", Tag(), 1, purpose)
         Try
-            If extra = "hide" Then Sql("INSERT INTO tblFAFacBookDontShowMonthly (FacilityBookingID) VALUES (@p0)", id)
+            If extra = "hide" Then Scalar("INSERT INTO tblFAFacBookDontShowMonthly (FacilityBookingID) VALUES (@p0)", id)
             Dim web As New WebSession(login)
             web.Get(F & page) : GoToDay(web, page)
-            If extra = "cbxShowExt" Then web.PostBack(extra, "", D(extra, "on"))
+            If extra = "cbxShowExt" Then web.PostBack(extra, "", WebSession.Fields(extra, "on"))
             Assert.Equal(shows, Shown(web.Html).Contains(id.ToString()))
         Finally
             Drop(id)

@@ -2,47 +2,32 @@
 ' run through the SQL Server stand-in against the seeded logins: 1 admin "Facility Administrator" (groups Facility Admin,
 ' Everyone), 2 requester "Requester One" (group Everyone).
 Imports System.Configuration
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net.Configuration
 Imports System.Reflection
 
 Public Class LibrariesTests
-    Private Shared Function Sql(text As String, ParamArray args() As Object) As DataTable
-        Dim dt As New DataTable
-        Using conn As New SqlConnection(ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString), cmd As New SqlCommand(text, conn)
-            For i As Integer = 0 To args.Length - 2 Step 2
-                cmd.Parameters.AddWithValue(CStr(args(i)), args(i + 1))
-            Next
-            conn.Open()
-            Using r = cmd.ExecuteReader()
-                dt.Load(r)
-            End Using
-        End Using
-        Return dt
-    End Function
-
     <Fact>
     Public Sub RecipientCondition_SelectsRowsTargetingTheLoginOrItsGroupsOnly()
-        Dim g = CInt(Sql("INSERT INTO tblSecGroups (SecGroupName) VALUES ('Lab''s Crew'); SELECT SCOPE_IDENTITY() AS ID;").Rows(0)(0))
-        Sql("INSERT INTO tblSecGroupPersons (SecGroupID, LoginID) VALUES (@g, 2)", "@g", g)
+        Dim g = CInt(Query("INSERT INTO tblSecGroups (SecGroupName) VALUES ('Lab''s Crew'); SELECT SCOPE_IDENTITY() AS ID;").Rows(0)(0))
+        Exec("INSERT INTO tblSecGroupPersons (SecGroupID, LoginID) VALUES (@p0, 2)", g)
         Dim targets = New Dictionary(Of String, String) From {
             {"/t-recip/own", "{Requester One}"}, {"/t-recip/group", "{everyone}"}, {"/t-recip/quoted", "{Lab's Crew}"},
             {"/t-recip/among", "{Someone}{Everyone}"}, {"/t-recip/other-group", "{Facility Admin}"},
             {"/t-recip/other-person", "{Facility Administrator}"}, {"/t-recip/part", "{Requester On}"}, {"/t-recip/nobrace", "Requester One"}}
         Try
             For Each t In targets
-                Sql("INSERT INTO tblAccessLinks (LinkURL, Target) VALUES (@u, @t)", "@u", t.Key, "@t", t.Value)
+                Exec("INSERT INTO tblAccessLinks (LinkURL, Target) VALUES (@p0, @p1)", t.Key, t.Value)
             Next
             Dim cond = IGWebAppSecure.Main.GenerateRecipientQueryStringForLoginID(2, "L.Target")
-            Dim got = Sql("SELECT LinkURL FROM tblAccessLinks L WHERE LinkURL LIKE '/t-recip/%' AND " & cond).
+            Dim got = Query("SELECT LinkURL FROM tblAccessLinks L WHERE LinkURL LIKE '/t-recip/%' AND " & cond).
                 Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).OrderBy(Function(s) s).ToArray()
             Assert.Equal({"/t-recip/among", "/t-recip/group", "/t-recip/own", "/t-recip/quoted"}, got)
             Assert.Equal("(1=0)", IGWebAppSecure.Main.GenerateRecipientQueryStringForLoginID(0))
         Finally
-            Sql("DELETE FROM tblAccessLinks WHERE LinkURL LIKE '/t-recip/%'")
-            Sql("DELETE FROM tblSecGroupPersons WHERE SecGroupID = @g", "@g", g)
-            Sql("DELETE FROM tblSecGroups WHERE SecGroupID = @g", "@g", g)
+            Exec("DELETE FROM tblAccessLinks WHERE LinkURL LIKE '/t-recip/%'")
+            Exec("DELETE FROM tblSecGroupPersons WHERE SecGroupID = @p0", g)
+            Exec("DELETE FROM tblSecGroups WHERE SecGroupID = @p0", g)
         End Try
     End Sub
 
@@ -50,17 +35,17 @@ Public Class LibrariesTests
     Public Sub NextAssetCode_IsNewAndWellFormed_MalformedCodesRefused()
         Dim d = #3/5/2026#
         Dim first = FacAssetKeyGen.FacAssetKeyGen.GetNextAssetCode(d, "Cam", "PO 123/x")
-        Sql("INSERT INTO tblFAAssets (Asset, AssetType, DateIn, RefDoc, Item) VALUES (@a, 'CAM', @d, 'PO 123/x', 't-keygen')", "@a", first, "@d", d)
+        Exec("INSERT INTO tblFAAssets (Asset, AssetType, DateIn, RefDoc, Item) VALUES (@p0, 'CAM', @p1, 'PO 123/x', 't-keygen')", first, d)
         Try
             Dim second = FacAssetKeyGen.FacAssetKeyGen.GetNextAssetCode(d, "Cam", "PO 123/x")
             Assert.NotEqual(first, second)
-            Assert.Empty(Sql("SELECT AssetID FROM tblFAAssets WHERE Asset = @a", "@a", second).Rows)
+            Assert.Empty(Query("SELECT AssetID FROM tblFAAssets WHERE Asset = @p0", second).Rows)
             Assert.True(FacAssetKeyGen.FacAssetKeyGen.CheckAssetCode(second, d, "Cam", "PO 123/x"))
             For Each bad In {second.Replace("-2603-", "-2604-"), second & "X", "CAM-2603-0001", second.Replace("CAM-", "LAP-"), ""}
                 Assert.False(FacAssetKeyGen.FacAssetKeyGen.CheckAssetCode(bad, d, "Cam", "PO 123/x"), bad)
             Next
         Finally
-            Sql("DELETE FROM tblFAAssets WHERE Item = 't-keygen'")
+            Exec("DELETE FROM tblFAAssets WHERE Item = 't-keygen'")
         End Try
     End Sub
 
@@ -82,7 +67,7 @@ Public Class LibrariesTests
 
         ' No one is signed in (an HttpContext or ".appPath" set here switches Mono's configuration to the web's), so the
         ' requester is not taken for an admin of facility 1 and the submitter's name ({{DisplayName}}) is empty.
-        Dim id = CInt(Sql("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus, BookingTitle) " &
+        Dim id = CInt(Query("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus, BookingTitle) " &
                           "VALUES (1, '2026-03-05 09:00', '2026-03-05 10:00', 2, 'P', 't-notify'); SELECT SCOPE_IDENTITY() AS ID;").Rows(0)(0))
         Try
             Dim send = Type.GetType("FacAssetMgmt2.sqlFAMgmtFunctions, FacAssetMgmt2", True).
@@ -101,7 +86,7 @@ Public Class LibrariesTests
             Assert.Contains("http://localhost/FacAssetMgmt/Facility/BookingRequestForm.aspx?BKID=" & id & """", mail)
             Assert.DoesNotContain("{{", mail)
         Finally
-            Sql("DELETE FROM tblFAFacilityBooking WHERE FacilityBookingID = @id", "@id", id)
+            Exec("DELETE FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id)
         End Try
     End Sub
 

@@ -1,6 +1,5 @@
 ' Tests of the SQL Server stand-in (stubs/SqlServer): T-SQL as the program sends it, through System.Data.SqlClient,
 ' rewritten for and run on PostgreSQL. Needs the running stand-in (scripts/services.sh start_pg, load_db, start_tds).
-Imports System.Configuration
 Imports System.Data.SqlClient
 Imports System.Globalization
 
@@ -13,7 +12,7 @@ Public Class SqlServerTests
         End Function)
 
     Private Shared Function ConnStr() As String
-        Dim cs = ConfigurationManager.ConnectionStrings("FacAssetMgmt").ConnectionString
+        Dim cs = TestDb.ConnStr
         Dim port = Environment.GetEnvironmentVariable("TDS_PORT")
         If Not String.IsNullOrEmpty(port) Then cs = New SqlConnectionStringBuilder(cs) With {.DataSource = "127.0.0.1," & port}.ConnectionString
         Return cs

@@ -65,6 +65,18 @@ Public Class WebSession
         Return Html
     End Function
 
+    ''' <summary>Fields to post, given as name, value, name, value, ...</summary>
+    Public Shared Function Fields(ParamArray kv() As String) As Dictionary(Of String, String)
+        Dim r As New Dictionary(Of String, String)
+        For i = 0 To kv.Length - 2 Step 2 : r(kv(i)) = kv(i + 1) : Next
+        Return r
+    End Function
+
+    ''' <summary>The inner HTML of the span (a Label) with the given id.</summary>
+    Public Shared Function Label(page As String, id As String) As String
+        Return Regex.Match(page, "<span id=""" & id & """>(.*?)</span>", RegexOptions.Singleline).Groups(1).Value
+    End Function
+
     ''' <summary>The fields a browser would post from the page's form: inputs, checked boxes, selected options, text areas.</summary>
     Public Shared Function FormFields(page As String) As Dictionary(Of String, String)
         Dim form As New Dictionary(Of String, String)
