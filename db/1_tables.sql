@@ -213,8 +213,12 @@ CREATE TABLE tblFAFacilityBooking (
 CREATE INDEX ixFAFacilityBookingSlot ON tblFAFacilityBooking (FacilityID, DateFrom, DateTo);
 
 -- 'Room Type' is mapped to UDF8 ('FBFieldMappings'); keep it and the RoomType column the same (an update of one sets the other).
+-- A booking inserted without CreatedBy (the request form's inserts) has its requester as creator.
 CREATE FUNCTION fa_booking_sync() RETURNS trigger LANGUAGE plpgsql AS $$
 BEGIN
+  IF TG_OP = 'INSERT' THEN
+    NEW.CreatedBy := COALESCE(NEW.CreatedBy, NEW.RequestedBy);
+  END IF;
   IF TG_OP = 'UPDATE' AND NEW.RoomType IS DISTINCT FROM OLD.RoomType THEN
     NEW.UDF8 := NEW.RoomType;
   ELSIF TG_OP = 'UPDATE' AND NEW.UDF8 IS DISTINCT FROM OLD.UDF8 THEN

@@ -171,8 +171,8 @@ BEGIN
 END $$;
 
 -- ---------------------------------------------------------------- booking procedures
--- Approves a pending, planning or denied booking when the login administers its facility and no approved
--- booking of that facility overlaps it.
+-- Approves a pending, planning or denied booking when the login administers its facility, or the facility
+-- approves automatically, and no approved booking of that facility overlaps it.
 CREATE FUNCTION spFA_FacBooking_Approve(p_id integer, p_loginid integer, p_comments text)
 RETURNS TABLE (Success integer, ReturnMsg text) LANGUAGE plpgsql AS $$
 DECLARE
@@ -183,7 +183,8 @@ BEGIN
   IF NOT FOUND THEN
     RETURN QUERY SELECT 0, 'Booking ' || p_id || ' does not exist.'; RETURN;
   END IF;
-  IF NOT fa_is_admin(p_loginid, b.FacilityID) THEN
+  IF NOT fa_is_admin(p_loginid, b.FacilityID)
+     AND (SELECT AutoApprove FROM tblFAFacilities WHERE FacilityID = b.FacilityID) IS DISTINCT FROM 1 THEN
     RETURN QUERY SELECT 0, 'You are not an administrator of the facility of booking ' || p_id || '.'; RETURN;
   END IF;
   IF b.ApprovalStatus IN ('A', 'N') THEN

@@ -55,8 +55,8 @@ INSERT INTO tblFALookup (LookupCat, LookupKey, Description, DefaultID) VALUES
   ('FBTYPE', 'M', 'One-off booking', 1),
   ('FBTYPE', 'B', 'Block booking', 2),
   ('FBTYPE', 'L', 'Module lesson', 4),
-  ('FACSelectLocation', 'SR-1', 'North\B1 Level 1', 1),
-  ('FACSelectLocation', 'LT-', 'South\A Level G', 2),
+  ('FACSelectLocation', 'Seminar Room SR-1', 'North\B1 Level 1', 1),
+  ('FACSelectLocation', 'Lecture Theatre LT-', 'South\A Level G', 2),
   ('AREA', 'North', 'North Campus', 1),
   ('AREA', 'South', 'South Campus', 2),
   ('LESSONTYPE', 'LEC', 'Lecture', 1),
@@ -101,10 +101,10 @@ INSERT INTO tblAccessLinks (LinkURL, Target) VALUES
 INSERT INTO tblFAFacilities (FacilityID, Facility, FacilityStatus, FacilityType, CanAssign, AutoApprove, BookingNotification,
                              Location, Capacity, SeatingCapacity, Details, Owner, Target, AdminTarget, UDF1, UDF2, UDF4, CreatedBy, CreatedDate) VALUES
   (0, '(Unassigned)', 'X', 'All', 0, 0, 0, NULL, NULL, NULL, 'Placeholder for bookings without a facility', NULL, '', '{Facility Admin}', NULL, NULL, NULL, 1, '2026-01-01'),
-  (1, 'SR-101', 'A', 'SEM', 1, 0, 1, 'North\B1', 30, 30, 'Seminar Room 101', 1, '{Everyone}', '{Facility Admin}', 'North', 'B1', '20', 1, '2026-01-01'),
-  (2, 'SR-102', 'A', 'SEM', 1, 0, 0, 'North\B1', 40, 40, 'Seminar Room 102', 1, '{Everyone}', '{Facility Admin}', 'North', 'B1', '25', 1, '2026-01-01'),
-  (3, 'LT-A', 'A', 'LT', 0, 0, 0, 'South\A', 120, 120, 'Lecture Theatre A', 1, '{Everyone}', '{Facility Admin}', 'South', 'A', '80', 1, '2026-01-01'),
-  (4, 'MR-3', 'A', 'MTG', 0, 1, 0, 'South\A', 10, 10, 'Meeting Room 3 (approves automatically)', 1, '{Everyone}', '{Facility Admin}', 'South', 'A', NULL, 1, '2026-01-01');
+  (1, 'Seminar Room SR-101', 'A', 'SEM', 1, 0, 1, 'North\B1', 30, 30, 'Seminar Room 101', 1, '{Everyone}', '{Facility Admin}', 'North', 'B1', '20', 1, '2026-01-01'),
+  (2, 'Seminar Room SR-102', 'A', 'SEM', 1, 0, 0, 'North\B1', 40, 40, 'Seminar Room 102', 1, '{Everyone}', '{Facility Admin}', 'North', 'B1', '25', 1, '2026-01-01'),
+  (3, 'Lecture Theatre LT-A', 'A', 'LT', 0, 0, 0, 'South\A', 120, 120, 'Lecture Theatre A', 1, '{Everyone}', '{Facility Admin}', 'South', 'A', '80', 1, '2026-01-01'),
+  (4, 'Meeting Room MR-3', 'A', 'MTG', 0, 1, 0, 'South\A', 10, 10, 'Meeting Room 3 (approves automatically)', 1, '{Everyone}', '{Facility Admin}', 'South', 'A', NULL, 1, '2026-01-01');
 SELECT setval(pg_get_serial_sequence('tblfafacilities', 'facilityid'), 100);
 
 INSERT INTO tblFAAssets (AssetID, Asset, AssetQty, AssetStatus, AssetType, CanAssign, AutoApprove, FacilityID, DateIn, RefDoc,

@@ -67,6 +67,7 @@ Public Class BookingListing
             If txtDateStart.SelectedDate <> Date.MinValue AndAlso txtDateEnd.SelectedDate <> Date.MinValue Then
                 If txtDateEnd.SelectedDate < txtDateStart.SelectedDate Then
                     Swap(txtDateEnd.SelectedDate, txtDateStart.SelectedDate)
+                    ExtDateTo = NZDate(txtDateEnd.SelectedDate, Now).AddDays(1)
                 End If
 
                 'Use the date from the front-end datepicker
@@ -103,15 +104,16 @@ Public Class BookingListing
 
                 If (txtProcessedEnd.SelectedDate < txtProcessedStart.SelectedDate) Then
                     Swap(txtProcessedEnd.SelectedDate, txtProcessedStart.SelectedDate)
+                    PeToDate = NZDate(txtProcessedEnd.SelectedDate, Now).AddDays(1)
                 End If
 
                 'Use the date from the front-end datepicker
-                SQLWhere &= " AND ProcessedDate >= " & SQLQuotes(txtProcessedStart.SelectedDate, modData.DBType.DBDateTime) & " AND ProcessedDate < " & SQLQuotes(txtProcessedEnd.SelectedDate, modData.DBType.DBDateTime)
+                SQLWhere &= " AND ProcessedDate >= " & SQLQuotes(txtProcessedStart.SelectedDate, modData.DBType.DBDateTime) & " AND ProcessedDate < " & SQLQuotes(PeToDate, modData.DBType.DBDateTime)
 
             Else
 
                 If txtProcessedEnd.SelectedDate <> Date.MinValue Then
-                    SQLWhere &= " AND ProcessedDate < " & SQLQuotes(txtProcessedEnd.SelectedDate, modData.DBType.DBDateTime)
+                    SQLWhere &= " AND ProcessedDate < " & SQLQuotes(PeToDate, modData.DBType.DBDateTime)
                 ElseIf txtProcessedStart.SelectedDate <> Date.MinValue Then
                     SQLWhere &= " AND ProcessedDate >= " & SQLQuotes(txtProcessedStart.SelectedDate, modData.DBType.DBDateTime)
                 End If

@@ -79,10 +79,10 @@ Partial Class BookingListing_SOLNEZO : Inherits System.Web.UI.Page
 
         If txtProcessedStart.SelectedDate IsNot Nothing AndAlso txtProcessedStart.SelectedDate <> Nothing AndAlso
            txtProcessedEnd.SelectedDate IsNot Nothing AndAlso txtProcessedEnd.SelectedDate <> Nothing Then
-            If txtProcessedEnd.SelectedDate < txtProcessedStart.SelectedDate Then Swap(txtProcessedEnd.SelectedDate, txtProcessedStart.SelectedDate)
+            If txtProcessedEnd.SelectedDate < txtProcessedStart.SelectedDate Then Swap(txtProcessedEnd.SelectedDate, txtProcessedStart.SelectedDate) : DateEnd = NZDate(txtProcessedEnd.SelectedDate, Now).AddDays(1)
             strPassFilterStr &= " AND ProcessedDate >= " & SQLQuotes(txtProcessedStart.SelectedDate, DBType.DBDateTime) & " AND ProcessedDate < " & SQLQuotes(DateEnd, DBType.DBDateTime)
         ElseIf txtProcessedEnd.SelectedDate IsNot Nothing AndAlso txtProcessedEnd.SelectedDate <> Nothing Then
-            strPassFilterStr &= " AND ProcessedDate < " & SQLQuotes(txtProcessedEnd.SelectedDate, DBType.DBDateTime)
+            strPassFilterStr &= " AND ProcessedDate < " & SQLQuotes(DateEnd, DBType.DBDateTime)
         ElseIf txtProcessedStart.SelectedDate IsNot Nothing AndAlso txtProcessedStart.SelectedDate <> Nothing Then
             strPassFilterStr &= " AND ProcessedDate >= " & SQLQuotes(txtProcessedStart.SelectedDate, DBType.DBDateTime)
         End If

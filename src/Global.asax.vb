@@ -49,6 +49,9 @@ Public Class [Global]
     ' a path and refuses a blank name; the timeline grids name their generated columns with
     ' link HTML (".aspx", "../images/..."). For grids that generate all their columns from a
     ' DataTable, each data cell is therefore filled from the column at its own index.
+    ' Mono's HtmlTextWriter also indents the line break that a multi-line TextBox writes before
+    ' its text: inside a server-side table row the box then holds a tab, which posts back as
+    ' text and grows on each postback. The cell of such a box renders its children unindented.
     Private Shared Sub HookGeneratedGrids(ByVal sender As Object, ByVal e As EventArgs)
         HookGrids(DirectCast(sender, Control))
     End Sub
@@ -58,10 +61,21 @@ Public Class [Global]
             Dim dg As DataGrid = TryCast(child, DataGrid)
             If dg IsNot Nothing AndAlso dg.AutoGenerateColumns AndAlso dg.Columns.Count = 0 Then
                 AddHandler dg.ItemCreated, AddressOf GeneratedGridItemCreated
+            ElseIf TypeOf parent Is HtmlControls.HtmlTableCell AndAlso TypeOf child Is TextBox AndAlso DirectCast(child, TextBox).TextMode = TextBoxMode.MultiLine Then
+                parent.SetRenderMethodDelegate(AddressOf RenderUnindented)
             ElseIf child.HasControls() Then
                 HookGrids(child)
             End If
         Next
+    End Sub
+
+    Private Shared Sub RenderUnindented(ByVal writer As HtmlTextWriter, ByVal container As Control)
+        Dim indent As Integer = writer.Indent
+        writer.Indent = 0
+        For Each c As Control In container.Controls
+            c.RenderControl(writer)
+        Next
+        writer.Indent = indent
     End Sub
 
     Private Shared Sub GeneratedGridItemCreated(ByVal sender As Object, ByVal e As DataGridItemEventArgs)

@@ -28,7 +28,7 @@ Namespace iControls
         End Function
     End Class
 
-    ''' <summary>A single-click Button that first asks the user to confirm ConfirmationMessage.</summary>
+    ''' <summary>A single-click Button that first runs its own OnClientClick, then asks the user to confirm ConfirmationMessage.</summary>
     <ToolboxData("<{0}:SingleClickConfirmationButton runat=""server"" />")>
     Public Class SingleClickConfirmationButton
         Inherits Button
@@ -47,8 +47,10 @@ Namespace iControls
         End Property
 
         Protected Overrides Sub AddAttributesToRender(writer As HtmlTextWriter)
-            OnClientClick = SingleClickButton.SingleClickScript(Me, ConfirmationMessage)
+            Dim own As String = OnClientClick
+            OnClientClick = own & SingleClickButton.SingleClickScript(Me, ConfirmationMessage)
             MyBase.AddAttributesToRender(writer)
+            OnClientClick = own
         End Sub
     End Class
 

@@ -5,8 +5,8 @@ Imports System.Text.RegularExpressions
 ''' <summary>
 ''' Jobs 1, 2, 3 and 18 through the running site: a requester books a facility on BookingRequestForm (facility found
 ''' through LocationCheck), follows and cancels own bookings on the desktops, uses the older timeline, and the
-''' booking form's AJAX calls (JSON.ashx). Seed: login 1 = admin, 2 = requester; SR-101 (1, North, mails the admins),
-''' SR-102 (2), LT-A (3, South). Each test works in its own 70-day window far ahead and deletes its bookings.
+''' booking form's AJAX calls (JSON.ashx). Seed: login 1 = admin, 2 = requester; Seminar Room SR-101 (1, North, mails the admins),
+''' Seminar Room SR-102 (2), Lecture Theatre LT-A (3, South). Each test works in its own 70-day window far ahead and deletes its bookings.
 ''' </summary>
 Public Class JobsBookingTests
     Implements IDisposable
@@ -30,14 +30,14 @@ Public Class JobsBookingTests
     End Sub
 
     ''' <summary>Fills BookingRequestForm as a browser does: the slot, then the facility (its change posts back), then the rest.</summary>
-    Private Function Book(web As WebSession, dFrom As Date, dTill As Date, facility As String, title As String,
+    Friend Shared Function Book(web As WebSession, dFrom As Date, dTill As Date, facility As String, title As String,
                           Optional more As Dictionary(Of String, String) = Nothing, Optional button As String = "btnSubmit") As String
         web.Get("/FacAssetMgmt/Facility/BookingRequestForm.aspx")
         Dim slot As New Dictionary(Of String, String) From {
             {"txtDate", dFrom.ToString("d MM yyyy")}, {"txtDateTo", dTill.ToString("d MM yyyy")},
             {"ddlFromHH", dFrom.Hour.ToString()}, {"ddlFromMM", "0"}, {"ddlTillHH", dTill.Hour.ToString()}, {"ddlTillMM", "0"},
             {"txtCapacity", "10"}, {"txtFacID", facility}}
-        If facility = "LT-A" Then slot("ddlArea") = "South" : slot("ddlRoomType") = "LT"
+        If facility = "Lecture Theatre LT-A" Then slot("ddlArea") = "South" : slot("ddlRoomType") = "LT"
         If more IsNot Nothing AndAlso more.ContainsKey("rblBKType") Then web.PostBack("rblBKType_1", "", more)
         web.PostBack("txtFacID", "", slot)
         Dim rest As New Dictionary(Of String, String) From {{"txtTitle", title}, {"ddlPurpose", "MTG"}, {"txtRemarks", ""}, {"txtEqRequest", ""}}
@@ -63,19 +63,19 @@ Public Class JobsBookingTests
         Dim checkUrl = "/FacAssetMgmt/Facility/LocationCheck.aspx?RT=SEM&C=North&SC=10&BKType=M&From=" & Uri.EscapeDataString(dFrom.ToString("d MM yyyy HH:mm")) &
                        "&Till=" & Uri.EscapeDataString(dTill.ToString("d MM yyyy HH:mm")) & "&BKID=0"
         Dim check = web.Get(checkUrl)
-        Assert.Contains("PickFacility('SR-101')", check)
+        Assert.Contains("PickFacility('Seminar Room SR-101')", check)
 
-        Dim page = Book(web, dFrom, dTill, "SR-101", "t-job8 meeting")
+        Dim page = Book(web, dFrom, dTill, "Seminar Room SR-101", "t-job8 meeting")
         Assert.Contains("Booking submitted.", page)
         Dim row = Bookings().Rows.Cast(Of DataRow).Single()
         Assert.Equal({"1", "P", "t-job8 meeting"}, {row("FacilityID").ToString(), row("ApprovalStatus").ToString(), row("BookingTitle").ToString()})
         Dim adminMail = Directory.GetFiles(MailFolder(), "*.eml").Except(mails).Select(Function(f) File.ReadAllText(f)).
             Where(Function(m) m.Contains("To: admin@example.org") AndAlso m.Contains("Subject: Facility Booking Notification"))
         Assert.Single(adminMail)
-        Assert.DoesNotContain("PickFacility('SR-101')", web.Get(checkUrl))   ' a pending booking holds the room
+        Assert.DoesNotContain("PickFacility('Seminar Room SR-101')", web.Get(checkUrl))   ' a pending booking holds the room
 
-        Assert.Contains("The facility is not available for this period", WebSession.Label(Book(web, dFrom, dTill, "SR-101", "t-job8 again"), "lblError"))
-        Assert.Contains("Booking Title is required.", WebSession.Label(Book(web, dFrom.AddHours(2), dTill.AddHours(2), "SR-101", ""), "lblError"))
+        Assert.Contains("The facility is not available for this period", WebSession.Label(Book(web, dFrom, dTill, "Seminar Room SR-101", "t-job8 again"), "lblError"))
+        Assert.Contains("Booking Title is required.", WebSession.Label(Book(web, dFrom.AddHours(2), dTill.AddHours(2), "Seminar Room SR-101", ""), "lblError"))
         Assert.Equal(1, Bookings().Rows.Count)
 
         web.Get("/FacAssetMgmt/Facility/StudentDesktop.aspx")
@@ -169,7 +169,7 @@ Public Class JobsBookingTests
     <Theory>
     <InlineData("GetPurpose", "{}", """LookupKey"":""MTG""")>
     <InlineData("GetCtcList", "{}", """DisplayName"":""Requester One""")>
-    <InlineData("GetFacDetails", "{""FacilityID"":2}", """Facility"":""SR-102""")>
+    <InlineData("GetFacDetails", "{""FacilityID"":2}", """Facility"":""Seminar Room SR-102""")>
     <InlineData("FacAdminCheck", "{}", """Data"":0")>
     Public Sub Json_ReadingActionsAnswerWithTheirData(action As String, data As String, expected As String)
         Dim answer = Json("requester", action, data)
@@ -181,7 +181,7 @@ Public Class JobsBookingTests
     Public Sub Json_NewBookingUpdateClashApproveAndCancel()
         Dim slot = Function(h As Integer) """DateFrom"":""" & Day.AddHours(h).ToString("yyyy-MM-dd HH:mm") & """,""DateTill"":""" & Day.AddHours(h + 1).ToString("yyyy-MM-dd HH:mm") & """"
         Dim body = ",""FacBookType"":""M"",""FacID"":""1"",""SetupTime"":""0"",""TeardownTime"":""0"",""Title"":""t-json"",""Purpose"":""MTG"",""Capacity"":10,""CustomData1"":""ENG"",""SetApprove"":0}"
-        Assert.Equal("1", Regex.Match(Json("requester", "GetFacID", "{""Fac"":""SR-101""}"), """Data"":(\d+)").Groups(1).Value)
+        Assert.Equal("1", Regex.Match(Json("requester", "GetFacID", "{""Fac"":""Seminar Room SR-101""}"), """Data"":(\d+)").Groups(1).Value)
         Dim answer = Json("requester", "GetBooking", "{" & slot(10) & body)
         Dim id = CInt(Regex.Match(answer, """MasterFacBookingID"":(\d+)").Groups(1).Value)
         Assert.True(id > 0, answer)
@@ -205,6 +205,7 @@ Public Class JobsBookingTests
     Public Sub BookingForm_AdminRowsForAdminsOnly(login As String, isAdmin As Boolean)
         Dim html = New WebSession(login).Get("/FacAssetMgmt/Facility/BookingRequestForm.aspx")
         Assert.Equal({isAdmin, isAdmin, Not isAdmin}, {html.Contains("name=""btnApprove"""), html.Contains("name=""rblRepeatType"""), html.Contains("name=""cbxTNC""")})
+        If isAdmin Then Assert.Equal("", WebSession.FormFields(html)("txtAdminRemarks"))   ' an empty box posts back empty
     End Sub
 
     ''' <summary>The dates a repeating booking (admin) or a block booking (requester) makes, as day offsets from a Monday.</summary>
@@ -217,7 +218,7 @@ Public Class JobsBookingTests
         Dim more As New Dictionary(Of String, String)
         If repeat = "B" Then more("rblBKType") = "B" Else more("rblRepeatType") = repeat
         For Each d In days.Split({","c}, StringSplitOptions.RemoveEmptyEntries) : more("cblDays$" & (CInt(d) - 1)) = d : Next
-        Dim html = Book(New WebSession(login), Day.AddHours(14), Day.AddDays(lastDay).AddHours(15), "LT-A", "t-repeat", more,
+        Dim html = Book(New WebSession(login), Day.AddHours(14), Day.AddDays(lastDay).AddHours(15), "Lecture Theatre LT-A", "t-repeat", more,
                         If(login = "admin", "btnASubmit", "btnSubmit"))
         Assert.Equal("", WebSession.Label(html, "lblError"))
         Dim made = Bookings().Rows.Cast(Of DataRow).Select(Function(r) (CDate(r("DateFrom")) - Day).Days & If(CDate(r("DateTo")).Date > CDate(r("DateFrom")).Date, "-" & (CDate(r("DateTo")) - Day).Days, ""))
@@ -234,7 +235,7 @@ Public Class JobsBookingTests
     <InlineData("C", 10, 11, False)>
     Public Sub BookingForm_RefusesOnlyOverlappingSlotsOfLiveBookings(existing As String, fromHour As Integer, tillHour As Integer, refused As Boolean)
         Insert(2, 1, Day.AddHours(10), Day.AddHours(11), existing, "t-existing")
-        Dim html = Book(New WebSession("requester"), Day.AddHours(fromHour), Day.AddHours(tillHour), "SR-102", "t-clash")
+        Dim html = Book(New WebSession("requester"), Day.AddHours(fromHour), Day.AddHours(tillHour), "Seminar Room SR-102", "t-clash")
         Assert.Equal(refused, WebSession.Label(html, "lblError").Contains("The facility is not available for this period"))
         Assert.Equal(If(refused, 0, 1), Bookings("BookingTitle = 't-clash'").Rows.Count)
     End Sub

@@ -4,7 +4,7 @@ Imports System.Text.RegularExpressions
 ''' Jobs 15 to 18: the home page, course-module timetabling (ModuleScheduling, ModuleAddSchedule,
 ''' ModuleAssignFacility) and the term reports, through the running site. Each test makes its own
 ''' module run on far-future Mondays and removes its bookings, module links and module afterwards.
-''' Seed facilities: SR-101 (seminar room, 30 seats) and SR-102 (seminar room, 40 seats), both in
+''' Seed facilities: Seminar Room SR-101 (30 seats) and Seminar Room SR-102 (40 seats), both in
 ''' the North area.
 ''' </summary>
 Public Class JobsModulesTests
@@ -126,9 +126,9 @@ Public Class JobsModulesTests
         web.PostBack("ddlRun", "", New Dictionary(Of String, String) From {{"ddlRun", RunCode}})
         Dim dates = New Dictionary(Of String, String) From {{"chkModules$0", ModCode}, {"txtStartDate", D(Monday)}, {"txtEndDate", D(Monday.AddDays(27))}}
         web.PostBack("", "", dates, "btnGenerate")
-        Assert.Equal(4, Regex.Matches(web.Html, ModCode & " X1 09:00-11:00 SR-101 \(LEC\)").Count)
+        Assert.Equal(4, Regex.Matches(web.Html, ModCode & " X1 09:00-11:00 Seminar Room SR-101 \(LEC\)").Count)
         web.PostBack("", "", dates, "btnExport")
-        Assert.Equal(4, Regex.Matches(web.Html, "(?m)^Mon,[^,]*," & ModCode & " X1 09:00-11:00 SR-101 \(LEC\),,").Count)
+        Assert.Equal(4, Regex.Matches(web.Html, "(?m)^Mon,[^,]*," & ModCode & " X1 09:00-11:00 Seminar Room SR-101 \(LEC\),,").Count)
 
         web.Get("/FacAssetMgmt/Facility/ResourceCapacityModules.aspx")
         web.PostBack("", "", dates, "btnGenerate")
@@ -190,7 +190,7 @@ Public Class JobsModulesTests
         End If
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Facility/ModuleAssignFacility.aspx?MC=" & ModCode & "&RC=" & RunCode & "&CC=X1")
-        Dim rows = Regex.Matches(web.Html, "<td>(SR-\d+)</td><td>\d*</td><td>\d+</td><td>(\d+)</td>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value & " " & m.Groups(2).Value)
+        Dim rows = Regex.Matches(web.Html, "<td>Seminar Room (SR-\d+)</td><td>\d*</td><td>\d+</td><td>(\d+)</td>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value & " " & m.Groups(2).Value)
         Assert.Equal(offered, String.Join(",", rows))
         If offered = "" Then Assert.Contains("There are no matching facility of type Seminar Room", web.Html)
     End Sub

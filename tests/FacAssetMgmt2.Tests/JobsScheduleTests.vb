@@ -125,6 +125,40 @@ Public Class JobsScheduleTests
         End Try
     End Sub
 
+    ''' <summary>A requester's booking made on the form is listed, rejected with a comment, found by its processed date and
+    ''' exported through the listing's export link; a booking of a room that approves automatically is approved at once.</summary>
+    <Fact>
+    Public Sub RequestersBooking_IsListedRejectedWithACommentAndExported_AutoApprovingRoomApprovesAtOnce()
+        Dim t = Tag(), requester As New WebSession("requester")
+        Try
+            Assert.Contains("Booking submitted.", JobsBookingTests.Book(requester, Day.AddHours(18), Day.AddHours(19), "Seminar Room SR-101", t))
+            Dim id = CInt(Scalar("SELECT FacilityBookingID FROM tblFAFacilityBooking WHERE BookingTitle = @p0", t))
+            Dim web As New WebSession("admin")
+            web.Get(F & "BookingListing.aspx")
+            Filter(web, t)
+            Assert.Contains("<td>Pending</td>", Row(web.Html, id))
+            Assert.Contains("AskComments(&#39;Reject", web.Html)
+            Post(web, "btnRejectChecked", id, WebSession.Fields("hApprovalComments", "Room closed"))   ' as the button's prompt fills it
+            Assert.Equal("D", Status(id))
+            Dim today = Date.Today.ToString("d MMM yyyy")
+            Post(web, "btnGenerate", 0, WebSession.Fields("txtTitle", t, "ddlStatus", "", "txtProcessedStart", today, "txtProcessedEnd", today))
+            Assert.Contains("<td>Room closed</td>", Row(web.Html, id))
+            ' The export link's script: each query value from its filter box.
+            Dim boxes = {"DS", "txtDateStart", "DE", "txtDateEnd", "R", "txtRequestor", "F", "txtFacID", "FT", "ddlRoomType", "S", "ddlStatus",
+                         "BT", "txtTitle", "PS", "txtProcessedStart", "PE", "txtProcessedEnd"}, form = WebSession.FormFields(web.Html), q = ""
+            For i = 0 To boxes.Length - 1 Step 2
+                Assert.Matches("ExportFacStatus\.ashx[^;]*[?&]" & boxes(i) & "=' \+ v\('" & boxes(i + 1) & "'\)", web.Html)
+                q &= "&" & boxes(i) & "=" & Uri.EscapeDataString(If(form.ContainsKey(boxes(i + 1)), form(boxes(i + 1)), ""))
+            Next
+            Assert.Contains("Room closed", Inflate(New WebClient().DownloadData(WebSession.Base & F & "ExportFacStatus.ashx?" & q.Substring(1))))
+
+            Assert.Contains("Booking submitted.", JobsBookingTests.Book(requester, Day.AddHours(18), Day.AddHours(19), "Meeting Room MR-3", t & "auto"))
+            Assert.Equal("A", CStr(Scalar("SELECT ApprovalStatus FROM tblFAFacilityBooking WHERE BookingTitle = @p0", t & "auto")))
+        Finally
+            Exec("DELETE FROM tblFAFacilityBooking WHERE BookingTitle LIKE @p0", t & "%")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AdminFacBookEdit_ShowsTheBookingAndApprovesItWithComments()
         Dim id = Book(3, 8, 1, "P", Tag())
@@ -155,9 +189,9 @@ Public Class JobsScheduleTests
             Assert.Contains(id.ToString(), Shown(web.Html))
             web.PostBack("iddlCategory", "", WebSession.Fields("iddlCategory", "LT"))
             web.PostBack("iddlLocation", "", WebSession.Fields("iddlLocation", "South\A"))
-            Assert.Contains("value=""LT-""", web.Html)
-            web.PostBack("iddlLevel", "", WebSession.Fields("iddlLevel", "LT-"))
-            Assert.Equal({"LT-A"}, Regex.Matches(web.Html, "class=""rsResource"">([^<]*)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
+            Assert.Contains("value=""Lecture Theatre LT-""", web.Html)
+            web.PostBack("iddlLevel", "", WebSession.Fields("iddlLevel", "Lecture Theatre LT-"))
+            Assert.Equal({"Lecture Theatre LT-A"}, Regex.Matches(web.Html, "class=""rsResource"">([^<]*)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray())
             web.PostBack("rsBookings", "insert:" & Day.AddHours(10).ToString("yyyy-MM-dd HH:mm") & "|" & Day.AddHours(11).ToString("yyyy-MM-dd HH:mm") & "|" & t & "new|3")
             made = Scalar("SELECT FacilityBookingID FROM tblFAFacilityBooking WHERE RequestComments = @p0 AND FacilityID = 3 AND DateFrom = @p1", t & "new", Day.AddHours(10))
             Assert.Contains(CStr(made), Shown(web.Html))
@@ -167,7 +201,7 @@ Public Class JobsScheduleTests
             web.PostBack("", "", Nothing, web.FieldName("btnExportExl"))
             Assert.Contains("<td>" & t & "</td>", web.Html)
             web.Get(F & "AdminFacBookMain2.aspx?FT=LT&DF=" & Uri.EscapeDataString(Day.ToString("d MMM yyyy")))
-            Assert.Matches("width:170px;"">[^<]*</td><td colspan=""\d+"" style=""background-color:Green;", web.Html)   ' the first day: Day
+            Assert.Matches("width:170px;"">LT-A</td><td colspan=""\d+"" style=""background-color:Green;", web.Html)   ' the first day: Day
         Finally
             Drop(id)
             If made IsNot Nothing Then Drop(CInt(made))
@@ -201,7 +235,7 @@ Public Class JobsScheduleTests
         Try
             Dim web As New WebSession("admin")
             web.Get(F & "FacBookingWeekly.aspx") : GoToDay(web, "Weekly")
-            web.PostBack("rcbFacility", "", WebSession.Fields("rcbFacility", "SR-102"))
+            web.PostBack("rcbFacility", "", WebSession.Fields("rcbFacility", "Seminar Room SR-102"))
             Assert.Equal({a.ToString()}, Shown(web.Html).Intersect({a.ToString(), b.ToString()}).ToArray())
             Assert.Contains("SR-102", web.Cookies.GetCookies(New Uri(WebSession.Base))("FilterFacilityID").Value)
             web.Get(F & "FacBookingMonthly.aspx") : GoToDay(web, "Monthly")

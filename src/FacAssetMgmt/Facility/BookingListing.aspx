@@ -15,6 +15,18 @@ function SelectAll(id) {
     if (e.type == 'checkbox' && e.id.indexOf('cbxSelect') >= 0 && e.id != id) e.checked = head.checked;
   }
 }
+function AskComments(question) {
+  var h = document.getElementById('hApprovalComments'), c = prompt(question, h.value);
+  if (c === null) return false;
+  h.value = c;
+  return true;
+}
+function ExportList() {
+  function v(id) { var e = document.getElementById(id); return e ? encodeURIComponent(e.value) : ''; }
+  window.location = 'ExportFacStatus.ashx?DS=' + v('txtDateStart') + '&DE=' + v('txtDateEnd') + '&R=' + v('txtRequestor') +
+    '&F=' + v('txtFacID') + '&FT=' + v('ddlRoomType') + '&S=' + v('ddlStatus') + '&BT=' + v('txtTitle') +
+    '&PS=' + v('txtProcessedStart') + '&PE=' + v('txtProcessedEnd') + '&FN=BookStatusRpt';
+}
 </script>
 </head>
 <body>
@@ -34,10 +46,11 @@ function SelectAll(id) {
 <div>Processed from <telerik:RadDatePicker ID="txtProcessedStart" runat="server" /></div>
 <div>Processed to <telerik:RadDatePicker ID="txtProcessedEnd" runat="server" /></div>
 <div><ic:SingleClickButton ID="btnGenerate" runat="server" Text="Search" /></div>
+<div><a href="#" onclick="ExportList();return false;">Export to Excel</a></div>
 <div><asp:Label ID="lblNoRecords" runat="server" /></div>
 <div><asp:Label ID="lblError" runat="server" /></div>
 <div><ic:SingleClickConfirmationButton ID="btnApproveChecked" runat="server" Text="Approve checked" ConfirmationMessage="Approve the checked bookings?" /></div>
-<div><ic:SingleClickConfirmationButton ID="btnRejectChecked" runat="server" Text="Reject checked" ConfirmationMessage="Reject the checked bookings?" /></div>
+<div><ic:SingleClickConfirmationButton ID="btnRejectChecked" runat="server" Text="Reject checked" OnClientClick="if (!AskComments('Reject the checked bookings? Comments:')) return false;" /></div>
 <div><ic:SingleClickConfirmationButton ID="btnCancelChecked" runat="server" Text="Cancel checked" ConfirmationMessage="Cancel the checked bookings?" /></div>
 <div><ic:SingleClickConfirmationButton ID="btnCancelEmailChecked" runat="server" Text="Cancel e-mail of checked" ConfirmationMessage="Cancel the pending e-mail of the checked bookings?" /></div>
 <div><ic:SingleClickConfirmationButton ID="btnSendEmail" runat="server" Text="Send e-mail notifications" ConfirmationMessage="Send the pending e-mail notifications?" /></div>

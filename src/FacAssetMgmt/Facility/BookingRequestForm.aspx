@@ -23,6 +23,12 @@ function ShowLocation() {
     '&SC=' + encodeURIComponent(v('txtCapacity')) + '&BKType=' + encodeURIComponent(bt) +
     '&From=' + encodeURIComponent(d + ' ' + v('ddlFromHH') + ':' + mm(v('ddlFromMM'))) +
     '&Till=' + encodeURIComponent(dt + ' ' + v('ddlTillHH') + ':' + mm(v('ddlTillMM'))) + '&BKID=' + encodeURIComponent(v('hBookingID'));
+  // A weekly repeat is checked week by week on its day (1 = Sunday): the first ticked day, else the start date's.
+  var rp = document.querySelectorAll('input[name=rblRepeatType]:checked');
+  if (rp.length && rp[0].value.charAt(0) == 'w') {
+    var days = document.querySelectorAll('input[id^=cblDays_]:checked'), p = d.split(/\D+/);
+    url += '&WD=0&Day=' + (days.length ? days[0].value % 7 + 1 : new Date(p[2], p[1] - 1, p[0]).getDay() + 1);
+  }
   window.open(url, 'LocationCheck', 'width=700,height=500,resizable=yes,scrollbars=yes');
 }
 </script>
