@@ -44,8 +44,15 @@ start_tds() {
   echo "SQL Server stand-in did not start; see .run/sqlserver.log" >&2; return 1
 }
 
+# The site is served from $RUN/site: src/'s entries linked in, and src/web.config with the SQL Server
+# stand-in's port and this run's mail folder, so a copy started on other ports keeps to its own database.
 start_site() {
   mkdir -p "$RUN/nginx" "$RUN/mail"
+  rm -rf "$RUN/site"; mkdir -p "$RUN/site"
+  local f
+  for f in "$ROOT"/src/*; do [ "${f##*/}" = web.config ] || ln -s "$f" "$RUN/site/"; done
+  sed -e "s/127\.0\.0\.1,[0-9]*/127.0.0.1,$TDS_PORT/" -e "s|pickupDirectoryLocation=\"[^\"]*\"|pickupDirectoryLocation=\"$RUN/mail\"|" \
+    "$ROOT/src/web.config" >"$RUN/site/web.config"
   cat >"$RUN/nginx/nginx.conf" <<CONF
 daemon off;
 pid $RUN/nginx/nginx.pid;
@@ -61,7 +68,7 @@ http {
   server {
     listen 127.0.0.1:$WEB_PORT;
     location / {
-      root $ROOT/src;
+      root $RUN/site;
       index Main.aspx;
       fastcgi_pass 127.0.0.1:$FCGI_PORT;
       include /etc/nginx/fastcgi_params;
@@ -71,7 +78,7 @@ http {
   }
 }
 CONF
-  nohup fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
+  nohup fastcgi-mono-server4 /applications=/:"$RUN/site" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
     >"$RUN/fastcgi.log" 2>&1 &
   echo $! >"$RUN/fastcgi.pid"
   nohup nginx -c "$RUN/nginx/nginx.conf" >"$RUN/nginx/out.log" 2>&1 &

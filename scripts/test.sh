@@ -4,6 +4,7 @@ source "$(dirname "$0")/services.sh"
 TESTS="$ROOT/tests/FacAssetMgmt2.Tests"
 build_all
 dotnet build "$TESTS/FacAssetMgmt2.Tests.vbproj" -nologo -v q
+sed -i "s/127\.0\.0\.1,[0-9]*/127.0.0.1,$TDS_PORT/" "$TESTS/bin/FacAssetMgmt2.Tests.dll.config"   # the tests' own database: this run's
 stop_all
 trap stop_all EXIT INT TERM
 start_pg

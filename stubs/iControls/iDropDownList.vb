@@ -6,15 +6,8 @@ Namespace iControls
     Public Class iDropDownList
         Inherits DropDownList
 
-        ''' <summary>SQL Server connection string; empty means the "FacAssetMgmt" connection string.</summary>
-        Public Property ConnectionString As String
-            Get
-                Return If(CStr(ViewState("ConnectionString")), "")
-            End Get
-            Set(value As String)
-                ViewState("ConnectionString") = value
-            End Set
-        End Property
+        ''' <summary>SQL Server connection string; empty means the "FacAssetMgmt" connection string. Kept out of the page state.</summary>
+        Public Property ConnectionString As String = ""
 
         ''' <summary>Query giving the items (value and text columns).</summary>
         Public Property SQLString As String
@@ -47,14 +40,7 @@ Namespace iControls
     Public Class iRadioButtonList
         Inherits RadioButtonList
 
-        Public Property ConnectionString As String
-            Get
-                Return If(CStr(ViewState("ConnectionString")), "")
-            End Get
-            Set(value As String)
-                ViewState("ConnectionString") = value
-            End Set
-        End Property
+        Public Property ConnectionString As String = ""
 
         Public Property SQLString As String
             Get
@@ -84,14 +70,7 @@ Namespace iControls
     Public Class iCheckBoxList
         Inherits CheckBoxList
 
-        Public Property ConnectionString As String
-            Get
-                Return If(CStr(ViewState("ConnectionString")), "")
-            End Get
-            Set(value As String)
-                ViewState("ConnectionString") = value
-            End Set
-        End Property
+        Public Property ConnectionString As String = ""
 
         Public Property SQLString As String
             Get
