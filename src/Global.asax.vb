@@ -22,7 +22,7 @@ Public Class [Global]
         Dim pg As Page = TryCast(Context.Handler, Page)
         If pg IsNot Nothing Then
             AddHandler pg.Init, AddressOf AddPreviousPageLink
-            AddHandler pg.Init, AddressOf HookGeneratedGrids
+            AddHandler pg.Init, AddressOf HookPageControls
         End If
     End Sub
 
@@ -52,11 +52,11 @@ Public Class [Global]
     ' Mono's HtmlTextWriter also indents the line break that a multi-line TextBox writes before
     ' its text: inside a server-side table row the box then holds a tab, which posts back as
     ' text and grows on each postback. The cell of such a box renders its children unindented.
-    Private Shared Sub HookGeneratedGrids(ByVal sender As Object, ByVal e As EventArgs)
-        HookGrids(DirectCast(sender, Control))
+    Private Shared Sub HookPageControls(ByVal sender As Object, ByVal e As EventArgs)
+        HookControls(DirectCast(sender, Control))
     End Sub
 
-    Private Shared Sub HookGrids(ByVal parent As Control)
+    Private Shared Sub HookControls(ByVal parent As Control)
         For Each child As Control In parent.Controls
             Dim dg As DataGrid = TryCast(child, DataGrid)
             If dg IsNot Nothing AndAlso dg.AutoGenerateColumns AndAlso dg.Columns.Count = 0 Then
@@ -64,7 +64,7 @@ Public Class [Global]
             ElseIf TypeOf parent Is HtmlControls.HtmlTableCell AndAlso TypeOf child Is TextBox AndAlso DirectCast(child, TextBox).TextMode = TextBoxMode.MultiLine Then
                 parent.SetRenderMethodDelegate(AddressOf RenderUnindented)
             ElseIf child.HasControls() Then
-                HookGrids(child)
+                HookControls(child)
             End If
         Next
     End Sub
