@@ -142,6 +142,19 @@ Namespace Telerik.Web.UI
             End Set
         End Property
 
+        ''' <summary>
+        ''' A client function called, instead of a postback, when an appointment is clicked: fn(sender, args),
+        ''' where args.get_appointment().get_id() is the appointment's ID.
+        ''' </summary>
+        Public Property OnClientAppointmentClick As String
+            Get
+                Return VS("OnClientAppointmentClick", "")
+            End Get
+            Set(value As String)
+                ViewState("OnClientAppointmentClick") = value
+            End Set
+        End Property
+
         <PersistenceMode(PersistenceMode.InnerProperty)>
         Public ReadOnly Property ResourceTypes As ResourceTypeCollection
             Get
@@ -208,6 +221,9 @@ Namespace Telerik.Web.UI
             MyBase.PerformDataBinding(data)
             _bound = True
             _boundRange = RangeKey()
+            For Each sds As SqlDataSource In QuerySources()
+                ViewState("Query_" & sds.ID) = sds.SelectCommand
+            Next
             LoadResourceNames()
             Dim list As New List(Of Appointment)
             If data IsNot Nothing Then
@@ -288,14 +304,32 @@ Namespace Telerik.Web.UI
         End Sub
 
         ''' <summary>
-        ''' After an insert, update or delete, a scheduler bound through DataSourceID shows its data again,
-        ''' unless it was bound in this request or its SqlDataSource has no query yet (pages set it only when they load data).
+        ''' After an insert, update or delete that the page did not answer by binding again, a scheduler bound
+        ''' through DataSourceID shows its data as it now stands: the SqlDataSources whose query the page sets
+        ''' only when it loads data get back the queries last bound (kept in ViewState).
         ''' </summary>
         Private Sub RebindAfterEdit()
             If _bound OrElse DataSourceID.Length = 0 OrElse NamingContainer Is Nothing Then Return
-            Dim sds As SqlDataSource = TryCast(NamingContainer.FindControl(DataSourceID), SqlDataSource)
-            If sds Is Nothing OrElse sds.SelectCommand.Length > 0 Then RequiresDataBinding = True
+            For Each sds As SqlDataSource In QuerySources()
+                If sds.SelectCommand.Length = 0 Then sds.SelectCommand = VS("Query_" & sds.ID, "")
+            Next
+            RequiresDataBinding = True
         End Sub
+
+        ''' <summary>The SqlDataSources named by DataSourceID and the resource types.</summary>
+        Private Function QuerySources() As List(Of SqlDataSource)
+            Dim list As New List(Of SqlDataSource)
+            If NamingContainer Is Nothing Then Return list
+            Dim ids As New List(Of String) From {DataSourceID}
+            For Each rt As ResourceType In _resourceTypes
+                ids.Add(rt.DataSourceID)
+            Next
+            For Each id As String In ids
+                Dim sds As SqlDataSource = If(String.IsNullOrEmpty(id), Nothing, TryCast(NamingContainer.FindControl(id), SqlDataSource))
+                If sds IsNot Nothing Then list.Add(sds)
+            Next
+            Return list
+        End Function
 
         ''' <summary>The resource rows as last read, kept in ViewState so a postback that binds nothing still shows them.</summary>
         Private Shared Function PackResources(names As Dictionary(Of String, List(Of Resource))) As ArrayList
@@ -374,6 +408,7 @@ Namespace Telerik.Web.UI
                     RaiseEvent AppointmentClick(Me, New SchedulerEventArgs(FindAppointment(args(0))))
                 Case "delete"
                     Dim a As Appointment = FindAppointment(args(0))
+                    _bound = False ' a binding before the edit shows the old data
                     If AllowDelete AndAlso a.AllowEdit Then RaiseEvent AppointmentDelete(Me, New SchedulerCancelEventArgs(a))
                     RebindAfterEdit()
                 Case "update"
@@ -382,6 +417,7 @@ Namespace Telerik.Web.UI
                     Dim m As Appointment = a.CloneAppointment()
                     m.Start = ParseTime(args(1))
                     m.End = ParseTime(args(2))
+                    _bound = False ' a binding before the edit shows the old data
                     RaiseEvent AppointmentUpdate(Me, New AppointmentUpdateEventArgs(a, m))
                     RebindAfterEdit()
                 Case "insert"
@@ -390,6 +426,7 @@ Namespace Telerik.Web.UI
                     If args.Length > 3 AndAlso args(3).Length > 0 AndAlso _resourceTypes.Count > 0 Then
                         a.Resources.Add(New Resource(_resourceTypes(0).Name, args(3), args(3)))
                     End If
+                    _bound = False ' a binding before the edit shows the old data
                     RaiseEvent AppointmentInsert(Me, New SchedulerCancelEventArgs(a))
                     RebindAfterEdit()
             End Select
@@ -494,7 +531,9 @@ Namespace Telerik.Web.UI
                 End If
                 Dim id As String = Convert.ToString(a.ID)
                 writer.Write("<div class=""rsApt " & HttpUtility.HtmlAttributeEncode(a.CssClass) & """ title=""" & HttpUtility.HtmlAttributeEncode(a.ToolTip) & """>")
-                writer.Write("<a href=""javascript:void(0)"" onclick=""" & HttpUtility.HtmlAttributeEncode(PostBack("click:" & id) & ";return false;") & """>")
+                Dim click As String = If(OnClientAppointmentClick.Length = 0, PostBack("click:" & id),
+                    OnClientAppointmentClick & "(this,{get_appointment:function(){return {get_id:function(){return '" & HttpUtility.JavaScriptStringEncode(id) & "';}};}})")
+                writer.Write("<a href=""javascript:void(0)"" onclick=""" & HttpUtility.HtmlAttributeEncode(click & ";return false;") & """>")
                 writer.WriteEncodedText(a.Start.ToString("HH:mm") & "-" & a.End.ToString("HH:mm") & " " & a.Subject)
                 writer.Write("</a>")
                 If AllowEdit AndAlso a.AllowEdit Then

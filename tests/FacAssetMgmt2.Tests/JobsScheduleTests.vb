@@ -24,8 +24,8 @@ Public Class JobsScheduleTests
 
     Private Shared ReadOnly Tag As Func(Of String) = Function() "t9" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Private Shared ReadOnly Status As Func(Of Integer, String) = Function(id) CStr(Scalar("SELECT ApprovalStatus FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", id))
-    ' The appointment IDs a scheduler shows; a listing's row of one booking.
-    Private Shared ReadOnly Shown As Func(Of String, List(Of String)) = Function(html) Regex.Matches(html, "click:(\w+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+    ' The appointment IDs a scheduler shows (posted back on a click, or handed to the page's client handler); a listing's row of one booking.
+    Private Shared ReadOnly Shown As Func(Of String, List(Of String)) = Function(html) Regex.Matches(html, "(?:click:|get_id:function\(\){return &#39;)(\w+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
     Private Shared ReadOnly Row As Func(Of String, Integer, String) = Function(html, id) Regex.Match(html, "<tr>(?:(?!</tr>).)*?</td><td>" & id & "</td>.*?</tr>", RegexOptions.Singleline).Value
 
     ''' <summary>Posts a listing page back with the row of booking id ticked; the requestor box is posted empty, as a browser sends it.</summary>
@@ -216,6 +216,7 @@ Public Class JobsScheduleTests
         Try
             Dim web As New WebSession("admin"), q = "?Date=" & Day.ToString("yyyy-MM-dd")
             Assert.Contains("Schedule for: " & Day.ToString("d MMM yyyy"), web.Get(F & page & q & "&Print=1"))
+            Assert.DoesNotContain("lbnNext", web.Html)
             web.Get(F & page & "?Date=" & Day.AddDays(-1).ToString("yyyy-MM-dd"))
             web.PostBack("lbnNext")
             Assert.Equal({a.ToString()}, Shown(web.Html).Where(Function(x) x = a.ToString() OrElse x = p.ToString()).ToArray())
@@ -224,6 +225,7 @@ Public Class JobsScheduleTests
             web.PostBack("rsBookings", "delete:" & a)
             Assert.DoesNotContain("Exception", web.Html)
             Assert.Equal("C", Status(a))
+            Assert.DoesNotContain(a.ToString(), Shown(web.Html))
         Finally
             Drop(a, p)
         End Try
@@ -244,6 +246,26 @@ Public Class JobsScheduleTests
             Assert.Contains(b.ToString(), Shown(web.Html))
         Finally
             Drop(a, b)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WeekView_OpensABookingInTheFormAndCancelsIt()
+        Dim t = Tag(), web As New WebSession("admin")
+        JobsBookingTests.Book(web, Day.AddHours(8), Day.AddHours(9), "Seminar Room SR-102", t)
+        Dim id = CInt(Scalar("SELECT FacilityBookingID FROM tblFAFacilityBooking WHERE BookingTitle = @p0", t))
+        Try
+            web.Get(F & "FacBookingWeekly.aspx") : GoToDay(web, "Weekly")
+            web.PostBack("cbxShowPending", "", WebSession.Fields("cbxShowPending", "on"))
+            Assert.Contains(id.ToString(), Shown(web.Html))
+            Assert.Contains("OpenBooking(this,", web.Html)
+            Assert.Contains("window.open('BookingRequestForm.aspx?BKID=' + id", web.Html)
+            Assert.Contains(t, New WebSession("admin").Get(F & "BookingRequestForm.aspx?BKID=" & id))
+            web.PostBack("rsBookings", "delete:" & id)
+            Assert.Equal("C", Status(id))
+            Assert.DoesNotContain(id.ToString(), Shown(web.Html))
+        Finally
+            Drop(id)
         End Try
     End Sub
 

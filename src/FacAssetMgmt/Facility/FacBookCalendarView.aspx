@@ -16,7 +16,7 @@ function RefreshSchedule() { document.getElementById('hRefresh').value = '1'; __
 <div><asp:Label ID="lblPageTitle" runat="server" /></div>
 <div><asp:SqlDataSource ID="FABookingsDataSource" runat="server" ConnectionString="<%$ ConnectionStrings:FacAssetMgmt %>" ProviderName="System.Data.SqlClient" /></div>
 <div><asp:SqlDataSource ID="RoomsDataSource" runat="server" ConnectionString="<%$ ConnectionStrings:FacAssetMgmt %>" ProviderName="System.Data.SqlClient" /></div>
-<div><div id="divCtrls" runat="server" ></div></div>
+<div id="divCtrls" runat="server">
 <div><asp:RadioButtonList ID="rblCalView" runat="server" AutoPostBack="true" RepeatDirection="Horizontal">
 <asp:ListItem Value="F" Selected="True">Facilities I administer</asp:ListItem>
 <asp:ListItem Value="B">Facilities and bookings</asp:ListItem>
@@ -27,6 +27,7 @@ function RefreshSchedule() { document.getElementById('hRefresh').value = '1'; __
 <div><asp:LinkButton ID="lbnPrev" runat="server" Text="&lt; Prev" /></div>
 <div><asp:LinkButton ID="lbnToday" runat="server" Text="Today" /></div>
 <div><asp:LinkButton ID="lbnNext" runat="server" Text="Next &gt;" /></div>
+</div>
 <div><div id="divPrintHelp" runat="server" ></div></div>
 <div><telerik:RadScheduler ID="rsBookings" runat="server" DataSourceID="FABookingsDataSource" DataKeyField="FacilityBookingID" DataSubjectField="FacTime" DataStartField="DateFrom" DataEndField="DateTo" SelectedView="DayView" DayStartTime="07:00:00" DayEndTime="22:00:00" AllowInsert="false">
 <ResourceTypes>

@@ -6,6 +6,7 @@
 <asp:Literal ID="LitCss" runat="server" />
 <script type="text/javascript">
 function RefreshSchedule() { document.getElementById('hRefresh').value = '1'; __doPostBack('ReloadSchd', ''); }
+function OpenBooking(sender, args) { var id = args.get_appointment().get_id(); window.open('BookingRequestForm.aspx?BKID=' + id, 'Edit' + id, 'width=800,height=630,left=' + (screen.width - 800) / 2 + ',top=' + (screen.height - 630) / 2 + ',resizable=yes,scrollbars=yes,toolbar=no,status=yes'); }
 </script>
 </head>
 <body>
@@ -22,7 +23,7 @@ function RefreshSchedule() { document.getElementById('hRefresh').value = '1'; __
 <div><asp:LinkButton ID="lbClearCookie" runat="server" Text="Clear saved facilities" /></div>
 <div><asp:CheckBox ID="cbxShowPending" runat="server" AutoPostBack="true" Text="Show pending" /></div>
 <div><asp:Label ID="lblShowPending" runat="server" /></div>
-<div><telerik:RadScheduler ID="rsBookings" runat="server" DataSourceID="FABookingsDataSource" DataKeyField="FacilityBookingID" DataSubjectField="DisplayText" DataStartField="DateFrom" DataEndField="DateTo" SelectedView="WeekView" DayStartTime="07:00:00" DayEndTime="22:00:00" AllowInsert="false">
+<div><telerik:RadScheduler ID="rsBookings" runat="server" OnClientAppointmentClick="OpenBooking" AllowEdit="false" DataSourceID="FABookingsDataSource" DataKeyField="FacilityBookingID" DataSubjectField="DisplayText" DataStartField="DateFrom" DataEndField="DateTo" SelectedView="WeekView" DayStartTime="07:00:00" DayEndTime="22:00:00" AllowInsert="false">
 <ResourceTypes>
 <telerik:ResourceType Name="Facility" ForeignKeyField="FacilityID" KeyField="FacilityID" TextField="Facility" DataSourceID="RoomsDataSource" />
 </ResourceTypes>
