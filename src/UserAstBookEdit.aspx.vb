@@ -104,6 +104,7 @@ Public Class UserAstBookEdit
                 End If
                 lblReqDate.Text = Format(dr("RequestDate"), "d MMM yyyy, HH:mm")
                 lblReqBy.Text = IGWebAppSecure.Main.GetDisplayName(CInt(dr("RequestedBy")))
+                ViewState("RequestedBy") = CInt(dr("RequestedBy"))
                 cmbAsset.SelectedValue = NZStr(dr("AssetID"), "")
                 txtBookComments.Text = NZStr(dr("RequestComments"), "")
                 lblComments.Text = NZStr(dr("Comments"), "")
@@ -163,7 +164,7 @@ L1:
         'Validate page
         If Page.IsValid Then
             If AstBookID > 0 Then
-                UpdateAstBookReq(AstBookID, CType(cmbAsset.SelectedValue, Integer), dtTimeFrom.xDateTime, dtTimeTo.xDateTime, Nothing, -1, txtBookComments.Text, EmailError)
+                UpdateAstBookReq(AstBookID, CType(cmbAsset.SelectedValue, Integer), dtTimeFrom.xDateTime, dtTimeTo.xDateTime, Nothing, CInt(ViewState("RequestedBy")), txtBookComments.Text, EmailError)
             Else
                 AstBookID = AddNewAstBookReq(CType(cmbAsset.SelectedValue, Integer), dtTimeFrom.xDateTime, dtTimeTo.xDateTime, Nothing, -1, txtBookComments.Text, EmailError)
             End If
@@ -186,7 +187,7 @@ L1:
         'Validate page
         If Page.IsValid Then
             If AstBookID > 0 Then
-                UpdateAstBookReq(AstBookID, CType(cmbAsset.SelectedValue, Integer), dtTimeFrom.xDateTime, dtTimeTo.xDateTime, Nothing, -1, txtBookComments.Text, EmailError)
+                UpdateAstBookReq(AstBookID, CType(cmbAsset.SelectedValue, Integer), dtTimeFrom.xDateTime, dtTimeTo.xDateTime, Nothing, CInt(ViewState("RequestedBy")), txtBookComments.Text, EmailError)
             Else
                 AstBookID = AddNewAstBookReq(CType(cmbAsset.SelectedValue, Integer), dtTimeFrom.xDateTime, dtTimeTo.xDateTime, Nothing, -1, txtBookComments.Text, EmailError)
             End If

@@ -124,17 +124,22 @@ Public Class JobsFrontDeskTests
         Assert.DoesNotContain(Tag, New WebSession("admin").Get("/FacAssetMgmt/Asset/UserAssetHistory.aspx"))
     End Sub
 
-    <Fact>
-    Public Sub AssetBooking_RequestCancelResubmit_ThenAdminApproves()
-        Dim main = "/FacAssetMgmt/Asset/UserAstBookMain.aspx?FT=MIC&DF=" & Format(Day, "d MMM yyyy")
-        Dim req As New WebSession("requester")
+    ''' <summary>The requester asks for the test's asset on Day, 9 to 17, through UserAstBookMain's new-request link; the booking's ID.</summary>
+    Private Function RequestAsset(req As WebSession, main As String) As Integer
         req.Get(main)
         req.Get("/FacAssetMgmt/Asset/" & Link(req.Html, "UserAstBookEdit\.aspx\?DF="))
         Dim f = WebSession.Fields("cmbAsset", CStr(AssetID))
         f("dtFrom") = Format(Day, "d MM yyyy") : f("dtTimeFrom") = "09:00" : f("dtTo") = f("dtFrom") : f("dtTimeTo") = "17:00"
         f("txtBookComments") = "talk " & Tag
         req.PostBack(fields:=f, button:="btnUpdate")
-        Dim id = CInt(Scalar("SELECT AssetBookingID FROM tblFAAssetBooking WHERE AssetID=@p0", AssetID))
+        Return CInt(Scalar("SELECT AssetBookingID FROM tblFAAssetBooking WHERE AssetID=@p0", AssetID))
+    End Function
+
+    <Fact>
+    Public Sub AssetBooking_RequestCancelResubmit_ThenAdminApproves()
+        Dim main = "/FacAssetMgmt/Asset/UserAstBookMain.aspx?FT=MIC&DF=" & Format(Day, "d MMM yyyy")
+        Dim req As New WebSession("requester")
+        Dim id = RequestAsset(req, main)
         Assert.Equal(Day.AddHours(9), CDate(Scalar("SELECT DateFrom FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
 
         req.Get(main)
@@ -155,6 +160,32 @@ Public Class JobsFrontDeskTests
         Assert.Equal("A", CStr(Scalar("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
         admin.PostBack("cmbAstType", "", WebSession.Fields("cmbAstType", "MIC"))
         Assert.Matches("Requester One \(" & id & "\)</td><td colspan=""1"" style=""background-color:Green;"">", admin.Html)
+    End Sub
+
+    <Fact>
+    Public Sub AssetBooking_AdminResubmitsTheRequestersBooking_ItStaysTheRequesters()
+        Dim main = "/FacAssetMgmt/Asset/UserAstBookMain.aspx?FT=MIC&DF=" & Format(Day, "d MMM yyyy")
+        Dim req As New WebSession("requester")
+        Dim id = RequestAsset(req, main)
+        Dim admin As New WebSession("admin")
+        admin.Get(main.Replace("UserAstBookMain", "AdminAstBookMain"))
+        admin.Get("/FacAssetMgmt/Asset/" & Link(admin.Html, "UserAstBookEdit\.aspx\?ABID=" & id & "&"))
+        admin.PostBack(fields:=WebSession.Fields("dtTimeTo", "18:00"), button:="btnUpdate")
+        Assert.Equal(Day.AddHours(18), CDate(Scalar("SELECT DateTo FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
+        Assert.Matches("UserAstBookEdit\.aspx\?ABID=" & id & "&", req.Get(main))
+    End Sub
+
+    <Fact>
+    Public Sub AdminLoanHistory_AFilterMatchingNothing_ClearsTheGrid()
+        Dim web As New WebSession("admin")
+        web.Get("/FacAssetMgmt/FATracking.aspx")
+        web.PostBack("txtInput", "", WebSession.Fields("txtInput", "requester"))
+        web.PostBack("txtInput", "", WebSession.Fields("txtInput", "A" & AssetID & GenAstChkSum(AssetID)))
+        web.PostBack(fields:=WebSession.Fields("txtComments", "loan " & Tag), button:="btnUpdate")
+        web.Get("/FacAssetMgmt/Main.aspx")
+        web.Get("/FacAssetMgmt/Asset/AdminAstLoanHistory.aspx")
+        Assert.Contains("<td>loan " & Tag & "</td>", web.PostBack(button:="btnGenerate"))
+        Assert.DoesNotContain(Tag, web.PostBack(fields:=WebSession.Fields("dtFrom", "1 01 2020", "dtTo", "2 01 2020"), button:="btnGenerate"))
     End Sub
 
     <Theory>

@@ -8,11 +8,6 @@
 </head>
 <body>
 <form id="form1" runat="server">
-<div><asp:DataGrid ID="DataGrid1" runat="server" AutoGenerateColumns="true" AllowSorting="true" DataKeyField="FacilityUseID" PageSize="20">
-<Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Literal ID="litPopup" runat="server" /></ItemTemplate></asp:TemplateColumn>
-</Columns>
-</asp:DataGrid></div>
 <div><asp:Label ID="lblNoRecords" runat="server" /></div>
 <div><asp:LinkButton ID="lnkDefault" runat="server" Text="Save as default" /></div>
 <div><asp:Button ID="btnGenerate" runat="server" Text="Show" /></div>
@@ -35,6 +30,11 @@
 <asp:LinkButton ID="NextPage" runat="server" Text="Next" />
 <asp:LinkButton ID="LastPage" runat="server" Text="Last" />
 <asp:Label ID="lblTotalPages" runat="server" />
+<div><asp:DataGrid ID="DataGrid1" runat="server" AutoGenerateColumns="true" AllowSorting="true" DataKeyField="FacilityUseID" PageSize="20">
+<Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Literal ID="litPopup" runat="server" /></ItemTemplate></asp:TemplateColumn>
+</Columns>
+</asp:DataGrid></div>
 </asp:Panel></div>
 
 </form>
