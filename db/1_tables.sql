@@ -131,11 +131,13 @@ CREATE TABLE tblFAFacilities (
   ModifiedDate timestamp
 );
 
--- Area is mapped to UDF3 ('FMFieldMappings') and is the campus (UDF1) unless given; the Area column mirrors it.
+-- Area is mapped to UDF3 ('FMFieldMappings') and is the campus (UDF1) unless given; the Area column follows it.
+-- FacilityEdit writes every mapped field but fills only campus and level: an empty exam capacity (UDF4) keeps the stored one (none on insert).
 CREATE FUNCTION fa_facilities_sync() RETURNS trigger LANGUAGE plpgsql AS $$
 BEGIN
   NEW.UDF3 := COALESCE(NULLIF(NEW.UDF3, ''), NEW.UDF1);
-  NEW.Area := COALESCE(NULLIF(NEW.Area, ''), NEW.UDF3);
+  NEW.Area := NEW.UDF3;
+  NEW.UDF4 := COALESCE(NULLIF(NEW.UDF4, ''), OLD.UDF4);
   RETURN NEW;
 END $$;
 CREATE TRIGGER trFAFacilitiesSync BEFORE INSERT OR UPDATE ON tblFAFacilities

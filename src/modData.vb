@@ -191,16 +191,12 @@ Public Module modData
     End Sub
 
     ''' <summary>
-    ''' Adds "FieldName=literal" to an UPDATE's SET list. Raw: the text is already sanitised, so it
-    ''' is quoted for its type without doubling its quotes again.
+    ''' Adds "FieldName=literal" to an UPDATE's SET list. Raw text (the user-defined fields, passed as
+    ''' typed) is quoted like any other value, its quotes doubled.
     ''' </summary>
     Public Sub AddUpdField(ByRef UpdSQL As String, ByVal Value As Object, ByVal FieldName As String, ByVal Type As DBType, Optional ByVal Raw As Boolean = False)
         If Len(UpdSQL) > 0 Then UpdSQL &= ", "
-        If Raw AndAlso (Type = DBType.DBStringN OrElse Type = DBType.DBString) AndAlso Not (Value Is Nothing OrElse IsDBNull(Value)) Then
-            UpdSQL &= FieldName & "=" & IIf(Type = DBType.DBStringN, "N'", "'") & CStr(Value) & "'"
-        Else
-            UpdSQL &= FieldName & "=" & SQLQuotes(Value, Type)
-        End If
+        UpdSQL &= FieldName & "=" & SQLQuotes(Value, Type)
     End Sub
 
     ''' <summary>

@@ -72,11 +72,29 @@ Public Class JobsMasterDataTests
         Assert.Equal("{Everyone}|{Facility Admin}|1", Scalar("SELECT Target + '|' + AdminTarget + '|' + CAST(BarcodePrintQty AS varchar) FROM tblFAFacilities WHERE Facility = @p0", Tag))
     End Sub
 
+    ' Both edit pages refuse another facility's name with their message; FacilityEdit keeps the exam capacity it does not
+    ' show and takes a campus with an apostrophe, which the Area follows; AdminFacilityEdit stores the typed last-check date.
+    <Fact>
+    Public Sub FacilityEdits_RefuseTakenNames_KeepOtherFields_StoreTypedLastCheck()
+        Dim id = NewFacility(Tag, "SEM")
+        Exec("UPDATE tblFAFacilities SET UDF1 = 'North', UDF2 = 'B1', UDF4 = '25' WHERE FacilityID = @p0", id)
+        Dim web As New WebSession("admin")
+        web.Get("/FacAssetMgmt/Facility/FacilityEdit.aspx?FacID=" & id)
+        Assert.Contains("This facility ID is already used", web.PostBack(, , WebSession.Fields("txtFacID", "Seminar Room SR-101"), "btnSubmit"))
+        Assert.Contains("Facility updated.", web.PostBack(, , WebSession.Fields("txtFacID", Tag, "txtCampus", "St John's", "txtBlock", "L2"), "btnSubmit"))
+        Assert.Equal("St John's|L2|St John's|25", Scalar("SELECT UDF1 + '|' + UDF2 + '|' + Area + '|' + UDF4 FROM tblFAFacilities WHERE FacilityID = @p0", id))
+
+        web.Get("/FacAssetMgmt/Facility/AdminFacilityEdit.aspx?FID=" & id)
+        Assert.Contains("This facility name is already used", web.PostBack(, , WebSession.Fields("txtFacility", "Seminar Room SR-101"), "btnUpdate"))
+        web.PostBack(, , WebSession.Fields("txtFacility", Tag, "dtLastChecked", "2 03 2026", "dtTimeLastChecked", "14:30"), "btnUpdate")
+        Assert.Equal(#3/2/2026 2:30:00 PM#, Scalar("SELECT LastCheck FROM tblFAFacilities WHERE FacilityID = @p0", id))
+    End Sub
+
     <Fact>
     Public Sub FacilityReport_FramesTheReportForTheDates()
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Facility/FacilityReport.aspx")
-        Dim html = WebUtility.HtmlDecode(web.PostBack(, , WebSession.Fields("RID", "FACUSE", "txtdatefrom", "1 12 2026", "txtdateto", "31 12 2026"), "btnGen"))
+        Dim html = WebUtility.HtmlDecode(web.PostBack(, , WebSession.Fields("txtdatefrom", "1 12 2026", "txtdateto", "31 12 2026"), "btnGen"))
         Assert.Matches("<iframe[^>]*Src=""[^""]*RID%3DFACUSE[^""]*&@DateFrom=1 12 2026&@DateTo=31 12 2026""", html)
     End Sub
 

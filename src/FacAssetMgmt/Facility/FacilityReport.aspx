@@ -15,7 +15,7 @@
 <div><asp:Label ID="lbldateto" runat="server" /></div>
 <div><asp:TextBox ID="txtdateto" runat="server" /></div>
 <div><asp:Button ID="btnGen" runat="server" Text="Generate" /></div>
-<div><input type="hidden" id="RID" runat="server" /></div>
+<div><input type="hidden" id="RID" runat="server" value="FACUSE" /></div>
 <div><iframe id="rptframe" runat="server" width="100%" height="600"></iframe></div>
 
 </form>
