@@ -83,16 +83,15 @@ Public Class AdminAssetMain
         ' Row 0 is the Add New Asset row, added before Fill, which is why the loop below starts at
         ' 1.
         DR = DS.Tables(0).NewRow()
-        ' The current sort goes on in the query string, the same SF and SD that Page_Load reads
-        ' back.
-        DR(0) = "SPANALL<IMG SRC='../images/plus.gif'><A HREF='AssetEdit.aspx?SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>Add New Asset</A>"
+        ' AssetEdit opens in a popup that closes itself after saving, so the list stays open.
+        DR(0) = "SPANALL<IMG SRC='../images/plus.gif'>" & JSPopupWindowHTML("AssetEdit.aspx", "AstEdit", "Add New Asset", 700, 600, True, True)
         DS.Tables(0).Rows.Add(DR)
         DR = Nothing
 
         DA.Fill(DS.Tables(0))
 
         For intRow = 1 To DS.Tables(0).Rows.Count - 1
-            DS.Tables(0).Rows(intRow)(0) = "<A HREF='AssetEdit.aspx?AstID=" & DS.Tables(0).Rows(intRow)("AssetID") & "&SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>Edit</A>" &
+            DS.Tables(0).Rows(intRow)(0) = JSPopupWindowHTML("AssetEdit.aspx?AstID=" & DS.Tables(0).Rows(intRow)("AssetID"), "AstEdit" & DS.Tables(0).Rows(intRow)("AssetID"), "Edit", 700, 600, True, True) &
                       "&nbsp/&nbsp<A HREF='AdminAstLoanHistory.aspx?AID=" & DS.Tables(0).Rows(intRow)("AssetID") & "&SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>History</A>"
             ' For example, AssetID 42 shows as A000042 followed by GenAstChkSum(42).
             DS.Tables(0).Rows(intRow)("Asset ID") = "A" & Format(CInt(DS.Tables(0).Rows(intRow)("AssetID")), "000000") & GenAstChkSum(CInt(DS.Tables(0).Rows(intRow)("AssetID")))

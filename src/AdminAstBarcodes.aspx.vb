@@ -87,7 +87,7 @@ Public Class AdminAstBarcodes
         DA.Fill(DS.Tables(0))
 
         For i = 0 To DS.Tables(0).Rows.Count - 1
-            DS.Tables(0).Rows(i).Item(0) = "<A HREF='AssetEdit.aspx?AstID=" & DS.Tables(0).Rows(i).Item("AssetID") & "&SF=" & ViewState("SF") & "&SD=" & ViewState("SD") & "'>Edit</A>"
+            DS.Tables(0).Rows(i).Item(0) = JSPopupWindowHTML("AssetEdit.aspx?AstID=" & DS.Tables(0).Rows(i).Item("AssetID"), "AstEdit" & DS.Tables(0).Rows(i).Item("AssetID"), "Edit", 700, 600, True, True)
             ' AssetID 42 gives "A000042" followed by GenAstChkSum(42).
             DS.Tables(0).Rows(i).Item("Asset ID") = "A" & Format(CInt(DS.Tables(0).Rows(i).Item("AssetID")), "000000") & _
                     GenAstChkSum(CInt(DS.Tables(0).Rows(i).Item("AssetID")))

@@ -20,6 +20,7 @@ Public Class AssetEdit
     Protected WithEvents txtFacilityID As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents txtRoleID As Global.iContact.iContactPickerACTB
     Protected WithEvents txtRemarks As Global.System.Web.UI.WebControls.TextBox
+    Protected WithEvents txtPrintQty As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents ddlStatus As Global.iControls.iDropDownList
     Protected WithEvents lblError As Global.System.Web.UI.WebControls.Label
     Protected WithEvents vsThisPage As Global.System.Web.UI.WebControls.ValidationSummary
@@ -60,9 +61,9 @@ Public Class AssetEdit
         Dim aType As String
 
         If AssetID > 0 Then
-            sSQL = "SELECT Asset, AssetType , AssetStatus, RefDoc, DateIn, A.Remarks, Item, A.Details, UnitCost, SupplierRoleID, F.Facility " &
+            sSQL = "SELECT Asset, AssetType , AssetStatus, RefDoc, DateIn, A.Remarks, Item, A.Details, UnitCost, SupplierRoleID, F.Facility, A.BarcodePrintQty " &
                    "FROM tblFAAssets A " &
-                   "LEFT OUTER JOIN tblFAFacilities F ON A.FacilityID = F.FacilityID " &
+                   "LEFT OUTER JOIN tblFAFacilities F ON A.FacilityID = F.FacilityID AND F.FacilityID > 0 " &
                    "WHERE AssetID = " & SQLQuotes(AssetID, DBType.DBNumeric)
 
             dt = New DataTable
@@ -84,6 +85,7 @@ Public Class AssetEdit
                 txtPORef.Text = NZStr(dr("RefDoc"), "")
                 txtPODate.xDate = NZDate(dr("DateIn"), DateTime.MinValue)
                 txtRemarks.Text = NZStr(dr("Remarks"), "")
+                txtPrintQty.Text = NZInt(dr("BarcodePrintQty"), 0)
                 dr = Nothing
             End If
 
@@ -123,6 +125,7 @@ Public Class AssetEdit
                                                    sqlFAMgmtFunctions.GetFacilityID(txtFacilityID.Text), txtPODate.xDate,
                                                    txtPORef.Text, Nothing, txtItem.Text, txtDetails.Text, txtRemarks.Text,
                                                    NZDbl(txtUnitCost.Text, 0), txtRoleID.RoleID, Nothing, Nothing, 1, -1, lblError.Text, True) <> 0 Then
+                    sqlFAMgmtFunctions.SetAstBarcodePrintQty(AssetID, NZInt(txtPrintQty.Text, 0))
                     sqlFAMgmtFunctions.CloseWindow(Page, "Asset updated.", True, CStr(AssetID))
                 End If
             Else
@@ -133,6 +136,7 @@ Public Class AssetEdit
                                                    txtPORef.Text, Nothing, txtItem.Text, txtDetails.Text, txtRemarks.Text,
                                                    NZDbl(txtUnitCost.Text, 0), txtRoleID.RoleID, Nothing, Nothing, 1, -1, lblError.Text)
                 If AssetID > 0 Then
+                    sqlFAMgmtFunctions.SetAstBarcodePrintQty(AssetID, NZInt(txtPrintQty.Text, 0))
                     sqlFAMgmtFunctions.CloseWindow(Page, "Asset saved.", True, CStr(AssetID))
                 End If
             End If

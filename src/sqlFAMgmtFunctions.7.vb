@@ -149,7 +149,7 @@ err_Swap:
 	Friend Sub SaveReferrer(vs As System.Web.UI.StateBag)
 		'*** Cache the Query String initially specified in order to
 		'*** return to the current page with its intial view state of the currently displayed item
-		vs("referrer") = HttpContext.Current.Request.UrlReferrer.GetLeftPart(UriPartial.Path)
+		vs("referrer") = If(HttpContext.Current.Request.UrlReferrer Is Nothing, "../Main.aspx", HttpContext.Current.Request.UrlReferrer.GetLeftPart(UriPartial.Path))
 		' This is the query string of the current request, not of the referrer; BackToReferrer
 		' appends it to the referrer's path.
 		vs("qs") = HttpContext.Current.Request.ServerVariables("QUERY_STRING")

@@ -11,6 +11,25 @@ function FocusControl(id) { var c = document.getElementById(id); if (c) { c.focu
 </head>
 <body>
 <form id="form1" runat="server">
+<div><asp:Label ID="lblTitle" runat="server" Text="Front desk" /></div>
+<div><asp:Label ID="Label1" runat="server" Text="Code or user name:" /> <asp:TextBox ID="txtInput" runat="server" AutoPostBack="true" /></div>
+<div><asp:Label ID="lblStatus" runat="server" /></div>
+<div><asp:Label ID="lblHelp" runat="server" /></div>
+<asp:Panel ID="pnlUI" runat="server">
+<div>User: <asp:Label ID="lblUserDetails" runat="server" /></div>
+<div><asp:Label ID="lblHLink" runat="server" /></div>
+<div>Held now:</div>
+<div><asp:DataGrid ID="Datagrid1" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:BoundColumn DataField="[' ']" HeaderText=" " />
+<asp:BoundColumn DataField="Type" HeaderText="Type" />
+<asp:BoundColumn DataField="Description" HeaderText="Description" />
+<asp:BoundColumn DataField="Start Date" HeaderText="Start Date" />
+<asp:BoundColumn DataField="Due Date" HeaderText="Due Date" />
+<asp:BoundColumn DataField="Comments" HeaderText="Comments" />
+</Columns>
+</asp:DataGrid></div>
+<div>Approved bookings:</div>
 <div><asp:DataGrid ID="Datagrid2" runat="server" AutoGenerateColumns="false">
 <Columns>
 <asp:BoundColumn DataField="[' ']" HeaderText=" " />
@@ -22,24 +41,7 @@ function FocusControl(id) { var c = document.getElementById(id); if (c) { c.focu
 <asp:BoundColumn DataField="Comments" HeaderText="Comments" />
 </Columns>
 </asp:DataGrid></div>
-<div><asp:DataGrid ID="Datagrid1" runat="server" AutoGenerateColumns="false">
-<Columns>
-<asp:BoundColumn DataField="[' ']" HeaderText=" " />
-<asp:BoundColumn DataField="Type" HeaderText="Type" />
-<asp:BoundColumn DataField="Description" HeaderText="Description" />
-<asp:BoundColumn DataField="Start Date" HeaderText="Start Date" />
-<asp:BoundColumn DataField="Due Date" HeaderText="Due Date" />
-<asp:BoundColumn DataField="Comments" HeaderText="Comments" />
-</Columns>
-</asp:DataGrid></div>
-<div><asp:Label ID="lblUserDetails" runat="server" /></div>
-<div><asp:Panel ID="pnlUI" runat="server" /></div>
-<div><asp:Label ID="lblStatus" runat="server" /></div>
-<div><asp:Label ID="lblHLink" runat="server" /></div>
-<div><asp:TextBox ID="txtInput" runat="server" AutoPostBack="true" /></div>
-<div><asp:Label ID="lblHelp" runat="server" /></div>
-<div><asp:Label ID="Label1" runat="server" /></div>
-<div><asp:Label ID="lblTitle" runat="server" /></div>
+</asp:Panel>
 
 </form>
 </body>

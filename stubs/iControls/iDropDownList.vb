@@ -29,9 +29,24 @@ Namespace iControls
             End Set
         End Property
 
-        ''' <summary>Replaces the items with the rows of the query, after a blank item when AddBlank.</summary>
+        Private pendingValue As String
+
+        ''' <summary>A value set while the list is still empty is kept until Populate brings its item.</summary>
+        Public Overrides Property SelectedValue As String
+            Get
+                Return MyBase.SelectedValue
+            End Get
+            Set(value As String)
+                If Items.Count = 0 Then pendingValue = value
+                MyBase.SelectedValue = value
+            End Set
+        End Property
+
+        ''' <summary>Replaces the items with the rows of the query, after a blank item when AddBlank, and selects a value set before.</summary>
         Public Sub Populate(AddBlank As Boolean, Optional BlankText As String = "", Optional BlankValue As String = "")
             ListPopulator.Fill(Me, ConnectionString, SQLString, LookupCat, AddBlank, BlankText, BlankValue)
+            If pendingValue IsNot Nothing AndAlso Items.FindByValue(pendingValue) IsNot Nothing Then MyBase.SelectedValue = pendingValue
+            pendingValue = Nothing
         End Sub
     End Class
 

@@ -102,6 +102,12 @@ Public Class JobsMasterDataTests
         Assert.Contains(Tag & " first", file)
         Assert.Contains(Tag & " second", file)
         Assert.Contains("Needs a new lamp", file)
+
+        ' An asset saved with no location can be saved again.
+        web.Get("/FacAssetMgmt/Asset/AssetEdit.aspx?AstID=" & id)
+        web.PostBack(, , WebSession.Fields("txtFacilityID", "", "ddlStatus", "I", "txtDetails", ""), "btnSubmit")
+        web.Get("/FacAssetMgmt/Asset/AssetEdit.aspx?AstID=" & id)
+        Assert.Contains("Asset updated.", web.PostBack(, , WebSession.Fields("txtDetails", ""), "btnSubmit"))
     End Sub
 
     <Fact>
@@ -121,23 +127,28 @@ Public Class JobsMasterDataTests
         Dim web As New WebSession("admin")
         Dim html = web.Get("/FacAssetMgmt/Asset/AdminAssetMain.aspx")
         Assert.Contains("<td>A" & id.ToString("000000") & sqlFAMgmtFunctions.GenAstChkSum(id) & "</td><td>" & Tag & "</td>", html)
-        web.Get("/FacAssetMgmt/Asset/" & Regex.Match(html, "HREF='(AssetEdit\.aspx\?AstID=" & id & "&[^']*)'").Groups(1).Value)
+        web.Get("/FacAssetMgmt/Asset/" & Regex.Match(html, "window.open\('(AssetEdit\.aspx\?AstID=" & id & ")'").Groups(1).Value)
         Assert.Equal(Tag, WebSession.FormFields(web.Html)("txtAssetID"))
     End Sub
 
-    ' Jobs 9 and 10: queue labels, print them, and scan the printed codes at the front desk; then clear the queues.
+    ' Jobs 9 and 10: queue labels on the edit pages, open the queues by their address, print them, and scan the
+    ' printed codes at the front desk; then clear the queues.
     <Fact>
     Public Sub BarcodeLabels_PrintCodesThatFATrackingTakes()
         Dim facility = NewFacility(Tag, "SEM")
-        Dim asset = CInt(Scalar("INSERT INTO tblFAAssets (Asset, AssetType, AssetStatus, RefDoc, FacilityID, BarcodePrintQty) VALUES (@p0, 'CAM', 'A', @p0, @p1, 2); SELECT SCOPE_IDENTITY();", Tag, facility))
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Facility/AdminFacilityMain.aspx")
         web.Get("/FacAssetMgmt/Facility/AdminFacilityEdit.aspx?FID=" & facility)
         web.PostBack(, , WebSession.Fields("txtPrintQty", "2", "txtDetails", ""), "btnUpdate")
+        web.Get("/FacAssetMgmt/Asset/AssetEdit.aspx")
+        Assert.Contains("Asset saved.", web.PostBack(, , WebSession.Fields("ddlAssetType", "CAM", "txtItem", "Camera", "txtDetails", "", "txtRemarks", "", "txtPORef", Tag,
+            "txtPODate", Tomorrow.ToString("d MM yyyy"), "txtFacilityID", Tag, "ddlStatus", "A", "txtPrintQty", "2"), "btnSubmit"))
+        Dim asset = CInt(Scalar("SELECT AssetID FROM tblFAAssets WHERE RefDoc = @p0", Tag)), code = CStr(Scalar("SELECT Asset FROM tblFAAssets WHERE RefDoc = @p0", Tag))
 
         For Each page In {"Facility/AdminFacBarcodes.aspx", "Asset/AdminAstBarcodes.aspx"}
+            web = New WebSession("admin")
             web.Get("/FacAssetMgmt/" & page)
-            Dim label = Regex.Match(web.PostBack(, , , "btnPrint"), "<td>\*([AF]\d+[A-Z])\*</td><td>" & Tag & " - ").Groups(1).Value
+            Dim label = Regex.Match(web.PostBack(, , , "btnPrint"), "<td>\*([AF]\d+[A-Z])\*</td><td>(" & Tag & "|" & code & ") - ").Groups(1).Value
             Dim scan As New WebSession("admin")
             scan.Get("/FacAssetMgmt/FATracking.aspx")
             scan.PostBack("txtInput", , WebSession.Fields("txtInput", "requester"))
@@ -182,6 +193,10 @@ Public Class JobsMasterDataTests
         Assert.DoesNotMatch(">[^Z<][^<]*</a>", Regex.Match(html, "id=""DataGrid1"".*?</table>", RegexOptions.Singleline).Value)
         html = web.PostBack(Regex.Match(html, "__doPostBack\(&#39;([^&]*lnkBtn)&#39;,&#39;&#39;\)"">Z" & Tag & "<").Groups(1).Value)
         Assert.Contains("forms[0]['txtAsset_txtDisplay'].value = 'Z" & Tag & "';window.opener.document.forms[0]['txtAsset_hfld'].value = '" & asset & "';", html)
+        ' "Save as default" keeps the type and the letter for the next opening.
+        web.PostBack("lnkDefault")
+        Dim form = WebSession.FormFields(web.Get("/FacAssetMgmt/Pickers/AssetPicker.aspx?tid=t&hid=h&Tgt=0"))
+        Assert.Equal("MIC|Z", form("cmbType") & "|" & form("cmbAlpha"))
     End Sub
 
     ' The picker's free-time filter: only an approved booking overlapping the window hides a facility.

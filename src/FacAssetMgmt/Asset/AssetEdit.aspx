@@ -8,18 +8,18 @@
 </head>
 <body>
 <form id="form1" runat="server">
-<div><asp:TextBox ID="txtAssetID" runat="server" /></div>
-<div><ic:iDropDownList ID="ddlAssetType" runat="server" LookupCat="ASTTYPE" /></div>
-<div><asp:TextBox ID="txtItem" runat="server" /></div>
-<div><asp:TextBox ID="txtDetails" runat="server" TextMode="MultiLine" Rows="3" /></div>
-<div><asp:TextBox ID="txtUnitCost" runat="server" /></div>
-<div><asp:TextBox ID="txtPORef" runat="server" /></div>
-<div><date:DateTextBox ID="txtPODate" runat="server" /></div>
-<div><asp:CustomValidator ID="cvFacID" runat="server" EnableClientScript="false" ErrorMessage="*" Display="Dynamic" /></div>
-<div><asp:TextBox ID="txtFacilityID" runat="server" /></div>
-<div><ict:iContactPickerACTB ID="txtRoleID" runat="server" /></div>
-<div><asp:TextBox ID="txtRemarks" runat="server" TextMode="MultiLine" Rows="3" /></div>
-<div><ic:iDropDownList ID="ddlStatus" runat="server" LookupCat="ASTSTAT" /></div>
+<div>Asset code <asp:TextBox ID="txtAssetID" runat="server" /></div>
+<div>Asset type <ic:iDropDownList ID="ddlAssetType" runat="server" LookupCat="ASTTYPE" /></div>
+<div>Item <asp:TextBox ID="txtItem" runat="server" /></div>
+<div>Details <asp:TextBox ID="txtDetails" runat="server" TextMode="MultiLine" Rows="3" /></div>
+<div>Unit cost <asp:TextBox ID="txtUnitCost" runat="server" /></div>
+<div>PO no <asp:TextBox ID="txtPORef" runat="server" /></div>
+<div>PO date <date:DateTextBox ID="txtPODate" runat="server" /></div>
+<div>Location <asp:TextBox ID="txtFacilityID" runat="server" /> <asp:CustomValidator ID="cvFacID" runat="server" EnableClientScript="false" ErrorMessage="No facility has that name" Display="Dynamic" /></div>
+<div>Supplier <ict:iContactPickerACTB ID="txtRoleID" runat="server" /></div>
+<div>Remarks <asp:TextBox ID="txtRemarks" runat="server" TextMode="MultiLine" Rows="3" /></div>
+<div>Labels to print <asp:TextBox ID="txtPrintQty" runat="server" /></div>
+<div>Status <ic:iDropDownList ID="ddlStatus" runat="server" LookupCat="ASTSTAT" /></div>
 <div><asp:Label ID="lblError" runat="server" /></div>
 <div><asp:ValidationSummary ID="vsThisPage" runat="server" EnableClientScript="false" /></div>
 <div><asp:Button ID="btnSubmit" runat="server" Text="Save" /></div>
