@@ -97,10 +97,10 @@ INSERT INTO tblAccessLinks (LinkURL, Target) VALUES
   ('/FacAssetMgmt/Asset/UserAstBookMain.aspx', '{Everyone}'),
   ('/FacAssetMgmt/Asset/UserAssetHistory.aspx', '{Everyone}');
 
--- ---------------------------------------------------------------- facilities (0 = unassigned placeholder), assets
+-- ---------------------------------------------------------------- facilities (0 = unassigned placeholder, nameless: an asset without a location reloads with an empty one), assets
 INSERT INTO tblFAFacilities (FacilityID, Facility, FacilityStatus, FacilityType, CanAssign, AutoApprove, BookingNotification,
                              Location, Capacity, SeatingCapacity, Details, Owner, Target, AdminTarget, UDF1, UDF2, UDF4, CreatedBy, CreatedDate) VALUES
-  (0, '(Unassigned)', 'X', 'All', 0, 0, 0, NULL, NULL, NULL, 'Placeholder for bookings without a facility', NULL, '', '{Facility Admin}', NULL, NULL, NULL, 1, '2026-01-01'),
+  (0, '', 'X', 'All', 0, 0, 0, NULL, NULL, NULL, 'Placeholder for bookings without a facility', NULL, '', '{Facility Admin}', NULL, NULL, NULL, 1, '2026-01-01'),
   (1, 'Seminar Room SR-101', 'A', 'SEM', 1, 0, 1, 'North\B1', 30, 30, 'Seminar Room 101', 1, '{Everyone}', '{Facility Admin}', 'North', 'B1', '20', 1, '2026-01-01'),
   (2, 'Seminar Room SR-102', 'A', 'SEM', 1, 0, 0, 'North\B1', 40, 40, 'Seminar Room 102', 1, '{Everyone}', '{Facility Admin}', 'North', 'B1', '25', 1, '2026-01-01'),
   (3, 'Lecture Theatre LT-A', 'A', 'LT', 0, 0, 0, 'South\A', 120, 120, 'Lecture Theatre A', 1, '{Everyone}', '{Facility Admin}', 'South', 'A', '80', 1, '2026-01-01'),

@@ -61,9 +61,9 @@ Public Class AssetEdit
         Dim aType As String
 
         If AssetID > 0 Then
-            sSQL = "SELECT Asset, AssetType , AssetStatus, RefDoc, DateIn, A.Remarks, Item, A.Details, UnitCost, SupplierRoleID, F.Facility, A.BarcodePrintQty " &
+            sSQL = "SELECT Asset, AssetType , AssetStatus, RefDoc, DateIn, A.Remarks, Item, A.Details, UnitCost, SupplierRoleID, F.Facility " &
                    "FROM tblFAAssets A " &
-                   "LEFT OUTER JOIN tblFAFacilities F ON A.FacilityID = F.FacilityID AND F.FacilityID > 0 " &
+                   "LEFT OUTER JOIN tblFAFacilities F ON A.FacilityID = F.FacilityID " &
                    "WHERE AssetID = " & SQLQuotes(AssetID, DBType.DBNumeric)
 
             dt = New DataTable
@@ -85,7 +85,11 @@ Public Class AssetEdit
                 txtPORef.Text = NZStr(dr("RefDoc"), "")
                 txtPODate.xDate = NZDate(dr("DateIn"), DateTime.MinValue)
                 txtRemarks.Text = NZStr(dr("Remarks"), "")
-                txtPrintQty.Text = NZInt(dr("BarcodePrintQty"), 0)
+                Using cn As New SqlClient.SqlConnection(ConnStr), cmd As New SqlClient.SqlCommand("SELECT BarcodePrintQty FROM tblFAAssets WHERE AssetID = @AssetID", cn)
+                    cmd.Parameters.AddWithValue("@AssetID", AssetID)
+                    cn.Open()
+                    txtPrintQty.Text = NZInt(cmd.ExecuteScalar(), 0)
+                End Using
                 dr = Nothing
             End If
 
