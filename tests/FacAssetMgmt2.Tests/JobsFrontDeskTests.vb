@@ -124,9 +124,16 @@ Public Class JobsFrontDeskTests
         Assert.DoesNotContain(Tag, New WebSession("admin").Get("/FacAssetMgmt/Asset/UserAssetHistory.aspx"))
     End Sub
 
+    ' The requester's asset bookings of the test's asset type on Day.
+    Private ReadOnly Property AstBookMain As String
+        Get
+            Return "/FacAssetMgmt/Asset/UserAstBookMain.aspx?FT=MIC&DF=" & Format(Day, "d MMM yyyy")
+        End Get
+    End Property
+
     ''' <summary>The requester asks for the test's asset on Day, 9 to 17, through UserAstBookMain's new-request link; the booking's ID.</summary>
-    Private Function RequestAsset(req As WebSession, main As String) As Integer
-        req.Get(main)
+    Private Function RequestAsset(req As WebSession) As Integer
+        req.Get(AstBookMain)
         req.Get("/FacAssetMgmt/Asset/" & Link(req.Html, "UserAstBookEdit\.aspx\?DF="))
         Dim f = WebSession.Fields("cmbAsset", CStr(AssetID))
         f("dtFrom") = Format(Day, "d MM yyyy") : f("dtTimeFrom") = "09:00" : f("dtTo") = f("dtFrom") : f("dtTimeTo") = "17:00"
@@ -137,12 +144,11 @@ Public Class JobsFrontDeskTests
 
     <Fact>
     Public Sub AssetBooking_RequestCancelResubmit_ThenAdminApproves()
-        Dim main = "/FacAssetMgmt/Asset/UserAstBookMain.aspx?FT=MIC&DF=" & Format(Day, "d MMM yyyy")
         Dim req As New WebSession("requester")
-        Dim id = RequestAsset(req, main)
+        Dim id = RequestAsset(req)
         Assert.Equal(Day.AddHours(9), CDate(Scalar("SELECT DateFrom FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
 
-        req.Get(main)
+        req.Get(AstBookMain)
         Dim edit = "/FacAssetMgmt/Asset/" & Link(req.Html, "UserAstBookEdit\.aspx\?ABID=" & id & "&")
         req.Get(edit)
         Assert.Equal("Pending", WebSession.Label(req.Html, "lblStatus"))
@@ -154,7 +160,7 @@ Public Class JobsFrontDeskTests
         Assert.Equal("P", CStr(Scalar("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
 
         Dim admin As New WebSession("admin")
-        admin.Get(main.Replace("UserAstBookMain", "AdminAstBookMain"))
+        admin.Get(AstBookMain.Replace("UserAstBookMain", "AdminAstBookMain"))
         admin.Get("/FacAssetMgmt/Asset/" & Link(admin.Html, "AdminAstBookMain\.aspx\?APP=" & id & "&"))
         Assert.Equal("BookingID " & id & " successfully approved", WebSession.Label(admin.Html, "lblResultMsg"))
         Assert.Equal("A", CStr(Scalar("SELECT ApprovalStatus FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
@@ -164,15 +170,14 @@ Public Class JobsFrontDeskTests
 
     <Fact>
     Public Sub AssetBooking_AdminResubmitsTheRequestersBooking_ItStaysTheRequesters()
-        Dim main = "/FacAssetMgmt/Asset/UserAstBookMain.aspx?FT=MIC&DF=" & Format(Day, "d MMM yyyy")
         Dim req As New WebSession("requester")
-        Dim id = RequestAsset(req, main)
+        Dim id = RequestAsset(req)
         Dim admin As New WebSession("admin")
-        admin.Get(main.Replace("UserAstBookMain", "AdminAstBookMain"))
+        admin.Get(AstBookMain.Replace("UserAstBookMain", "AdminAstBookMain"))
         admin.Get("/FacAssetMgmt/Asset/" & Link(admin.Html, "UserAstBookEdit\.aspx\?ABID=" & id & "&"))
         admin.PostBack(fields:=WebSession.Fields("dtTimeTo", "18:00"), button:="btnUpdate")
         Assert.Equal(Day.AddHours(18), CDate(Scalar("SELECT DateTo FROM tblFAAssetBooking WHERE AssetBookingID=@p0", id)))
-        Assert.Matches("UserAstBookEdit\.aspx\?ABID=" & id & "&", req.Get(main))
+        Assert.Matches("UserAstBookEdit\.aspx\?ABID=" & id & "&", req.Get(AstBookMain))
     End Sub
 
     <Fact>
