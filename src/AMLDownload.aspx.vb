@@ -23,6 +23,7 @@ Public Class AMLDownload
             ' Count bytes in UTF-8, not characters: "é" is 1 character but 2 bytes.
             Response.AddHeader("Content-Length", CStr(Response.ContentEncoding.GetByteCount(sw.ToString)))
             Response.Write(sw.ToString())
+            Response.End()
 
         End If
     End Sub
