@@ -48,7 +48,7 @@ Public Class AdminAstBarcodes
                 ViewState("SF") = "tblFAAssets.AssetID"
             End If
             If Len(Request.QueryString("SD")) > 0 AndAlso (UCase(Request.QueryString("SD")) = "ASC" OrElse UCase(Request.QueryString("SD")) = "DESC") Then
-                ViewState("SD") = Request.QueryString("SD")
+                ViewState("SD") = UCase(Request.QueryString("SD"))
             Else
                 ViewState("SD") = "ASC"
             End If
