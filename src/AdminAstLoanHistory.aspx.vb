@@ -83,6 +83,7 @@ Public Class AdminAstLoanHistory
             ElseIf Len(Request.QueryString("UID")) > 0 Then
                 UserSettings(False)
                 chkUser.Checked = True
+                chkAsset.Checked = False
                 btnBack.Visible = True
                 txtUser.LoginID = Request.QueryString("UID")
                 ShowData()
