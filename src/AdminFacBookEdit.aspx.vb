@@ -89,8 +89,8 @@ Public Class AdminFacBookEdit
     End Sub
 
     Private Sub LoadInitialData(Optional ByVal FacilityBookingID As Integer = 0)
-        ' Any error jumps to ExitHere, which closes the connection. The error is not reported, and
-        ' the fields keep whatever was loaded before it.
+        ' Any error is reported in the validation summary and hides the save buttons, then jumps to
+        ' ExitHere, which closes the connection.
         On Error GoTo ErrHandler
         Dim cmd As New SqlClient.SqlCommand("SELECT FacilityID, DateFrom, DateTo, RequestDate, " & _
                             "RequestedBy, RequestComments, ApprovalStatus, ProcessedDate, ProcessedBy, Comments, CaseID" & _
@@ -175,6 +175,11 @@ ExitHere:
         Exit Sub
 
 ErrHandler:
+        cValidate.ErrorMessage = "The facility booking could not be loaded"
+        cValidate.IsValid = False
+        cValidate.Display = Web.UI.WebControls.ValidatorDisplay.None
+        btnApprove.Visible = False
+        btnDeny.Visible = False
         GoTo ExitHere
     End Sub
 
