@@ -204,7 +204,8 @@ Partial Public Class AdminFacBookMain2
             SQL = "SELECT FacilityID, DateFrom, DateTo, ApprovalStatus FROM tblFAFacilityBooking " &
             "WHERE (FacilityID=@FacilityID) " &
             "AND (ApprovalStatus='A') AND (((DateTo>=@StartDate) AND (DateTo<@EndDate)) " &
-            "OR ((DateFrom>=@StartDate) AND (DateFrom<@EndDate)))"
+            "OR ((DateFrom>=@StartDate) AND (DateFrom<@EndDate)) " &
+            "OR ((DateFrom<@StartDate) AND (DateTo>=@EndDate)))"
             Cmd = New SqlCommand(SQL, Conn)
             Cmd.Parameters.AddWithValue("@FacilityID", intFac)
             Cmd.Parameters.AddWithValue("@StartDate", strFrom)
