@@ -120,8 +120,18 @@ Public Class AdminFacBookMain3
         RoomsDataSource.SelectCommand = "SELECT FacilityID, Facility, FacilityStatus, FacilityType, CanAssign, AutoApprove, " &
                                             "Location, LastCheck, Details, Target, AdminTarget, BarcodePrintQty " &
                                             "FROM tblFAFacilities WHERE FacilityType = " & SQLQuotes(iddlCategory.SelectedValue, DBType.DBStringN)
+        If Len(iddlCategory.SelectedValue) = 0 Then
+            FABookingsDataSource.SelectCommand = "SELECT a.FacilityBookingID, a.FacilityID, a.DateFrom, a.DateTo, a.RequestDate, a.RequestedBy, a.RequestComments, a.ApprovalStatus, a.ProcessedDate, a.ProcessedBy, a.Comments, a.CaseID, b.Facility, b.FacilityStatus, b.FacilityType, b.CanAssign, b.AutoApprove, b.Location, b.LastCheck, b.Details, b.Target, b.AdminTarget, b.BarcodePrintQty FROM  " &
+                                                    "tblFAFacilityBooking a RIGHT OUTER JOIN tblFAFacilities b ON b.FacilityID = a.FacilityID"
+
+            RoomsDataSource.SelectCommand = "SELECT FacilityID, Facility, FacilityStatus, FacilityType, CanAssign, AutoApprove, " &
+                                                "Location, LastCheck, Details, Target, AdminTarget, BarcodePrintQty " &
+                                                "FROM tblFAFacilities"
+        End If
         ' This value is saved so that Page_Load can rebuild the same filter on later postbacks.
         ViewState("Category") = iddlCategory.SelectedValue
+        ViewState("Location") = ""
+        ViewState("Level") = ""
 
         BindLocation()
     End Sub
@@ -152,6 +162,7 @@ Public Class AdminFacBookMain3
 
         ViewState("Category") = iddlCategory.SelectedValue
         ViewState("Location") = iddlLocation.SelectedValue
+        ViewState("Level") = ""
 
         BindLevel()
     End Sub
