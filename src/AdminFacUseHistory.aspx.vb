@@ -72,6 +72,7 @@ Public Class AdminFacUseHistory
                 UserSettings(False, False)
 
                 chkUser.Checked = True
+                chkFacility.Checked = False
                 btnBack.Visible = True
                 txtUser.LoginID = CInt(Request.QueryString("UID"))
                 ShowData()
