@@ -153,6 +153,7 @@ Public Class AssetEdit
     ''' </summary>
     Private Function DataOk() As Boolean
         DataOk = True       ' Assume True
+        lblError.Text = ""
 
         If Len(ddlAssetType.SelectedValue) = 0 Then
             DataOk = False
@@ -180,7 +181,7 @@ Public Class AssetEdit
         End If
 
         ' Only status "A" requires a facility.
-        If ddlStatus.SelectedValue = "A" And Len(txtFacilityID.Text) < 1 Then
+        If ddlStatus.SelectedValue = "A" And Len(Trim(txtFacilityID.Text)) < 1 Then
             DataOk = False
             lblError.Text = lblError.Text & "Facility ID is required.<br>"
         End If
