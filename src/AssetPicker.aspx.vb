@@ -123,15 +123,19 @@ Public Class AssetPicker
         ' the two must stay in step.
         If Len(cmbAlpha.SelectedValue) = 1 Then objSqlCommand.Parameters.AddWithValue("@Alpha", cmbAlpha.SelectedValue)
         SqlConnection1.Open()
-        objSqlDataReader = objSqlCommand.ExecuteReader()
+        Try
+            objSqlDataReader = objSqlCommand.ExecuteReader()
 
-        ' This is read before the loop, so the label shows only when the query returned no rows.
-        lblNoRecords.Visible = Not objSqlDataReader.HasRows
+            ' This is read before the loop, so the label shows only when the query returned no rows.
+            lblNoRecords.Visible = Not objSqlDataReader.HasRows
 
-        While objSqlDataReader.Read()
-            AddRow(objSqlDataReader("Asset"), objSqlDataReader("AssetID"), dt)
-        End While
-        SqlConnection1.Close()
+            While objSqlDataReader.Read()
+                AddRow(objSqlDataReader("Asset"), objSqlDataReader("AssetID"), dt)
+            End While
+        Finally
+            If Not objSqlDataReader Is Nothing Then objSqlDataReader.Close()
+            SqlConnection1.Close()
+        End Try
 
         ' Bind data
         ds.Tables.Add(dt)
