@@ -4,7 +4,7 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
 <DefaultProperty("AssetID"), _
-    ToolboxData("<{0}:AssetPickerTextBox runat=server></{0}:AssetPickerTextBox ")> _
+    ToolboxData("<{0}:AssetPickerTextBox runat=server></{0}:AssetPickerTextBox>")> _
 Public Class AssetPickerTextBox
     Inherits WebControl
     Implements INamingContainer
@@ -45,6 +45,8 @@ Public Class AssetPickerTextBox
         End If
 
 L0:
+        If Ret IsNot Nothing Then Ret.Close()
+        If Contype IsNot Nothing Then Contype.Close()
         Ret = Nothing
         Comsel = Nothing
         Contype = Nothing
@@ -71,6 +73,7 @@ L0:
                 If GetDispData(value, txtDisplay.Text) Then
                     hfld.Value = CStr(value)
                 Else
+                    txtDisplay.Text = ""
                     hfld.Value = CStr(-1)
                 End If
             Else
@@ -123,7 +126,7 @@ L0:
         Get
             On Error Resume Next
             EnsureChildControls()
-            If Len(ViewState("DTFR") & Me.ClientID) > 0 Then
+            If Len(ViewState("DTFR" & Me.ClientID)) > 0 Then
                 Return CType(Me.ViewState("DTFR" & Me.ClientID), Date)
             Else
                 Return Nothing
@@ -294,6 +297,7 @@ L0:
         ' Users cannot type in the textbox; its text changes only through the picker or the
         ' AssetID setter.
         txtDisplay.ReadOnly = True
+        MyBase.OnLoad(e)
     End Sub
 
     Public Sub PopUpSelection()
