@@ -167,12 +167,12 @@ Partial Class BookingListing_HOPE
         pnlPaging.Visible = (cmbPage.Items.Count > 1)
         pnBookings.Visible = (cmbPage.Items.Count > 0)
         dgBookings.Visible = pnBookings.Visible
-        ' These overwrite the admin-based visibility set in Page_Load, because LoadData runs after
-        ' it.
-        btnApproveChecked.Visible = pnBookings.Visible
-        btnRejectChecked.Visible = pnBookings.Visible
+        ' These combine the admin-based visibility from Page_Load with whether any rows are shown,
+        ' because LoadData runs after it.
+        btnApproveChecked.Visible = pnBookings.Visible AndAlso IsOverallFacAdmin()
+        btnRejectChecked.Visible = btnApproveChecked.Visible
         btnCancelChecked.Visible = pnBookings.Visible
-        btnDeleteChecked.Visible = pnBookings.Visible
+        btnDeleteChecked.Visible = btnApproveChecked.Visible
 
         If cmbPage.Items.Count = 0 Then
             lblError.Text &= "No booking found for your selection criteria.<br>"
@@ -245,6 +245,7 @@ Partial Class BookingListing_HOPE
     End Sub
 
     Private Sub btnApproveChecked_Click(sender As Object, e As EventArgs) Handles btnApproveChecked.Click
+        If Not IsOverallFacAdmin() Then Exit Sub
         Dim cBookingID As Integer
         Dim Selected As CheckBox
         Dim RowRes, stat As String
@@ -337,6 +338,7 @@ Partial Class BookingListing_HOPE
 
 
     Private Sub btnRejectChecked_Click(sender As Object, e As EventArgs) Handles btnRejectChecked.Click
+        If Not IsOverallFacAdmin() Then Exit Sub
         Dim cBookingID As Integer
         Dim Selected As CheckBox
         Dim RowRes, stat As String
@@ -421,6 +423,7 @@ Partial Class BookingListing_HOPE
     End Sub
 
     Private Sub btnDeleteChecked_Click(sender As Object, e As EventArgs) Handles btnDeleteChecked.Click
+        If Not IsOverallFacAdmin() Then Exit Sub
         Dim cBookingID As Integer
         Dim Selected As CheckBox
         Dim RowRes As String
