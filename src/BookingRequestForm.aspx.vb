@@ -107,7 +107,7 @@ Public Class BookingRequestForm
             End If
         End If
 
-        If Not txtAdminRemarks.Visible Then
+        If Not txtAdminRemarks.Visible And Not IsPostBack Then
             lblMsg.Text &= IIf(Len(txtAdminRemarks.Text) > 0, "<br>" & txtAdminRemarks.Text, "")
         End If
     End Sub
@@ -363,7 +363,7 @@ Public Class BookingRequestForm
             lblError.Text &= "Booking Title is required.<br>"
         End If
 
-        If (Len(ddlPurpose.SelectedValue) + Len(txtPurpose.Text) = 0) And (ddlPurpose.SelectedValue <> "_") And (rblBKType.SelectedValue = "M") Then
+        If ((Len(ddlPurpose.SelectedValue) = 0) Or (ddlPurpose.SelectedValue = "_")) And (Len(txtPurpose.Text) = 0) And (rblBKType.SelectedValue = "M") Then
             bOk = False
             lblError.Text &= "Please specify the purpose for this booking.<br>"
         End If
@@ -492,8 +492,7 @@ Public Class BookingRequestForm
         If DataOk(DateFrom, dateTill) Then
             If CDbl(Len(rblRepeatType.SelectedValue)) = 0 Then
                 If CheckFacBookSlot(GetFacilityID(txtFacID.Text), DateFrom, dateTill, BookingID, lblError.Text) Then
-                    SaveData(DateFrom, dateTill, False)
-                    If AdminUpdateFacBookStatus(BookingID, "A", txtAdminRemarks.Text, lblError.Text) Then
+                    If SaveData(DateFrom, dateTill, False) AndAlso AdminUpdateFacBookStatus(BookingID, "A", txtAdminRemarks.Text, lblError.Text) Then
                         CloseWindow(Page, "Booking approved.", True, BookingID)
                     End If
                 End If
@@ -525,8 +524,11 @@ Public Class BookingRequestForm
         ToggleBKType()
         If ddlRoomType.SelectedValue = "All" Then
             Dim RoomType As String = NZStr(ExecSQLScalar("SELECT FacilityType FROM tblFAFacilities WHERE Facility=" & SQLQuotes(txtFacID.Text, DBType.DBStringN)))
-            ddlRoomType.Items.FindByValue("All").Selected = False
-            ddlRoomType.Items.FindByValue(RoomType).Selected = True
+            Dim liType As ListItem = ddlRoomType.Items.FindByValue(RoomType)
+            If liType IsNot Nothing Then
+                ddlRoomType.Items.FindByValue("All").Selected = False
+                liType.Selected = True
+            End If
         End If
         ClientScript.RegisterStartupScript(Page.GetType, "focusCtrl", "FocusControl('txtRemarks');", True)
     End Sub
