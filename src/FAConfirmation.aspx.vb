@@ -223,7 +223,7 @@ Public Class FAConfirmation
                 Case "ChkIn"
                     UID = CInt(Request.QueryString("UID"))
 
-                    BookingID = CInt(IIf(Len(Request.QueryString("FBID")) > 0, CInt(Request.QueryString("FBID")), 0))
+                    BookingID = CInt(IIf(Len(Request.QueryString("FBID")) > 0, Request.QueryString("FBID"), 0))
 
                     If BookingID > 0 Then 'Based on booking
                         If sqlFAMgmtFunctions.UseFacility(BookingID, Now, txtComments.Text, sMsg) > 0 Then
@@ -253,7 +253,7 @@ Public Class FAConfirmation
                 Case "Loan"
                     UID = CInt(Request.QueryString("UID"))
 
-                    BookingID = CInt(IIf(Len(Request.QueryString("ABID")) > 0, CInt(Request.QueryString("ABID")), 0))
+                    BookingID = CInt(IIf(Len(Request.QueryString("ABID")) > 0, Request.QueryString("ABID"), 0))
 
                     If BookingID > 0 Then 'Based on booking
                         If sqlFAMgmtFunctions.UseAsset(BookingID, Now, txtComments.Text, sMsg) > 0 Then
