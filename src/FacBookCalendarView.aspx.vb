@@ -159,6 +159,7 @@ Public Class FacBookCalendarView
 
     Private Sub txtDate_TextChanged(sender As Object, e As EventArgs) Handles txtDate.SelectedDateChanged
 
+        If Not txtDate.SelectedDate.HasValue Then txtDate.SelectedDate = rsBookings.SelectedDate
         rsBookings.SelectedDate = txtDate.SelectedDate
         LoadData()
 
