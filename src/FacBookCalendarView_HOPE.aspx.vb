@@ -163,7 +163,7 @@ Public Class FacBookCalendarView_HOPE
     End Sub
 
     Private Sub rsBookings_AppointmentUpdate(sender As Object, e As Telerik.Web.UI.AppointmentUpdateEventArgs) Handles rsBookings.AppointmentUpdate
-        e.Cancel = False
+        e.Cancel = True
         ' An edit does not save on the scheduler. It opens the booking form in a popup, keyed by
         ' the appointment ID.
         ClientScript.RegisterStartupScript(Me.Page.GetType, "BRF", IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, "Edit" & e.Appointment.ID, 800, 630, True, True, False, True), True)
