@@ -25,7 +25,7 @@ Public Class FacBookCalendarView_SOLNEZO
                 txtDate.SelectedDate = NZDate(Request.QueryString("Date"), Now)
                 rsBookings.SelectedDate = txtDate.SelectedDate
             Else
-                txtDate.SelectedDate = Now()
+                txtDate.SelectedDate = Today
             End If
 
             ' Check for a printable view
