@@ -21,7 +21,7 @@ Public Class FacBookCalendarView_WELDETOR_
                 txtDate.SelectedDate = NZDate(Request.QueryString("Date"), Now)
                 rsBookings.SelectedDate = CType(txtDate.SelectedDate, Date)
             Else
-                txtDate.SelectedDate = Now
+                txtDate.SelectedDate = Today
             End If
 
             ' Print=1 hides the day controls and lets the scheduler grow instead of scrolling, so
