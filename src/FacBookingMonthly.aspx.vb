@@ -224,7 +224,7 @@ Skip:
         ' Deleting does not remove the row; it sets the booking's status to "C". The negated
         ' result is above 0 only when the call returns a negative value, and only then is the
         ' error message shown.
-        If -UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", ErrMsg) > 0 Then
+        If -UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", ErrMsg) > 0 Then
             ' EncodeJsString keeps quotes in the message from ending the alert's string literal.
             ClientScript.RegisterClientScriptBlock(Page.GetType(), "DelErr", "alert('" & EncodeJsString(ErrMsg) & "');", True)
         End If
