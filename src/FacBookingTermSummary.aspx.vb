@@ -96,6 +96,7 @@ Public Class FacBookingTermSummary
     End Function
 
     Protected Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
+        If Len(GenSQL(lblError.Text)) = 0 Then Exit Sub
         SaveSettings()
 
         Dim DT As DataTable = GetDT()
@@ -108,7 +109,7 @@ Public Class FacBookingTermSummary
     End Sub
 
     Protected Sub btnGenerate_Click(sender As Object, e As EventArgs) Handles btnGenerate.Click
-        SaveSettings()
+        If Len(GenSQL("")) > 0 Then SaveSettings()
 
         LoadData()
     End Sub
