@@ -162,6 +162,10 @@ FilterCookieAlreadySet:
         Dim sErr As String = ""
         ' Cancelling sets the status to "C". A result above zero is treated as failure and its
         ' message is shown in an alert.
+        If Not IsNumeric(e.Appointment.ID) Then
+            e.Cancel = True
+            Exit Sub
+        End If
         If UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", sErr) > 0 Then
             ClientScript.RegisterClientScriptBlock(Page.GetType, "DelErr", "alert('" & modPageHelper.EncodeJsString(sErr) & "');", True)
         End If
