@@ -182,8 +182,8 @@ Public Class FacilityEdit
             DataOk = False
             lblError.Text &= "Facility Type is required.<br>"
         End If
-        ' Block is required on every save, whatever the campus holds.
-        If Len(txtBlock.Text) = 0 Then
+        ' A block (level) needs a campus; the block itself may be left empty.
+        If Len(txtBlock.Text) > 0 AndAlso Len(txtCampus.Text) = 0 Then
             DataOk = False
             lblError.Text &= "Facility is required when level is specified.<br>"
         End If
