@@ -96,12 +96,16 @@ Public Class FacilityPicker
             cmd.Parameters.AddWithValue("@Alpha", cmbAlpha.SelectedValue)
         End If
         SqlConnection1.Open()
-        rd = cmd.ExecuteReader
-        lblNoRecords.Visible = Not rd.HasRows
-        While rd.Read
-            AddRow(rd("Facility"), rd("FacilityID"), dt)
-        End While
-        SqlConnection1.Close()
+        Try
+            rd = cmd.ExecuteReader
+            lblNoRecords.Visible = Not rd.HasRows
+            While rd.Read
+                AddRow(rd("Facility"), rd("FacilityID"), dt)
+            End While
+        Finally
+            If Not rd Is Nothing Then rd.Close()
+            SqlConnection1.Close()
+        End Try
 
         ds.Tables.Add(dt)
         DataGrid1.DataSource = ds
