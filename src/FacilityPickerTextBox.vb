@@ -6,7 +6,7 @@ Imports System.Web.UI.HtmlControls
 Imports System.ComponentModel
 Imports System.Data.SqlClient
 
-<ToolboxData("<{0}:FacilityPickerTextBox runat=server></{0}:FacilityPickerTextBox ")> _
+<ToolboxData("<{0}:FacilityPickerTextBox runat=server></{0}:FacilityPickerTextBox>")> _
 <DefaultProperty("FacilityID")> _
 Public Class FacilityPickerTextBox
     Inherits WebControl
@@ -40,6 +40,8 @@ Public Class FacilityPickerTextBox
             conn.Close()
         End If
 L0:
+        If DR IsNot Nothing Then DR.Close()
+        If conn IsNot Nothing Then conn.Close()
         DR = Nothing
         comm = Nothing
         conn = Nothing
@@ -296,6 +298,7 @@ Category("Data")> _
     End Sub
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
         ' The box is always read-only, so the name changes only through the picker page, which
         ' receives both client IDs in its URL.
         txtDisplay.ReadOnly = True
