@@ -19,7 +19,7 @@ Public Class FacilityReport
         Dim type As String
         ' The dates are appended with "&", so the CrytalReport_Request result must already carry a
         ' query string.
-        Dim strDtl() As String = {BizCubeMain.PrintMain.CrytalReport_Request(RID.Value), "&@DateFrom=", txtdatefrom.Text, "&@DateTo=", txtdateto.Text}
+        Dim strDtl() As String = {BizCubeMain.PrintMain.CrytalReport_Request(RID.Value), "&@DateFrom=", Server.UrlEncode(txtdatefrom.Text), "&@DateTo=", Server.UrlEncode(txtdateto.Text)}
         type = Join(strDtl, "")
         rptframe.Attributes.Item("Src") = type
 

@@ -95,7 +95,7 @@ Public Class JobsMasterDataTests
         Dim web As New WebSession("admin")
         web.Get("/FacAssetMgmt/Facility/FacilityReport.aspx")
         Dim html = WebUtility.HtmlDecode(web.PostBack(, , WebSession.Fields("txtdatefrom", "1 12 2026", "txtdateto", "31 12 2026"), "btnGen"))
-        Assert.Matches("<iframe[^>]*Src=""[^""]*RID%3DFACUSE[^""]*&@DateFrom=1 12 2026&@DateTo=31 12 2026""", html)
+        Assert.Matches("<iframe[^>]*Src=""[^""]*RID%3DFACUSE[^""]*&@DateFrom=1\+12\+2026&@DateTo=31\+12\+2026""", html)
     End Sub
 
     ' Job 8: two assets in the popup, one's remarks edited; both in the master list and in AMLDownload's file.
