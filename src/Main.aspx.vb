@@ -135,6 +135,7 @@ Public Class Main
         cmdFacBookStats = New SqlCommand(sSQL, SqlConnection1)
         ' SqlConnection1 is shared by all four summary functions. It must be closed at the end of
         ' each one before the next opens it, because opening an already open connection throws.
+        Try
         SqlConnection1.Open()
         drFacBookStats = cmdFacBookStats.ExecuteReader
         ' Rows arrive ordered by ApprovalStatus descending, so the parts read pending, denied,
@@ -153,8 +154,10 @@ Public Class Main
                     sResultA = IIf(Len(sResultA) > 0, sResultA & ", ", "") & NZInt(drFacBookStats.Item("StatusCount"), 0) & " approved"
             End Select
         End While
-        drFacBookStats.Close()
-        SqlConnection1.Close()
+        Finally
+            If drFacBookStats IsNot Nothing Then drFacBookStats.Close()
+            SqlConnection1.Close()
+        End Try
         drFacBookStats = Nothing
         cmdFacBookStats = Nothing
 
@@ -250,16 +253,16 @@ Public Class Main
             AdminAstAccess += 1
             Select Case AdminAstAccess
                 Case 1
-                    litAM1.Text = GenHTML("UA1", "Asset/AdminAssetMain.aspx", "Setup / Manage Assets", "Create and modify your available assets here!", "images/asset.gif")
+                    litAM1.Text = GenHTML("AA1", "Asset/AdminAssetMain.aspx", "Setup / Manage Assets", "Create and modify your available assets here!", "images/asset.gif")
             End Select
         End If
         If IGWebAppSecure.Main.CheckMyAccess("/FacAssetMgmt/Asset/AdminAstBookMain.aspx", True) Then
             AdminAstAccess += 1
             Select Case AdminAstAccess
                 Case 1
-                    litAM1.Text = GenHTML("UA2", "Asset/AdminAstBookMain.aspx", "Manage Asset Bookings", "Administer user asset bookings here!", "images/astbook.gif")
+                    litAM1.Text = GenHTML("AA2", "Asset/AdminAstBookMain.aspx", "Manage Asset Bookings", "Administer user asset bookings here!", "images/astbook.gif")
                 Case 2
-                    litAM2.Text = GenHTML("UA2", "Asset/AdminAstBookMain.aspx", "Manage Asset Bookings", "Administer user asset bookings here!", "images/astbook.gif")
+                    litAM2.Text = GenHTML("AA2", "Asset/AdminAstBookMain.aspx", "Manage Asset Bookings", "Administer user asset bookings here!", "images/astbook.gif")
             End Select
         End If
         ' FATracking.aspx is also checked in GenAdminFac, so a user with that access sees the
@@ -268,24 +271,24 @@ Public Class Main
             AdminAstAccess += 1
             Select Case AdminAstAccess
                 Case 1
-                    litAM1.Text = GenHTML("UA3", "FATracking.aspx", "Manage Asset Usage", "Manage the loaning and returning of assets here!", "images/tracking.gif")
+                    litAM1.Text = GenHTML("AA3", "FATracking.aspx", "Manage Asset Usage", "Manage the loaning and returning of assets here!", "images/tracking.gif")
                 Case 2
-                    litAM2.Text = GenHTML("UA3", "FATracking.aspx", "Manage Asset Usage", "Manage the loaning and returning of assets here!", "images/tracking.gif")
+                    litAM2.Text = GenHTML("AA3", "FATracking.aspx", "Manage Asset Usage", "Manage the loaning and returning of assets here!", "images/tracking.gif")
                 Case 3
-                    litAM3.Text = GenHTML("UA3", "FATracking.aspx", "Manage Asset Usage", "Manage the loaning and returning of assets here!", "images/tracking.gif")
+                    litAM3.Text = GenHTML("AA3", "FATracking.aspx", "Manage Asset Usage", "Manage the loaning and returning of assets here!", "images/tracking.gif")
             End Select
         End If
         If IGWebAppSecure.Main.CheckMyAccess("/FacAssetMgmt/Asset/AdminAstLoanHistory.aspx", True) Then
             AdminAstAccess += 1
             Select Case AdminAstAccess
                 Case 1
-                    litAM1.Text = GenHTML("UA4", "Asset/AdminAstLoanHistory.aspx", "View Asset Usage History", "View asset loan history here!", "images/astusage.gif")
+                    litAM1.Text = GenHTML("AA4", "Asset/AdminAstLoanHistory.aspx", "View Asset Usage History", "View asset loan history here!", "images/astusage.gif")
                 Case 2
-                    litAM2.Text = GenHTML("UA4", "Asset/AdminAstLoanHistory.aspx", "View Asset Usage History", "View asset loan history here!", "images/astusage.gif")
+                    litAM2.Text = GenHTML("AA4", "Asset/AdminAstLoanHistory.aspx", "View Asset Usage History", "View asset loan history here!", "images/astusage.gif")
                 Case 3
-                    litAM3.Text = GenHTML("UA4", "Asset/AdminAstLoanHistory.aspx", "View Asset Usage History", "View asset loan history here!", "images/astusage.gif")
+                    litAM3.Text = GenHTML("AA4", "Asset/AdminAstLoanHistory.aspx", "View Asset Usage History", "View asset loan history here!", "images/astusage.gif")
                 Case 4
-                    litAM4.Text = GenHTML("UA4", "Asset/AdminAstLoanHistory.aspx", "View Asset Usage History", "View asset loan history here!", "images/astusage.gif")
+                    litAM4.Text = GenHTML("AA4", "Asset/AdminAstLoanHistory.aspx", "View Asset Usage History", "View asset loan history here!", "images/astusage.gif")
             End Select
         End If
 
@@ -316,6 +319,7 @@ Public Class Main
         sResultA = String.Empty
         cmdAstBookStats = New SqlCommand(sSQL, SqlConnection1)
         ' Must be closed again below before GenUserAst opens the same connection.
+        Try
         SqlConnection1.Open()
         drAstBookStats = cmdAstBookStats.ExecuteReader
         While drAstBookStats.Read
@@ -330,8 +334,10 @@ Public Class Main
                     sResultA = IIf(Len(sResultA) > 0, sResultA & ", ", "") & NZInt(drAstBookStats.Item("StatusCount"), 0) & " approved"
             End Select
         End While
-        drAstBookStats.Close()
-        SqlConnection1.Close()
+        Finally
+            If drAstBookStats IsNot Nothing Then drAstBookStats.Close()
+            SqlConnection1.Close()
+        End Try
         drAstBookStats = Nothing
         cmdAstBookStats = Nothing
 
