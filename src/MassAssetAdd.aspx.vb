@@ -128,7 +128,7 @@ Public Class MassAssetAdd
 
     Private Sub cvQty_ServerValidate(ByVal source As Object, ByVal args As System.Web.UI.WebControls.ServerValidateEventArgs) Handles cvQty.ServerValidate
         If Len(txtQty.Text) > 0 Then
-            args.IsValid = IsNumeric(txtQty.Text)
+            args.IsValid = IsNumeric(txtQty.Text) AndAlso CDbl(txtQty.Text) = Int(CDbl(txtQty.Text))
         Else
             args.IsValid = False
         End If
@@ -175,14 +175,18 @@ Public Class MassAssetAdd
                             txtPORef.Text, Now, dr("Item"), dr("Details"), dr("Remarks"), dr("UnitCost"), _
                             txtRoleID.RoleID, Nothing, Nothing, 1, -1, lblError.Text) > 0 Then
                         iSaved += 1
+                        dr("Qty") -= 1
                     End If
                 Next
             Next
             ' The window closes only when every record saved. Otherwise records already saved
-            ' stay, and the list is kept unchanged.
+            ' stay, and the list keeps only the units still to be saved.
             If iTotal = iSaved Then
                 CloseWindow(Page, iSaved & "/" & iTotal & " asset record(s) saved.", True, "1")
             Else
+                Me.ViewState("dtAssets") = dtAssets
+                BuildAssetSummary()
+                BindDG()
                 ClientScript.RegisterClientScriptBlock(Page.GetType, "Err", "alert('" & iSaved & "/" & iTotal & " asset record(s) saved.');", True)
             End If
         End If
