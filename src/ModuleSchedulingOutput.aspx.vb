@@ -140,9 +140,10 @@ Public Class ModuleSchedulingOutput
 
     Protected Sub btnExport_Click(sender As Object, e As System.EventArgs) Handles btnExport.Click
         Dim dt As DataTable = Nothing
-        If ExecSQLDR(GenSQL(lblError.Text), dt, 240, False, "") > 0 Then
+        Dim sSQL As String = GenSQL(lblError.Text)
+        If Len(sSQL) > 0 AndAlso ExecSQLDR(sSQL, dt, 240, False, "") > 0 Then
             SendCSV(dt, "Schedule for run " & ddlRun.SelectedValue & ".csv", True)
-        Else
+        ElseIf Len(lblError.Text) = 0 Then
             lblError.Text = "Nothing to export!"
         End If
     End Sub
