@@ -76,7 +76,9 @@ Public Class ResourceCapacityModules
 
     Protected Sub btnExport_Click(sender As Object, e As System.EventArgs) Handles btnExport.Click
         Dim dt As DataTable = Nothing
-        If ExecSQLDR(GenSQL(lblError.Text), dt, 240, False, "") > 0 Then
+        Dim sSQL As String = GenSQL(lblError.Text)
+        If Len(sSQL) = 0 Then Exit Sub
+        If ExecSQLDR(sSQL, dt, 240, False, "") > 0 Then
             SendCSV(dt, "Resource Capacity by Modules (" & Format(txtStartDate.xDate, "d MMM yy") & " - " & Format(txtEndDate.xDate, "d MMM yy") & ").csv", True)
         Else
             lblError.Text = "Nothing to export!"
