@@ -45,7 +45,7 @@ Public Class UserAssetHistory
             ' Query-string sort values are read only on first load; later sorts come from
             ' ViewState.
             ViewState("SF") = IIf(Len(Request.QueryString("SF")) > 0, Request.QueryString("SF"), "tblFAAssetUse.DateOut")
-            ViewState("SD") = IIf(Len(Request.QueryString("SD")) > 0, Request.QueryString("SD"), "DESC")
+            ViewState("SD") = UCase(CStr(IIf(Len(Request.QueryString("SD")) > 0, Request.QueryString("SD"), "DESC")))
             GenGrid()
         End If
 
