@@ -147,6 +147,11 @@ L0:
         MyCommand = Nothing
         Exit Sub
 L1:
+        cValidate.ErrorMessage = Err.Description
+        cValidate.IsValid = False
+        cValidate.Display = ValidatorDisplay.None
+        btnUpdate.Visible = False
+        btnCancelRequest.Visible = False
         GoTo L0
     End Sub
 
