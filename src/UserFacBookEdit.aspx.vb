@@ -165,6 +165,11 @@ Public Class UserFacBookEdit
         End If
 
 Err_:
+        If Err.Number <> 0 Then
+            cValidate.ErrorMessage = Err.Description
+            cValidate.IsValid = False
+            cValidate.Display = ValidatorDisplay.None
+        End If
         SqlConnection1.Close()
 
         rst = Nothing
