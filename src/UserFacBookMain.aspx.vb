@@ -159,7 +159,8 @@ Public Class UserFacBookMain
                     "FROM tblFAFacilityBooking LEFT OUTER JOIN tblSecLogins ON tblFAFacilityBooking.RequestedBy = tblSecLogins.LoginID RIGHT OUTER JOIN tblFAFacilities ON tblFAFacilityBooking.FacilityID = tblFAFacilities.FacilityID " &
                     "WHERE " & strMeFirst & "AND (tblFAFacilities.FacilityType=@FacilityType) " &
                     "AND (((tblFAFacilityBooking.DateTo>='" & SQLFromDate & "') AND (tblFAFacilityBooking.DateTo<='" & sqlToDate & "')) OR " &
-                    "((tblFAFacilityBooking.DateFrom>='" & SQLFromDate & "') AND (tblFAFacilityBooking.DateFrom<='" & sqlToDate & "'))) " &
+                    "((tblFAFacilityBooking.DateFrom>='" & SQLFromDate & "') AND (tblFAFacilityBooking.DateFrom<='" & sqlToDate & "')) OR " &
+                    "((tblFAFacilityBooking.DateFrom<'" & SQLFromDate & "') AND (tblFAFacilityBooking.DateTo>'" & sqlToDate & "'))) " &
                     IIf(Len(StatusFilter) = 1, "AND (tblFAFacilityBooking.ApprovalStatus=" & modData.SQLQuotes(StatusFilter, modData.DBType.DBStringN) & ") ", "")
 
         Select Case cmbSort.SelectedValue
@@ -196,6 +197,7 @@ Public Class UserFacBookMain
         ' Headings are added only when the facility name changes, so rows must arrive with each
         ' facility together. Every ORDER BY in GenRows sorts by Facility first. cSec is Static, so
         ' it keeps its value between calls on this page instance.
+        If dt.Rows.Count = 0 Then cSec = Nothing
         If StrComp(cSec, FacilityName, CompareMethod.Text) <> 0 Then
             cSec = FacilityName
             sqlFAMgmtFunctions.AddNewGroup(FacilityName, dt)
