@@ -104,6 +104,7 @@ Partial Public Module sqlFAMgmtFunctions
 ' ErrorHandler again.
 EndRoutine:
         ' -- Release object pointers.
+        If objConn IsNot Nothing Then objConn.Close()
         objCmd = Nothing
         objConn = Nothing
         Exit Function
@@ -194,6 +195,8 @@ ErrorHandler:
 ' failed query reports the code as taken.
 ErrorHandler:
         ' -- Release object pointers.
+        If objRead IsNot Nothing Then objRead.Close()
+        If objConn IsNot Nothing Then objConn.Close()
         objRead = Nothing
         objCmd = Nothing
         objConn = Nothing
@@ -355,6 +358,7 @@ EndRoutine:
 
         ' -- Release object pointers.
 EndRoutine:
+        If objConn IsNot Nothing Then objConn.Close()
         objCmd = Nothing
         objConn = Nothing
         Exit Function
