@@ -63,6 +63,7 @@ Partial Public Module sqlFAMgmtFunctions
 
 ' The function returns -1 on validation failure or error, and a positive ID on success.
 PROC_EXIT:      ' ----------------------------------------------------------------------------------
+        If cnAddAstBookReq IsNot Nothing Then cnAddAstBookReq.Close()
         cmdAddAstBookReq = Nothing : cnAddAstBookReq = Nothing
         Return NewAssetBookingID
 PROC_ERR:       ' ----------------------------------------------------------------------------------
@@ -128,6 +129,7 @@ PROC_ERR:       ' --------------------------------------------------------------
         End If
 
 PROC_EXIT:      ' ----------------------------------------------------------------------------------
+        If cnUpdateAstBookReq IsNot Nothing Then cnUpdateAstBookReq.Close()
         cmdUpdateAstBookReq = Nothing : cnUpdateAstBookReq = Nothing
         Exit Function
 PROC_ERR:       ' ----------------------------------------------------------------------------------
@@ -204,7 +206,7 @@ PROC_ERR:       ' --------------------------------------------------------------
                 ' ResultMsg, which stops the update at the length check below.
                 If CanAssignAst(AssetBookingID) Then
                     ' Also check slot still available, if so then update
-                    If CheckAstBookSlot(AssetBookingID, ResultMsg) Then
+                    If Len(ResultMsg) = 0 AndAlso CheckAstBookSlot(AssetBookingID, ResultMsg) Then
                         ' Approval records both the processing and modification stamps from the
                         ' current login.
                         strUpdate = "UPDATE tblFAAssetBooking SET ApprovalStatus='A', Comments=" & SQLQuotes(Comments, DBType.DBStringN) & ", ProcessedBy=" & GetCurrentLoginID() & ", ProcessedDate=GETDATE(), ModifiedBy=" & _
@@ -281,6 +283,8 @@ PROC_ERR:       ' --------------------------------------------------------------
         CheckAstBookSlot = Len(ResultMsg) = 0
 
 PROC_EXIT:
+        If dr IsNot Nothing Then dr.Close()
+        If cn IsNot Nothing Then cn.Close()
         ' ---------------------------------------------------------------------------------------------
         cmd = Nothing : dr = Nothing : cn = Nothing
         Exit Function
@@ -516,6 +520,7 @@ PROC_ERR:
         End If
 
 PROC_EXIT:      ' ----------------------------------------------------------------------------------
+        If cnAddFacBookReq IsNot Nothing Then cnAddFacBookReq.Close()
         cmdAddFacBookReq = Nothing : cnAddFacBookReq = Nothing
         Return NewFacilityBookingID
 PROC_ERR:       ' ----------------------------------------------------------------------------------
