@@ -159,9 +159,9 @@ Err_Handler:
         ' a 28-day difference and NewDateFrom 1 Mar 11:00, so every weekly row ends at 11:00.
         NewDateFrom = DateAdd(DateInterval.Day, -DateDiff(DateInterval.Day, DateFrom, DateTo), DateTo)
 
-        ' One row per week. The upper bound is the whole-day span from DateFrom to DateTo, fixed
-        ' when the loop starts.
-        For iDay As Integer = 0 To DateDiff(DateInterval.Day, DateFrom, DateTo) Step 7
+        ' One row per week. The upper bound is the whole-day span from DateFrom to DateTo less the
+        ' offset to the first requested weekday, fixed when the loop starts.
+        For iDay As Integer = 0 To DateDiff(DateInterval.Day, DateFrom, DateTo) - intDateDiff Step 7
             strInitSQL = ""
             strSQL = ""
             InsertFieldList = ""
@@ -201,6 +201,7 @@ Err_Handler:
             If RetVal <= 0 Then
                 ErrCount = ErrCount + 1
             Else
+                If FirstSql Then ErrCount = 0
                 FirstSql = False
             End If
             ' Stops after the sixth failed insert. Rows already saved stay in the table.
@@ -209,8 +210,8 @@ Err_Handler:
             End If
         Next
 
-        ' Any failed insert returns 0 with ResultMsg set. Success returns the CaseID shared by
-        ' every row of the series.
+        ' Any failed insert, other than first-week attempts later retried successfully, returns 0
+        ' with ResultMsg set. Success returns the CaseID shared by every row of the series.
         If ErrCount > 0 Then
             ResultMsg = "Error saving multiple booking request."
         Else
@@ -293,6 +294,7 @@ Exit_Function:
             CMD = Nothing
         End If
         If Not IsNothing(CNN) Then
+            CNN.Close()
             CNN = Nothing
         End If
 
@@ -512,6 +514,7 @@ Err_Handler:
 Exit_Function:
 
         CMD = Nothing
+        If Not IsNothing(CNN) Then CNN.Close()
         CNN = Nothing
         Exit Function
 Err_Handler:
