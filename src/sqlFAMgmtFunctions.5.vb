@@ -172,6 +172,8 @@ procExit:
 
 ProcError:
         ResultMsg = Err.Number & vbNewLine & Err.Description
+        If Not dr Is Nothing Then dr.Close()
+        If Not cn Is Nothing Then cn.Close()
         CheckFacBookSlot = False
         GoTo procExit
 
@@ -233,6 +235,8 @@ procExit:
 
 ProcError:
         ResultMsg = Err.Number & vbNewLine & Err.Description
+        If Not dr Is Nothing Then dr.Close()
+        If Not cn Is Nothing Then cn.Close()
         CheckFacBookSlot = False
         GoTo procExit
 
@@ -291,6 +295,8 @@ procExit:
         Exit Function
 
 procError:
+        If Not dr Is Nothing Then dr.Close()
+        If Not cn Is Nothing Then cn.Close()
         GoTo procExit
 
     End Function
@@ -335,6 +341,7 @@ procExit:
         Exit Function
 
 procError:
+        If Not cn Is Nothing Then cn.Close()
         GoTo procExit
 
     End Function
@@ -370,6 +377,7 @@ procExit:
         Exit Function
 
 procError:
+        If Not cn Is Nothing Then cn.Close()
         GoTo procExit
     End Function
 
@@ -401,6 +409,7 @@ procExit:
         Exit Function
 
 procError:
+        If Not cn Is Nothing Then cn.Close()
         GoTo procExit
     End Function
 
