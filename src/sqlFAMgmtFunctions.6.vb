@@ -125,8 +125,8 @@ Partial Public Module sqlFAMgmtFunctions
 
     ''' <summary>
     ''' Looks only at the latest use row by FacilityUseID. Returns that row's ID if it is still open
-    ''' or was checked out after AsOfDate, otherwise -1. Any runtime error jumps to cleanup and
-    ''' returns the value set so far.
+    ''' or was checked out after AsOfDate, otherwise -1. Any runtime error closes the reader and
+    ''' connection and is raised to the caller.
     ''' </summary>
     Public Function FacInUse(FacilityID As Integer, AsOfDate As DateTime) As Integer
         On Error GoTo L1
@@ -153,7 +153,10 @@ L0:
         cmd = Nothing
         conn = Nothing
 Exit Function
-L1: GoTo L0
+L1:
+        If r IsNot Nothing Then r.Close()
+        If conn IsNot Nothing Then conn.Close()
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Function
 
     ''' <summary>
@@ -183,7 +186,10 @@ L0:
         cmd = Nothing
         conn = Nothing
 Exit Function
-L1: GoTo L0
+L1:
+        If r IsNot Nothing Then r.Close()
+        If conn IsNot Nothing Then conn.Close()
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Function
 
     ''' <summary>
@@ -208,7 +214,10 @@ L0:
         cmd = Nothing
         conn = Nothing
 Exit Function
-L1: GoTo L0
+L1:
+        If r IsNot Nothing Then r.Close()
+        If conn IsNot Nothing Then conn.Close()
+GoTo L0
     End Function
 
     ''' <summary>
@@ -233,7 +242,10 @@ L0:
         cmd = Nothing
         conn = Nothing
 Exit Function
-L1: GoTo L0
+L1:
+        If r IsNot Nothing Then r.Close()
+        If conn IsNot Nothing Then conn.Close()
+GoTo L0
     End Function
 
     ''' <summary>
@@ -298,14 +310,17 @@ L1: GoTo L0
                     If Due <> Nothing Then cmd.Parameters("@FacilityDue").Value = Due
                     cmd.Parameters.Add(New SqlParameter("@Comments", Comments))
                     conn.Open()
-                    ' The SCOPE_IDENTITY value is converted implicitly to Integer.
-                    UseFacility = cmd.ExecuteScalar
-                    If UseFacility > 0 Then
-                        ' The status update is a separate statement, run only after the insert
-                        ' returned an ID.
-                        ExecSQLNonQuery("UPDATE tblFAFacilities SET FacilityStatus='I' WHERE FacilityID=" & FacilityID)
-                    End If
-                    conn.Close()
+                    Try
+                        ' The SCOPE_IDENTITY value is converted implicitly to Integer.
+                        UseFacility = cmd.ExecuteScalar
+                        If UseFacility > 0 Then
+                            ' The status update is a separate statement, run only after the insert
+                            ' returned an ID.
+                            ExecSQLNonQuery("UPDATE tblFAFacilities SET FacilityStatus='I' WHERE FacilityID=" & FacilityID)
+                        End If
+                    Finally
+                        conn.Close()
+                    End Try
                     cmd = Nothing
                     conn = Nothing
 
@@ -374,11 +389,14 @@ L1: GoTo L0
                     If Due <> Nothing Then cmd.Parameters("@AssetDue").Value = Due
                     cmd.Parameters.Add(New SqlParameter("@Comments", Comments))
                     conn.Open()
-                    UseAsset = cmd.ExecuteScalar
-                    If UseAsset > 0 Then
-                        ExecSQLNonQuery("UPDATE tblFAAssets SET AssetStatus='O' WHERE AssetID=" & AssetID)
-                    End If
-                    conn.Close()
+                    Try
+                        UseAsset = cmd.ExecuteScalar
+                        If UseAsset > 0 Then
+                            ExecSQLNonQuery("UPDATE tblFAAssets SET AssetStatus='O' WHERE AssetID=" & AssetID)
+                        End If
+                    Finally
+                        conn.Close()
+                    End Try
                     cmd = Nothing
                     conn = Nothing
                 Else
@@ -433,6 +451,8 @@ L0:
 Exit Function
 L1:
         ResultMsg = Err.Number & vbCrLf & Err.Description
+        If r IsNot Nothing Then r.Close()
+        If conn IsNot Nothing Then conn.Close()
 GoTo L0
     End Function
 
