@@ -404,6 +404,7 @@ InitModuleErr:
     LastID = sqlComm.ExecuteScalar
     sqlConn.Close()
 Quit:
+    If sqlConn IsNot Nothing Then sqlConn.Dispose()
     sqlComm = Nothing
     sqlConn = Nothing
     Return LastID
@@ -500,6 +501,7 @@ Err:
     myAns = sqlComm.ExecuteNonQuery > 0
     sqlConn.Close()
 Quit:
+    If sqlConn IsNot Nothing Then sqlConn.Dispose()
     sqlComm = Nothing
     sqlConn = Nothing
     Return myAns
