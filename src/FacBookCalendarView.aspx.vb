@@ -150,7 +150,7 @@ Public Class FacBookCalendarView
     Private Sub rsBookings_AppointmentDelete(sender As Object, e As SchedulerCancelEventArgs) Handles rsBookings.AppointmentDelete
 
         Dim strMsg As String = ""
-        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", strMsg) > 0 Then
+        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", strMsg) > 0 Then
             ClientScript.RegisterClientScriptBlock(Me.Page.GetType, "DelErr", "alert('" & modPageHelper.EncodeJsString(strMsg) & "');", True)
         End If
 

@@ -143,7 +143,7 @@ Public Class FacBookCalendarView_HOPE
         Dim sStatus As String = ""
         ' Sets the booking status to "C". A return value above 0 shows sStatus in an alert,
         ' encoded to fit inside the JavaScript string.
-        If UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", sStatus) > 0 Then
+        If UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", sStatus) > 0 Then
             ClientScript.RegisterClientScriptBlock(Me.Page.GetType, "DelErr", "alert('" & EncodeJsString(sStatus) & "');", True)
         End If
 

@@ -115,7 +115,7 @@ Public Class FacBookCalendarView_PRIBEVAN
     Private Sub rsBookings_AppointmentDelete(sender As Object, e As SchedulerCancelEventArgs) Handles rsBookings.AppointmentDelete
         Dim strError As String = ""
 
-        If UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", strError) Then
+        If UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", strError) Then
             ClientScript.RegisterClientScriptBlock(Me.Page.GetType(), "DelErr", "alert('" & EncodeJsString(strError) & "');", True)
         End If
     End Sub

@@ -172,7 +172,7 @@ Public Class FacBookCalendarView_SOLNEZO
         Dim lsMsg As String = ""
 
         ' Attempt to set the status to cancelled
-        If Not sqlFAMgmtFunctions.UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", lsMsg) Then
+        If Not sqlFAMgmtFunctions.UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", lsMsg) Then
             ' The message is JS-encoded so quotes in it cannot end the alert string.
             ClientScript.RegisterClientScriptBlock(Me.Page.GetType(), "DelErr", "alert('" & EncodeJsString(lsMsg) & "');", True)
         End If

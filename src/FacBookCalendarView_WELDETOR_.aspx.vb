@@ -165,7 +165,7 @@ Public Class FacBookCalendarView_WELDETOR_
 
         ' A booking is deleted by setting its status to "C". A result above 0 is treated as a
         ' failure, and its message is shown JS-encoded in an alert.
-        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", fDBErrMsg) > 0 Then
+        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", fDBErrMsg) > 0 Then
             ClientScript.RegisterClientScriptBlock(Page.GetType(), "DelErr", "alert('" & BizCubeMain.modPageHelper.EncodeJsString(fDBErrMsg) & "');", True)
         End If
 

@@ -198,7 +198,7 @@ CheckExist:
 
         ' A result above 0 means the update failed. strError is JS-encoded before it is placed
         ' inside the alert string.
-        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(modData.NZInt(e.Appointment.ID, 0), "C", strError) > 0 Then
+        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(modData.NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", strError) > 0 Then
             ClientScript.RegisterClientScriptBlock(Page.GetType(), "DelErr", "alert('" & BizCubeMain.modPageHelper.EncodeJsString(strError) & "');", True)
         End If
     End Sub

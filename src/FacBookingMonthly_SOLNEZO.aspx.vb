@@ -231,7 +231,7 @@ noSave:
         ' Setting the status to "C" takes the booking out of the 'A'/'P' filter, so it drops
         ' off the calendar on the next load. A result above zero is treated as failure and its
         ' message is shown in a browser alert.
-        If UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", strError) > 0 Then
+        If UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", strError) > 0 Then
             ClientScript.RegisterClientScriptBlock(Page.GetType, "DelErr", "alert('" & EncodeJsString(strError) & "');", True)
         End If
     End Sub

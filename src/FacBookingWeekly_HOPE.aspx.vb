@@ -180,7 +180,7 @@ NoChange:
         Dim sMsg As String = ""
         ' Deleting sets the booking's status to "C". A positive result shows sMsg in an alert. The
         ' message is encoded because it sits inside a single-quoted script string.
-        If UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", sMsg) > 0 Then
+        If UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", sMsg) > 0 Then
             ClientScript.RegisterClientScriptBlock(Page.GetType, "DelErr", "alert('" & BizCubeMain.modPageHelper.EncodeJsString(sMsg) & "');", True)
         End If
     End Sub

@@ -210,7 +210,7 @@ FacSaved:
         Dim sError As String = ""
         ' The booking is cancelled by setting its status to "C". A result above 0 is treated as
         ' failure, and sError is shown in an alert.
-        If UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", sError) > 0 Then
+        If UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", sError) > 0 Then
             Page.ClientScript.RegisterClientScriptBlock(Page.GetType(), "DelErr", "alert('" & BizCubeMain.modPageHelper.EncodeJsString(sError) & "');", True)
         End If
     End Sub

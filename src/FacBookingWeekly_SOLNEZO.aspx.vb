@@ -170,7 +170,7 @@ Public Class FacBookingWeekly_SOLNEZO
         Dim sErr As String = ""
         ' Deleting sets the booking status to "C" rather than removing the row. A failure shows
         ' the returned message in a JavaScript-encoded alert.
-        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(NZInt(e.Appointment.ID, 0), "C", sErr) = False Then Call ClientScript.RegisterClientScriptBlock(Page.GetType, "DelErr", "alert('" & EncodeJsString(sErr) & "');", True)
+        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", sErr) = False Then Call ClientScript.RegisterClientScriptBlock(Page.GetType, "DelErr", "alert('" & EncodeJsString(sErr) & "');", True)
     End Sub
 
     Private Sub cbxShowPending_CheckedChanged(sender As Object, e As EventArgs) Handles cbxShowPending.CheckedChanged

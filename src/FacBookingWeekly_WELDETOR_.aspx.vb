@@ -186,7 +186,7 @@ processed:
 
         ' The booking is set to status "C". A result above zero is shown to the user as an alert
         ' with the returned message.
-        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(modData.NZInt(e.Appointment.ID, 0), "C", msg) > 0 Then
+        If sqlFAMgmtFunctions.UserUpdateFacBookStatus(modData.NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", msg) > 0 Then
             ClientScript.RegisterClientScriptBlock(Page.GetType, "DelErr", "alert('" & EncodeJsString(msg) & "');", True)
         End If
 
