@@ -126,6 +126,7 @@ Friend Class DGPaging
         End If
 
 ErrHand:
+        If SqlConnection1 IsNot Nothing Then SqlConnection1.Close()
         mydCmd = Nothing
 
     End Sub

@@ -226,6 +226,8 @@ ErrorHandler:
         objConn.Close()
 
 ErrorHandler:
+        If objRead IsNot Nothing Then objRead.Close()
+        If objConn IsNot Nothing Then objConn.Close()
         ' -- Release object pointers.
         objRead = Nothing
         objCmd = Nothing
@@ -253,6 +255,8 @@ ErrorHandler:
         objConn.Close()
 
 ErrorHandler:
+        If objRead IsNot Nothing Then objRead.Close()
+        If objConn IsNot Nothing Then objConn.Close()
         ' -- Release object pointers.
         objRead = Nothing
         objCmd = Nothing
@@ -280,6 +284,7 @@ ErrorHandler:
         objConn.Close()
 
 ErrorHandler:
+        If objConn IsNot Nothing Then objConn.Close()
         ' -- Release object pointers.
         objCmd = Nothing
         objConn = Nothing
@@ -307,6 +312,7 @@ ErrorHandler:
         objConn.Close()
 
 EndRoutine:
+        If objConn IsNot Nothing Then objConn.Close()
         ' -- Release object pointers.
         objCmd = Nothing
         objConn = Nothing
@@ -463,6 +469,7 @@ ErrorHandler:
 
         ' -- Release object pointers.
 ErrorHandler:
+        If objConn IsNot Nothing Then objConn.Close()
         objCmd = Nothing
         objConn = Nothing
 
@@ -532,6 +539,8 @@ ErrorHandler:
 
         ' -- Release object pointers.
 ErrorHandler:
+        If objRead IsNot Nothing Then objRead.Close()
+        If objConn IsNot Nothing Then objConn.Close()
         objRead = Nothing
         objCmd = Nothing
         objConn = Nothing
@@ -600,6 +609,7 @@ ErrorHandler:
         objConn.Close()
 
 ErrorHandler:
+        If objConn IsNot Nothing Then objConn.Close()
         ' -- Release object pointers.
         objCmd = Nothing
         objConn = Nothing
@@ -626,6 +636,7 @@ ErrorHandler:
         objConn.Close()
 
 EndRoutine:
+        If objConn IsNot Nothing Then objConn.Close()
         ' -- Release object pointers.
         objCmd = Nothing
         objConn = Nothing

@@ -342,6 +342,8 @@ PROC_EXIT:
         Exit Function
 
 PROC_ERR:      ' ---------------------------------------------------------------------------------
+        If dr IsNot Nothing Then dr.Close()
+        If cn IsNot Nothing Then cn.Close()
         ResultMsg = Err.Number & vbNewLine & Err.Description
         CheckAstBookSlot = False
         Resume PROC_EXIT
@@ -390,6 +392,8 @@ PROC_EXIT:
         Return strResult
 
 PROC_ERR:
+        If dr IsNot Nothing Then dr.Close()
+        If cn IsNot Nothing Then cn.Close()
         Resume PROC_EXIT
     End Function
     Friend Function AstBookNotOver(ByVal AssetBookingID As Integer) As Boolean
@@ -416,6 +420,7 @@ PROC_EXIT:
         Exit Function
 
 PROC_ERR:
+        If cn IsNot Nothing Then cn.Close()
         Resume PROC_EXIT
     End Function
     Friend Function CanAssignAst(ByVal AssetBookingID As Integer) As Boolean
@@ -443,6 +448,7 @@ PROC_EXIT:
         Exit Function
 
 PROC_ERR:
+        If cn IsNot Nothing Then cn.Close()
         Resume PROC_EXIT
     End Function
     Friend Function IsAutoApproveAst(ByVal AssetID As Integer) As Boolean
@@ -468,6 +474,7 @@ PROC_EXIT:
         Exit Function
 
 PROC_ERR:
+        If cn IsNot Nothing Then cn.Close()
         Resume PROC_EXIT
     End Function
 #End Region

@@ -63,6 +63,8 @@ MyExit:
 		EndUseAsset = RetVal
 		Exit Function
 MyError:
+		If RS IsNot Nothing Then RS.Close()
+		If conn IsNot Nothing Then conn.Close()
 		ResultMsg = Err.Number & vbCrLf & Err.Description
 		Resume MyExit
 	End Function
