@@ -44,7 +44,7 @@ Public Class AdminFacBarcodes
                 ViewState("SF") = "tblFAFacilities.FacilityID"
             End If
             If Len(Request.QueryString("SD")) > 0 Then
-                ViewState("SD") = Request.QueryString("SD")
+                ViewState("SD") = UCase(Request.QueryString("SD"))
             Else
                 ViewState("SD") = "ASC"
             End If

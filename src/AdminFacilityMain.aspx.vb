@@ -62,7 +62,7 @@ Public Class AdminFacilityMain
             cmbFacType.Populate(True, "All", "")
 
             ViewState("SF") = IIf(Len(Request.QueryString("SF")) > 0, Request.QueryString("SF"), "Facility")
-            ViewState("SD") = IIf(Len(Request.QueryString("SD")) > 0, Request.QueryString("SD"), "ASC")
+            ViewState("SD") = UCase(CStr(IIf(Len(Request.QueryString("SD")) > 0, Request.QueryString("SD"), "ASC")))
             ' SF and SD are concatenated straight into ORDER BY, so they are checked before the
             ' first GenGrid. SF may hold only letters, digits, underscores and dots, and any SD
             ' other than DESC becomes ASC.

@@ -59,7 +59,7 @@ Public Class UserFacilityHistory
             dtFrom.xDate = DateAdd(DateInterval.Month, -1, Date.Today)
             ' Without SF or SD in the query string, the list sorts by check-in, newest first.
             Me.ViewState("SF") = IIf(Len(Request.QueryString("SF")) > 0, Request.QueryString("SF"), "tblFAFacilityUse.CheckIn")
-            Me.ViewState("SD") = IIf(Len(Request.QueryString("SD")) > 0, Request.QueryString("SD"), "DESC")
+            Me.ViewState("SD") = UCase(CStr(IIf(Len(Request.QueryString("SD")) > 0, Request.QueryString("SD"), "DESC")))
             GenGrid()
         End If
 
