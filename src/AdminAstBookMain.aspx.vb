@@ -122,7 +122,8 @@ Public Class AdminAstBookMain
                                 "RIGHT OUTER JOIN tblFAAssets ON tblFAAssetBooking.AssetID = tblFAAssets.AssetID " & _
                                 "WHERE " & Replace(CStr(HttpContext.Current.Session("RecipientString")), "Target LIKE '%{", "AdminTarget LIKE '%{", 1, -1, CompareMethod.Text) & " AND (tblFAAssets.AssetType=@AssetType) AND " & _
                                 "(((tblFAAssetBooking.DateTo>='" & sDatFrom & "') AND (tblFAAssetBooking.DateTo<='" & sDatTo & "')) OR " & _
-                                "((tblFAAssetBooking.DateFrom>='" & sDatFrom & "') AND (tblFAAssetBooking.DateFrom<='" & sDatTo & "'))) " & _
+                                "((tblFAAssetBooking.DateFrom>='" & sDatFrom & "') AND (tblFAAssetBooking.DateFrom<='" & sDatTo & "')) OR " & _
+                                "((tblFAAssetBooking.DateFrom<'" & sDatFrom & "') AND (tblFAAssetBooking.DateTo>'" & sDatTo & "'))) " & _
                                 IIf(Len(StatusFilter) = 1, "AND (tblFAAssetBooking.ApprovalStatus=" & SQLQuotes(StatusFilter, DBType.DBStringN) & ") ", "")
         Select Case cmbSort.SelectedValue
             Case "B" : strSql &= "ORDER BY tblFAAssets.Asset, tblFAAssetBooking.DateFrom, tblFAAssetBooking.AssetBookingID"
@@ -152,6 +153,7 @@ Public Class AdminAstBookMain
         Static TempAstName As String
         Dim dr As DataRow, colStart As Integer, colEnd As Integer, strSpan As String = String.Empty
 
+        If dt.Rows.Count = 0 Then TempAstName = Nothing
         If StrComp(TempAstName, AssetName, CompareMethod.Text) <> 0 Then
             TempAstName = AssetName
             sqlFAMgmtFunctions.AddNewGroup(AssetName, dt)

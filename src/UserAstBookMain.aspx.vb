@@ -170,7 +170,8 @@ Public Class UserAstBookMain
                     "WHERE " & sUserString & _
                     "AND (tblFAAssets.AssetType=@AssetType) " & _
                     "AND (((tblFAAssetBooking.DateTo>='" & sDateFrom & "') AND (tblFAAssetBooking.DateTo<='" & sDateTo & "')) " & _
-                    "OR ((tblFAAssetBooking.DateFrom>='" & sDateFrom & "') AND (tblFAAssetBooking.DateFrom<='" & sDateTo & "'))) " & _
+                    "OR ((tblFAAssetBooking.DateFrom>='" & sDateFrom & "') AND (tblFAAssetBooking.DateFrom<='" & sDateTo & "')) " & _
+                    "OR ((tblFAAssetBooking.DateFrom<'" & sDateFrom & "') AND (tblFAAssetBooking.DateTo>'" & sDateTo & "'))) " & _
                     IIf(Len(StatusFilter) = 1, "AND (tblFAAssetBooking.ApprovalStatus=" & SQLQuotes(StatusFilter, DBType.DBStringN) & ") ", "")
 
         ' Every order starts with Asset because AddRow starts a new group only when the asset name
@@ -209,6 +210,7 @@ Public Class UserAstBookMain
         Dim Col1 As Integer      'First column to be merged
         Dim ColLast As Integer       'Last column to be merged
 
+        If dt.Rows.Count = 0 Then sLastGroup = Nothing
         If StrComp(sLastGroup, AssetName, CompareMethod.Text) <> 0 Then
             sLastGroup = AssetName
             AddNewGroup(AssetName, dt)
