@@ -150,6 +150,12 @@ Public Class AdminFacBookMain3
     End Sub
 
     Protected Sub iddlLocation_SelectedIndexChanged(sender As Object, e As EventArgs) Handles iddlLocation.SelectedIndexChanged
+        ' The placeholder location filters by type alone, as picking the type does.
+        If Len(iddlLocation.SelectedValue) = 0 Then
+            iddlCategory_SelectedIndexChanged(sender, e)
+            BindLevel()
+            Exit Sub
+        End If
         FABookingsDataSource.SelectCommand = "SELECT a.FacilityBookingID, a.FacilityID, a.DateFrom, a.DateTo, a.RequestDate, a.RequestedBy, a.RequestComments, a.ApprovalStatus, a.ProcessedDate, a.ProcessedBy, a.Comments, a.CaseID, b.Facility, b.FacilityStatus, b.FacilityType, b.CanAssign, b.AutoApprove, b.Location, b.LastCheck, b.Details, b.Target, b.AdminTarget, b.BarcodePrintQty FROM  " &
                                                     "tblFAFacilityBooking a RIGHT OUTER JOIN tblFAFacilities b ON b.FacilityID = a.FacilityID WHERE " &
                                                     "b.FacilityType = " & SQLQuotes(iddlCategory.SelectedValue, DBType.DBStringN) & " AND " &
