@@ -29,7 +29,7 @@ Public Class FacBookCalendarView
                 txtDate.SelectedDate = NZDate(Request.QueryString("Date"), Now())
                 rsBookings.SelectedDate = txtDate.SelectedDate
             Else
-                txtDate.SelectedDate = Now
+                txtDate.SelectedDate = Today
             End If
             If NZInt(Request.QueryString("Print"), 0) = 1 Then
                 lblPageTitle.Text = "Schedule for: " & Format(rsBookings.SelectedDate, "d MMM yyyy")
@@ -179,7 +179,7 @@ Public Class FacBookCalendarView
 
     Private Sub rsBookings_AppointmentUpdate(sender As Object, e As AppointmentUpdateEventArgs) Handles rsBookings.AppointmentUpdate
 
-        e.Cancel = False
+        e.Cancel = True
         ClientScript.RegisterStartupScript(Me.Page.GetType, "BRF", _
         IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, "Edit" & e.Appointment.ID, 800, 630, True, True, False, True), True)
         LoadData()

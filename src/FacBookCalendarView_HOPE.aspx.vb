@@ -13,7 +13,7 @@ Public Class FacBookCalendarView_HOPE
                 txtDate.SelectedDate = NZDate(Request.QueryString("Date"), Now)
                 rsBookings.SelectedDate = CType(txtDate.SelectedDate, DateTime)
             Else
-                txtDate.SelectedDate = Now
+                txtDate.SelectedDate = Today
             End If
             If NZInt(Request.QueryString("Print"), 0) = 1 Then
                 lblPageTitle.Text = "Schedule for: " & Format(rsBookings.SelectedDate, "d MMM yyyy")
@@ -150,6 +150,7 @@ Public Class FacBookCalendarView_HOPE
     End Sub
 
     Private Sub txtDate_TextChanged(sender As Object, e As EventArgs) Handles txtDate.SelectedDateChanged
+        If Not txtDate.SelectedDate.HasValue Then txtDate.SelectedDate = rsBookings.SelectedDate
         rsBookings.SelectedDate = CType(txtDate.SelectedDate, DateTime)
         LoadData()
     End Sub

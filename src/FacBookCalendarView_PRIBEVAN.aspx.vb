@@ -19,7 +19,7 @@ Public Class FacBookCalendarView_PRIBEVAN
                 txtDate.SelectedDate = NZDate(Request.QueryString("Date"), Now)
                 rsBookings.SelectedDate = txtDate.SelectedDate
             Else
-                txtDate.SelectedDate = Now
+                txtDate.SelectedDate = Today
             End If
 
             ' Print mode hides the controls and expands the scheduler so every appointment is
@@ -124,6 +124,7 @@ Public Class FacBookCalendarView_PRIBEVAN
     ''' Wired to SelectedDateChanged; it keeps the scheduler's day in step with the picker.
     ''' </summary>
     Private Sub txtDate_TextChanged(sender As Object, e As EventArgs) Handles txtDate.SelectedDateChanged
+        If Not txtDate.SelectedDate.HasValue Then txtDate.SelectedDate = rsBookings.SelectedDate
         rsBookings.SelectedDate = txtDate.SelectedDate
         LoadData()
     End Sub
@@ -137,7 +138,7 @@ Public Class FacBookCalendarView_PRIBEVAN
     End Sub
 
     Private Sub rsBookings_AppointmentUpdate(sender As Object, e As AppointmentUpdateEventArgs) Handles rsBookings.AppointmentUpdate
-        e.Cancel = False
+        e.Cancel = True
 
         ' Editing is done in a popup booking form rather than in the scheduler, and the booking ID
         ' is passed as BKID.

@@ -181,6 +181,7 @@ Public Class FacBookCalendarView_SOLNEZO
 
     Private Sub txtDate_TextChanged(sender As Object, e As EventArgs) Handles txtDate.SelectedDateChanged
 
+        If Not txtDate.SelectedDate.HasValue Then txtDate.SelectedDate = rsBookings.SelectedDate
         rsBookings.SelectedDate = txtDate.SelectedDate
         LoadData()
 
@@ -204,7 +205,7 @@ Public Class FacBookCalendarView_SOLNEZO
     ''' </summary>
     Private Sub rsBookings_AppointmentUpdate(sender As Object, e As AppointmentUpdateEventArgs) Handles rsBookings.AppointmentUpdate
 
-        e.Cancel = False
+        e.Cancel = True
         ClientScript.RegisterStartupScript(Me.Page.GetType(), "BRF", _
                                            IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, "Edit" & CStr(e.Appointment.ID), 800, 630, True, True, False, True), True)
 

@@ -176,6 +176,7 @@ Public Class FacBookCalendarView_WELDETOR_
     Private Sub txtDate_TextChanged(sender As Object, e As System.EventArgs) Handles txtDate.SelectedDateChanged
 
         ' The scheduler follows the picker, and LoadData reads its date window from the picker.
+        If Not txtDate.SelectedDate.HasValue Then txtDate.SelectedDate = rsBookings.SelectedDate
         rsBookings.SelectedDate = CType(txtDate.SelectedDate, Date)
 
         LoadData()
@@ -194,7 +195,7 @@ Public Class FacBookCalendarView_WELDETOR_
     ''' schedule from the database.
     ''' </summary>
     Private Sub rsBookings_AppointmentUpdate(ByVal sender As Object, ByVal e As Telerik.Web.UI.AppointmentUpdateEventArgs) Handles rsBookings.AppointmentUpdate
-        e.Cancel = False
+        e.Cancel = True
         ClientScript.RegisterStartupScript(Page.GetType(), "BRF", _
             IGWebAppSecure.Main.JSPopupWindowCall("BookingRequestForm.aspx?BKID=" & e.Appointment.ID, _
                         "Edit" & e.Appointment.ID, 800, 630, True, True, False, True), True)
