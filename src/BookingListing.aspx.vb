@@ -172,11 +172,11 @@ Public Class BookingListing
         pnlPaging.Visible = cmbPage.Items.Count > 1
         pnBookings.Visible = cmbPage.Items.Count > 0
         dgBookings.Visible = pnBookings.Visible
-        btnApproveChecked.Visible = pnBookings.Visible
+        btnApproveChecked.Visible = pnBookings.Visible AndAlso IsOverallFacAdmin()
 
-        btnRejectChecked.Visible = pnBookings.Visible
+        btnRejectChecked.Visible = btnApproveChecked.Visible
         btnCancelChecked.Visible = pnBookings.Visible
-        btnDeleteChecked.Visible = pnBookings.Visible
+        btnDeleteChecked.Visible = btnApproveChecked.Visible
 
         If cmbPage.Items.Count = 0 Then
             lblError.Text &= "No booking found for your selection criteria." & "<br>"
@@ -316,6 +316,7 @@ Public Class BookingListing
     End Sub
 
     Private Sub btnApproveChecked_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnApproveChecked.Click
+        If Not IsOverallFacAdmin() Then Exit Sub
 
         Dim bkid As Integer
         Dim cbx As CheckBox
@@ -410,6 +411,7 @@ Public Class BookingListing
     End Sub
 
     Private Sub btnRejectChecked_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnRejectChecked.Click
+        If Not IsOverallFacAdmin() Then Exit Sub
         Dim bkid As Integer
         Dim cbx As CheckBox
         Dim sSuccess As String
@@ -499,6 +501,7 @@ Public Class BookingListing
     End Sub
 
     Private Sub btnDeleteChecked_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnDeleteChecked.Click
+        If Not IsOverallFacAdmin() Then Exit Sub
         Dim bkid As Integer
         Dim cbx As CheckBox
         Dim sSuccess As String
