@@ -145,6 +145,7 @@ Public Class MassAssetAdd
 
     Private Function DataOk() As Boolean
         DataOk = True
+        lblError.Text = ""
         ' Every failing check adds its own line, so all problems show together.
         If Len(txtPORef.Text) = 0 Then
             DataOk = False
