@@ -179,7 +179,7 @@ Public Class JobsScheduleTests
 
     <Fact>
     Public Sub Planning_MainLinksToTheScheduler_WhichFiltersCreatesDeletesAndExports_AndTheMonthGridShowsBookings()
-        Dim t = Tag(), id = Book(3, 9, 1, "A", t), made As Object = Nothing
+        Dim t = Tag(), id = Book(3, 9, 1, "A", t), made As Object = Nothing, whole = 0
         Try
             Dim web As New WebSession("admin")
             web.Get("/FacAssetMgmt/Main.aspx")
@@ -202,8 +202,11 @@ Public Class JobsScheduleTests
             Assert.Contains("<td>" & t & "</td>", web.Html)
             web.Get(F & "AdminFacBookMain2.aspx?FT=LT&DF=" & Uri.EscapeDataString(Day.ToString("d MMM yyyy")))
             Assert.Matches("width:170px;"">LT-A</td><td colspan=""\d+"" style=""background-color:Green;", web.Html)   ' the first day: Day
+            whole = Book(3, -24 * 40, 24 * 80, "A", t & "whole")   ' from before the month shown to after it
+            web.Get(F & "AdminFacBookMain2.aspx?FT=LT&DF=" & Uri.EscapeDataString(Day.AddDays(-38).ToString("d MMM yyyy")))
+            Assert.Matches("width:170px;"">LT-A</td><td colspan=""\d+"" style=""background-color:Green;", web.Html)
         Finally
-            Drop(id)
+            Drop(id, whole)
             If made IsNot Nothing Then Drop(CInt(made))
         End Try
     End Sub
@@ -221,6 +224,8 @@ Public Class JobsScheduleTests
             web.PostBack("lbnNext")
             Assert.Equal({a.ToString()}, Shown(web.Html).Where(Function(x) x = a.ToString() OrElse x = p.ToString()).ToArray())
             web.PostBack("cbxShowPending", "", WebSession.Fields("cbxShowPending", "on"))
+            Assert.Contains(p.ToString(), Shown(web.Html))
+            web.PostBack("txtDate", "", WebSession.Fields("txtDate", ""))   ' a cleared date box keeps the day
             Assert.Contains(p.ToString(), Shown(web.Html))
             web.PostBack("rsBookings", "delete:" & a)
             Assert.DoesNotContain("Exception", web.Html)
