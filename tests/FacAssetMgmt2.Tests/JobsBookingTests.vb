@@ -150,8 +150,14 @@ Public Class JobsBookingTests
     Public Sub OldTimeline_ViewsShowOwnOrAllVisibleBookings(view As String, records As String, adminsShown As Boolean)
         Dim own = Insert(1, 2, Day.AddHours(9), Day.AddHours(10), "P", "t-view")
         Dim admins = Insert(2, 1, Day.AddHours(11), Day.AddHours(12), "A", "t-view")
-        Dim html = New WebSession("requester").Get("/FacAssetMgmt/Facility/UserFacBookMain.aspx?FT=SEM&VWH=" & view & "&VWR=" & records &
+        Dim through = Insert(1, 2, Day.AddDays(-1), Day.AddDays(400), "P", "t-view"), html As String   ' runs through every period shown
+        Try
+            html = New WebSession("requester").Get("/FacAssetMgmt/Facility/UserFacBookMain.aspx?FT=SEM&VWH=" & view & "&VWR=" & records &
                                                    "&DF=" & Uri.EscapeDataString(Day.ToString("d MMM yyyy")))
+        Finally
+            Exec("DELETE FROM tblFAFacilityBooking WHERE FacilityBookingID = @p0", through)
+        End Try
+        Assert.Contains("UserFacBookEdit.aspx?FBID=" & through & "&", html)
         Assert.Contains("UserFacBookEdit.aspx?FBID=" & own & "&", html)
         Assert.Matches("Requester One \(" & own & "\)</td>(<td[^>]*>[^<]*</td>)*<td colspan=""\d+"" style=""background-color:Orange;", html)   ' pending
         Assert.Equal(adminsShown, html.Contains("Facility Administrator (" & admins & ")"))
