@@ -1,4 +1,4 @@
-Imports ZenmeRiaMain.modPageHelper
+Imports BizCubeMain.modPageHelper
 Imports IGWebAppSecure.Main
 
 Public Class BookingListing

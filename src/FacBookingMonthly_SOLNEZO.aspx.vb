@@ -1,5 +1,5 @@
 Imports System.Web
-Imports ZenmeRiaMain.modPageHelper
+Imports BizCubeMain.modPageHelper
 Imports FacAssetMgmt2.sqlFAMgmtFunctions
 Imports Telerik.Web.UI
 Imports PetersCSS.CommonModule

@@ -176,7 +176,7 @@ Done:
         ' A delete sets the status to "C" rather than removing the row. On failure the error is
         ' shown, JS-encoded.
         If Not UserUpdateFacBookStatus(NZInt(CStr(e.Appointment.ID).TrimStart("S"c, "T"c), 0), "C", strErr) Then
-            ClientScript.RegisterClientScriptBlock(Page.GetType, "DelErr", "alert('" & ZenmeRiaMain.modPageHelper.EncodeJsString(strErr) & "');", True)
+            ClientScript.RegisterClientScriptBlock(Page.GetType, "DelErr", "alert('" & BizCubeMain.modPageHelper.EncodeJsString(strErr) & "');", True)
         End If
     End Sub
 

@@ -1,4 +1,4 @@
-' Stand-in for BizCubeMain.modPageHelper and ZenmeRiaMain.modPageHelper: page helpers (JavaScript string literals).
+' Stand-in for BizCubeMain.modPageHelper: page helpers (JavaScript string literals).
 Imports System.Text
 
 Namespace BizCubeMain
@@ -24,14 +24,6 @@ Namespace BizCubeMain
                 End Select
             Next
             Return sb.Append("""").ToString()
-        End Function
-    End Module
-End Namespace
-
-Namespace ZenmeRiaMain
-    Public Module modPageHelper
-        Public Function EncodeJsString(s As String) As String
-            Return BizCubeMain.modPageHelper.EncodeJsString(s)
         End Function
     End Module
 End Namespace
