@@ -1,4 +1,4 @@
-Imports CalreDor.Main
+Imports IGWebAppSecure.Main
 Imports System.Data.SqlClient
 
 Public Class AdminAstUseDetails
