@@ -42,7 +42,7 @@ Public Class FacBookCalendarView_HOPE
     End Sub
 
     Private Sub LoadData()
-        Dim sTargetString As String, sAdminTargetString As String, dFetchFrom As DateTime
+        Dim sTargetString As String, sAdminTargetString As String, dFetchTo As DateTime
         ' Admin-target rights decide CanEdit in every part of the booking query. A user is also
         ' allowed to edit their own requests.
         sAdminTargetString = GenerateRecipientQueryStringForLoginID(GetCurrentLoginID, "AdminTarget")
@@ -51,10 +51,10 @@ Public Class FacBookCalendarView_HOPE
         ' admin targets only.
         If rblCalView.SelectedValue = "B" Then sTargetString &= " OR " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID, "Target")
         RoomsDataSource.SelectCommand = "SELECT a.FacilityID, a.Facility FROM tblFAFacilities a INNER JOIN tblFALookup b ON a.FacilityType = b.LookupKey AND (" & sTargetString & ") AND a.FacilityStatus = 'A' AND a.FacilityID > 0 AND b.LookupCat LIKE '%FACTYPE%' ORDER BY b.DefaultID, a.Facility"
-        dFetchFrom = Convert.ToDateTime(txtDate.SelectedDate)
+        dFetchTo = Convert.ToDateTime(txtDate.SelectedDate)
         ' The end of the fetch window is one day after the chosen date, so one day of bookings is
         ' loaded.
-        dFetchFrom = dFetchFrom.AddDays(1)
+        dFetchTo = dFetchTo.AddDays(1)
         ' Three row sets joined by UNION ALL. The first is the booking itself, moved inward by
         ' SetupTime at the start and TeardownTime at the end; text that is not numeric counts as
         ' 0. The second and third are separate setup and teardown slots, whose IDs and
@@ -86,7 +86,7 @@ Public Class FacBookCalendarView_HOPE
             " LEFT OUTER JOIN tblCtcPersons P ON FB.RequestedBy=P.LoginID" & _
             " LEFT OUTER JOIN tblCtcRoles R ON P.PersonID=R.PersonID AND LEN(ISNULL(R.Organisation,''))=0" & _
             " WHERE ApprovalStatus IN ('A'" & IIf(cbxShowPending.Checked, ",'P'", "") & ") AND DateTo > " & SQLQuotes(txtDate.SelectedDate, DBType.DBDate) & _
-            " AND F.FacilityStatus='A' AND DateFrom < " & SQLQuotes(dFetchFrom, DBType.DBDate) & " UNION ALL " & _
+            " AND F.FacilityStatus='A' AND DateFrom < " & SQLQuotes(dFetchTo, DBType.DBDate) & " UNION ALL " & _
             "SELECT CASE WHEN " & sAdminTargetString & " OR FB.RequestedBy = " & GetCurrentLoginID() & " THEN 1 ELSE 0 END AS CanEdit, 'S'+CAST(FacilityBookingID AS NVARCHAR) AS FacilityBookingID, " & _
             "DateFrom, DATEADD(mi, CAST(SetupTime AS INTEGER), DateFrom) AS DateTo, 'S'+ApprovalStatus AS ApprovalStatus, Comments, Facility, " & _
             "F.FacilityID, '' AS [Booking Title], 0 AS SU, 0 AS TD, RequestedBy, ISNULL(P.DisplayName,N'?') AS DisplayName," & _
@@ -99,7 +99,7 @@ Public Class FacBookCalendarView_HOPE
             "FB.Purpose AS Purpose FROM tblFAFacilities F INNER JOIN tblFAFacilityBooking FB ON F.FacilityID = FB.FacilityID AND (" & sTargetString & ") INNER JOIN tblFALookup LKS ON LKS.LookupCat = 'FBStatus' AND LKS.LookupKey = ApprovalStatus LEFT OUTER JOIN tblCtcPersons P ON FB.RequestedBy=P.LoginID" & _
             " LEFT OUTER JOIN tblCtcRoles R ON P.PersonID=R.PersonID AND LEN(ISNULL(R.Organisation,''))=0" & _
             " WHERE CASE WHEN ISNUMERIC(SetupTime) = 1 THEN SetupTime ELSE 0 END > 0 AND ApprovalStatus IN ('A'" & IIf(cbxShowPending.Checked, ",'P'", "") & ") AND DateTo > " & SQLQuotes(txtDate.SelectedDate, DBType.DBDate) & _
-            " AND F.FacilityStatus='A' AND DateFrom < " & SQLQuotes(dFetchFrom, DBType.DBDate) & " UNION ALL " & _
+            " AND F.FacilityStatus='A' AND DateFrom < " & SQLQuotes(dFetchTo, DBType.DBDate) & " UNION ALL " & _
             "SELECT CASE WHEN " & sAdminTargetString & " OR FB.RequestedBy = " & GetCurrentLoginID() & " THEN 1 ELSE 0 END AS CanEdit, 'T'+CAST(FacilityBookingID AS NVARCHAR) AS FacilityBookingID, " & _
             "DATEADD(mi, -CAST(TeardownTime AS INTEGER), DateTo) AS DateFrom, DateTo, 'T'+ApprovalStatus AS ApprovalStatus, Comments, Facility, " & _
             "F.FacilityID, '' AS [Booking Title], 0 AS SU, 0 AS TD, RequestedBy, ISNULL(P.DisplayName,N'?') AS DisplayName," & _
@@ -113,7 +113,7 @@ Public Class FacBookCalendarView_HOPE
             "FROM tblFAFacilities F INNER JOIN tblFAFacilityBooking FB ON F.FacilityID = FB.FacilityID AND (" & sTargetString & ") INNER JOIN tblFALookup LKS ON LKS.LookupCat = 'FBStatus' AND LKS.LookupKey = ApprovalStatus LEFT OUTER JOIN tblCtcPersons P ON FB.RequestedBy=P.LoginID" & _
             " LEFT OUTER JOIN tblCtcRoles R ON P.PersonID=R.PersonID AND LEN(ISNULL(R.Organisation,''))=0" & _
             " WHERE CASE WHEN ISNUMERIC(TeardownTime) = 1 THEN TeardownTime ELSE 0 END > 0 AND ApprovalStatus IN ('A'" & IIf(cbxShowPending.Checked, ",'P'", "") & ") AND DateTo > " & SQLQuotes(txtDate.SelectedDate, DBType.DBDate) & _
-            " AND F.FacilityStatus='A' AND DateFrom < " & SQLQuotes(dFetchFrom, DBType.DBDate)
+            " AND F.FacilityStatus='A' AND DateFrom < " & SQLQuotes(dFetchTo, DBType.DBDate)
         ' Both SelectCommands must be set before Rebind, or the scheduler binds with the old
         ' filters.
         rsBookings.Rebind()
