@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Jobs 1, 2, 3 and 18 through the running site: a requester books a facility on BookingRequestForm (facility found
+''' The booking jobs through the running site: a requester books a facility on BookingRequestForm (facility found
 ''' through LocationCheck), follows and cancels own bookings on the desktops, uses the older timeline, and the
 ''' booking form's AJAX calls (JSON.ashx). Seed: login 1 = admin, 2 = requester; Seminar Room SR-101 (1, North, mails the admins),
 ''' Seminar Room SR-102 (2), Lecture Theatre LT-A (3, South). Each test works in its own 70-day window far ahead and deletes its bookings.

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Jobs 11 to 14 as a browser uses them: the front desk (FATracking, FAConfirmation), the admin's use and loan
+''' The front-desk and history jobs as a browser uses them: the front desk (FATracking, FAConfirmation), the admin's use and loan
 ''' histories with their details popups, the user's own histories, and asset booking requests with their approval;
 ''' and the rules they rest on (facility and asset codes, overdue items, clashing asset bookings). Each test works on
 ''' its own facility and asset, named by its tag, and deletes them with their uses and bookings afterwards.

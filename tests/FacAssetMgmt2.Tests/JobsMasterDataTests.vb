@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Jobs 7 to 10 and the pickers, as the facility admin uses them in a browser: facilities and assets, barcode
+''' The master-data and label jobs and the pickers, as the facility admin uses them in a browser: facilities and assets, barcode
 ''' labels, the facility and asset pickers; and the rules they rest on (check letters, user-defined fields, the
 ''' picker's free-time filter). Each test names its rows with its own tag and deletes them afterwards.
 ''' </summary>
@@ -32,7 +32,7 @@ Public Class JobsMasterDataTests
         Exec("DELETE FROM tblFAFacilities WHERE Facility LIKE @p0", Tag & "%")
     End Sub
 
-    ' Job 7: add a facility in the popup (campus and block go to the fields tblFALookup maps), find it, edit it.
+    ' Add a facility in the popup (campus and block go to the fields tblFALookup maps), find it, edit it.
     <Fact>
     Public Sub FacilityEdit_AddsAFacilityThatTheMasterListFindsAndEdits()
         Dim web As New WebSession("admin")
@@ -60,7 +60,7 @@ Public Class JobsMasterDataTests
         Assert.DoesNotContain("Facility saved.", html)
     End Sub
 
-    ' Job 7, older pages: the "Add New Facility" link (no FID) opens an add form with the default targets.
+    ' The older pages: the "Add New Facility" link (no FID) opens an add form with the default targets.
     <Fact>
     Public Sub AdminFacilityEdit_AddLinkAddsAFacilityWithTheDefaultTargets()
         Dim web As New WebSession("admin")
@@ -98,7 +98,7 @@ Public Class JobsMasterDataTests
         Assert.Matches("<iframe[^>]*Src=""[^""]*RID%3DFACUSE[^""]*&@DateFrom=1\+12\+2026&@DateTo=31\+12\+2026""", html)
     End Sub
 
-    ' Job 8: two assets in the popup, one's remarks edited; both in the master list and in AMLDownload's file.
+    ' Two assets in the popup, one's remarks edited; both in the master list and in AMLDownload's file.
     <Fact>
     Public Sub AssetEdit_AddsAndEditsAssetsFoundInTheListAndItsDownload()
         Dim facility = NewFacility(Tag, "SEM")
@@ -149,7 +149,7 @@ Public Class JobsMasterDataTests
         Assert.Equal(Tag, WebSession.FormFields(web.Html)("txtAssetID"))
     End Sub
 
-    ' Jobs 9 and 10: queue labels on the edit pages, open the queues by their address, print them, and scan the
+    ' Queue labels on the edit pages, open the queues by their address, print them, and scan the
     ' printed codes at the front desk; then clear the queues.
     <Fact>
     Public Sub BarcodeLabels_PrintCodesThatFATrackingTakes()

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Jobs 15 to 18: the home page, course-module timetabling (ModuleScheduling, ModuleAddSchedule,
+''' The home page, course-module timetabling (ModuleScheduling, ModuleAddSchedule,
 ''' ModuleAssignFacility) and the term reports, through the running site. Each test makes its own
 ''' module run on far-future Mondays and removes its bookings, module links and module afterwards.
 ''' Seed facilities: Seminar Room SR-101 (30 seats) and Seminar Room SR-102 (40 seats), both in
@@ -53,7 +53,7 @@ Public Class JobsModulesTests
                      "ON FBM.FacilityBookingID = FB.FacilityBookingID WHERE FBM.ModuleCode = @p0 AND FBM.ClassCode = 'X1' ORDER BY FB.DateFrom", ModCode)
     End Function
 
-    ' Job 17/18: the start-up hook answers OK; the home page shows each login the tiles CheckMyAccess
+    ' The start-up hook answers OK; the home page shows each login the tiles CheckMyAccess
     ' allows, and a login's count of live bookings follows a booking being made.
     <Fact>
     Public Sub HomePageShowsAllowedTilesAndLiveBookingCounts()
@@ -78,7 +78,7 @@ Public Class JobsModulesTests
         End Try
     End Sub
 
-    ' Job 15: add a weekly class over four weeks, see its four bookings, assign a facility to them,
+    ' Add a weekly class over four weeks, see its four bookings, assign a facility to them,
     ' then delete (cancel) one from the list.
     <Fact>
     Public Sub ModuleTimetablingAddsListsAssignsAndCancels()
@@ -114,7 +114,7 @@ Public Class JobsModulesTests
         Assert.Contains("SR-101", web.Html)
     End Sub
 
-    ' Job 16: the three reports over the dates entered, their CSV files, and the term summary's
+    ' The three reports over the dates entered, their CSV files, and the term summary's
     ' message for an end date before the start.
     <Fact>
     Public Sub ReportsShowTheLessonsAndExportCsv()

@@ -3,7 +3,7 @@ Imports System.IO.Compression
 Imports System.Net
 Imports System.Text.RegularExpressions
 
-' Jobs 4-6 of jobs.md through the running site: admins process bookings (BookingListing*, ExportFacStatus, AdminFacBookEdit),
+' The scheduling jobs through the running site: admins process bookings (BookingListing*, ExportFacStatus, AdminFacBookEdit),
 ' plan them (AdminFacBookMain2/3) and everyone views the schedules (FacBookCalendarView*, FacBookingWeekly*, FacBookingMonthly*).
 Public Class JobsScheduleTests
     ' Nine days ahead: inside BookingListing_HOPE's default 30 days and a few scheduler steps from today.
