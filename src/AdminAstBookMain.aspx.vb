@@ -123,7 +123,7 @@ Public Class AdminAstBookMain
                                 "WHERE " & Replace(CStr(HttpContext.Current.Session("RecipientString")), "Target LIKE '%{", "AdminTarget LIKE '%{", 1, -1, CompareMethod.Text) & " AND (tblFAAssets.AssetType=@AssetType) AND " & _
                                 "(((tblFAAssetBooking.DateTo>='" & sDatFrom & "') AND (tblFAAssetBooking.DateTo<='" & sDatTo & "')) OR " & _
                                 "((tblFAAssetBooking.DateFrom>='" & sDatFrom & "') AND (tblFAAssetBooking.DateFrom<='" & sDatTo & "')) OR " & _
-                                "((tblFAAssetBooking.DateFrom<'" & sDatFrom & "') AND (tblFAAssetBooking.DateTo>'" & sDatTo & "'))) " & _
+                                "((tblFAAssetBooking.DateFrom<@PeriodStart) AND (tblFAAssetBooking.DateTo>@PeriodEnd))) " & _
                                 IIf(Len(StatusFilter) = 1, "AND (tblFAAssetBooking.ApprovalStatus=" & SQLQuotes(StatusFilter, DBType.DBStringN) & ") ", "")
         Select Case cmbSort.SelectedValue
             Case "B" : strSql &= "ORDER BY tblFAAssets.Asset, tblFAAssetBooking.DateFrom, tblFAAssetBooking.AssetBookingID"
@@ -133,6 +133,8 @@ Public Class AdminAstBookMain
 
         Cmmd = New SqlClient.SqlCommand(strSql, Conn)
         Cmmd.Parameters.AddWithValue("@AssetType", cmbAstType.SelectedValue)
+        Cmmd.Parameters.AddWithValue("@PeriodStart", dtStart)
+        Cmmd.Parameters.AddWithValue("@PeriodEnd", dtEnd)
         Conn.Open()
 
         Rdr = Cmmd.ExecuteReader()

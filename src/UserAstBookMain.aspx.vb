@@ -171,7 +171,7 @@ Public Class UserAstBookMain
                     "AND (tblFAAssets.AssetType=@AssetType) " & _
                     "AND (((tblFAAssetBooking.DateTo>='" & sDateFrom & "') AND (tblFAAssetBooking.DateTo<='" & sDateTo & "')) " & _
                     "OR ((tblFAAssetBooking.DateFrom>='" & sDateFrom & "') AND (tblFAAssetBooking.DateFrom<='" & sDateTo & "')) " & _
-                    "OR ((tblFAAssetBooking.DateFrom<'" & sDateFrom & "') AND (tblFAAssetBooking.DateTo>'" & sDateTo & "'))) " & _
+                    "OR ((tblFAAssetBooking.DateFrom<@PeriodStart) AND (tblFAAssetBooking.DateTo>@PeriodEnd))) " & _
                     IIf(Len(StatusFilter) = 1, "AND (tblFAAssetBooking.ApprovalStatus=" & SQLQuotes(StatusFilter, DBType.DBStringN) & ") ", "")
 
         ' Every order starts with Asset because AddRow starts a new group only when the asset name
@@ -187,6 +187,8 @@ Public Class UserAstBookMain
 
         sqlComm = New SqlClient.SqlCommand(strSQL, sqlConn)
         sqlComm.Parameters.AddWithValue("@AssetType", cmbAstType.SelectedValue)
+        sqlComm.Parameters.AddWithValue("@PeriodStart", dtStart)
+        sqlComm.Parameters.AddWithValue("@PeriodEnd", dtEnd)
         sqlConn.Open()
         sqlDR = sqlComm.ExecuteReader()
 

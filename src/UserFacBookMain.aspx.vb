@@ -160,7 +160,7 @@ Public Class UserFacBookMain
                     "WHERE " & strMeFirst & "AND (tblFAFacilities.FacilityType=@FacilityType) " &
                     "AND (((tblFAFacilityBooking.DateTo>='" & SQLFromDate & "') AND (tblFAFacilityBooking.DateTo<='" & sqlToDate & "')) OR " &
                     "((tblFAFacilityBooking.DateFrom>='" & SQLFromDate & "') AND (tblFAFacilityBooking.DateFrom<='" & sqlToDate & "')) OR " &
-                    "((tblFAFacilityBooking.DateFrom<'" & SQLFromDate & "') AND (tblFAFacilityBooking.DateTo>'" & sqlToDate & "'))) " &
+                    "((tblFAFacilityBooking.DateFrom<@PeriodStart) AND (tblFAFacilityBooking.DateTo>@PeriodEnd))) " &
                     IIf(Len(StatusFilter) = 1, "AND (tblFAFacilityBooking.ApprovalStatus=" & modData.SQLQuotes(StatusFilter, modData.DBType.DBStringN) & ") ", "")
 
         Select Case cmbSort.SelectedValue
@@ -173,6 +173,8 @@ Public Class UserFacBookMain
         End Select
         FacBookCommand = New SqlClient.SqlCommand(sqlstr, FacBookConnection)
         FacBookCommand.Parameters.AddWithValue("@FacilityType", cmbFacType.SelectedValue)
+        FacBookCommand.Parameters.AddWithValue("@PeriodStart", dtStart)
+        FacBookCommand.Parameters.AddWithValue("@PeriodEnd", dtEnd)
 
         FacBookConnection.Open()
         Dim i As Integer
