@@ -64,13 +64,7 @@ Public Class AdminFacBookMain3
                                                     "Facility LIKE '" & Replace(NZstr(strLEV, ""), "'", "''") & "%'"
         Else
             ' With no recognised filter, every facility and every booking is loaded.
-            FABookingsDataSource.SelectCommand = "SELECT a.FacilityBookingID, a.FacilityID, a.DateFrom, a.DateTo, a.RequestDate, a.RequestedBy, a.RequestComments, a.ApprovalStatus, a.ProcessedDate, a.ProcessedBy, a.Comments, a.CaseID, b.Facility, b.FacilityStatus, b.FacilityType, b.CanAssign, b.AutoApprove, b.Location, b.LastCheck, b.Details, b.Target, b.AdminTarget, b.BarcodePrintQty FROM  " &
-                                                    "tblFAFacilityBooking a RIGHT OUTER JOIN tblFAFacilities b ON b.FacilityID = a.FacilityID"
-
-            RoomsDataSource.SelectCommand = "SELECT FacilityID, Facility, FacilityStatus, FacilityType, CanAssign, AutoApprove, " &
-                                                "Location, LastCheck, Details, Target, AdminTarget, BarcodePrintQty " &
-                                                "FROM tblFAFacilities"
-
+            SelectAllFacilities()
         End If
 
         Session("RequestedBy") = 1
@@ -91,6 +85,16 @@ Public Class AdminFacBookMain3
             BindLocation()
             BindLevel()
         End If
+    End Sub
+
+    ''' <summary>The scheduler's sources without a filter: every facility and every booking.</summary>
+    Private Sub SelectAllFacilities()
+        FABookingsDataSource.SelectCommand = "SELECT a.FacilityBookingID, a.FacilityID, a.DateFrom, a.DateTo, a.RequestDate, a.RequestedBy, a.RequestComments, a.ApprovalStatus, a.ProcessedDate, a.ProcessedBy, a.Comments, a.CaseID, b.Facility, b.FacilityStatus, b.FacilityType, b.CanAssign, b.AutoApprove, b.Location, b.LastCheck, b.Details, b.Target, b.AdminTarget, b.BarcodePrintQty FROM  " &
+                                                "tblFAFacilityBooking a RIGHT OUTER JOIN tblFAFacilities b ON b.FacilityID = a.FacilityID"
+
+        RoomsDataSource.SelectCommand = "SELECT FacilityID, Facility, FacilityStatus, FacilityType, CanAssign, AutoApprove, " &
+                                            "Location, LastCheck, Details, Target, AdminTarget, BarcodePrintQty " &
+                                            "FROM tblFAFacilities"
     End Sub
 
     ''' <summary>
@@ -120,14 +124,7 @@ Public Class AdminFacBookMain3
         RoomsDataSource.SelectCommand = "SELECT FacilityID, Facility, FacilityStatus, FacilityType, CanAssign, AutoApprove, " &
                                             "Location, LastCheck, Details, Target, AdminTarget, BarcodePrintQty " &
                                             "FROM tblFAFacilities WHERE FacilityType = " & SQLQuotes(iddlCategory.SelectedValue, DBType.DBStringN)
-        If Len(iddlCategory.SelectedValue) = 0 Then
-            FABookingsDataSource.SelectCommand = "SELECT a.FacilityBookingID, a.FacilityID, a.DateFrom, a.DateTo, a.RequestDate, a.RequestedBy, a.RequestComments, a.ApprovalStatus, a.ProcessedDate, a.ProcessedBy, a.Comments, a.CaseID, b.Facility, b.FacilityStatus, b.FacilityType, b.CanAssign, b.AutoApprove, b.Location, b.LastCheck, b.Details, b.Target, b.AdminTarget, b.BarcodePrintQty FROM  " &
-                                                    "tblFAFacilityBooking a RIGHT OUTER JOIN tblFAFacilities b ON b.FacilityID = a.FacilityID"
-
-            RoomsDataSource.SelectCommand = "SELECT FacilityID, Facility, FacilityStatus, FacilityType, CanAssign, AutoApprove, " &
-                                                "Location, LastCheck, Details, Target, AdminTarget, BarcodePrintQty " &
-                                                "FROM tblFAFacilities"
-        End If
+        If Len(iddlCategory.SelectedValue) = 0 Then SelectAllFacilities()
         ' This value is saved so that Page_Load can rebuild the same filter on later postbacks.
         ViewState("Category") = iddlCategory.SelectedValue
         ViewState("Location") = ""
