@@ -420,9 +420,10 @@ GoTo L0
         Dim sSQL As String
         If EndUse = Nothing Then EndUse = Now
         Dim conn As New SqlConnection(ConnStr)
-        ' The update touches only an open row. The SELECT still returns an already closed row, so
-        ' repeating the call resets the status and reports on the stored CheckOut.
-        sSQL = "UPDATE tblFAFacilityUse SET CheckOut=@CheckOut, Comments=" & SQLQuotes(Comments, DBType.DBStringN) & ", ProcessedChkOutBy=" & IGWebAppSecure.Main.GetCurrentLoginID & " WHERE (FacilityUseID=" & FacilityUseID & ") AND (CheckOut IS NULL); SELECT UserID, CheckIn, CheckOut, FacilityDue, FacilityID FROM tblFAFacilityUse WHERE (FacilityUseID=" & FacilityUseID & ")"
+        ' The update touches only an open row, and the SELECT returns the row only with this
+        ' call's CheckOut, so repeating the call leaves the status alone and reports the ID as
+        ' unrecognised.
+        sSQL = "UPDATE tblFAFacilityUse SET CheckOut=@CheckOut, Comments=" & SQLQuotes(Comments, DBType.DBStringN) & ", ProcessedChkOutBy=" & IGWebAppSecure.Main.GetCurrentLoginID & " WHERE (FacilityUseID=" & FacilityUseID & ") AND (CheckOut IS NULL); SELECT UserID, CheckIn, CheckOut, FacilityDue, FacilityID FROM tblFAFacilityUse WHERE (FacilityUseID=" & FacilityUseID & ") AND (CheckOut=@CheckOut)"
         Dim cmd As New SqlCommand(sSQL, conn)
         conn.Open()
         cmd.Parameters.Add(New SqlParameter("@CheckOut", EndUse))

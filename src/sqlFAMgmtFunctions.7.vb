@@ -22,13 +22,13 @@ Partial Public Module sqlFAMgmtFunctions
 		If EndUse = Nothing Then EndUse = Now
 
 		conn = New SqlConnection(ConnStr)
-		' The DateIn IS NULL filter leaves an already returned record untouched, but the
-		' SELECT still reads it, so a repeat call sets the asset to 'I' again and reports
-		' against the first DateIn.
+		' The DateIn IS NULL filter leaves an already returned record untouched, and the
+		' SELECT reads the record only with this call's DateIn, so a repeat call leaves the
+		' asset's status alone and reports the ID as unrecognised.
 		SQL = "UPDATE tblFAAssetUse SET DateIn=@DateIn, Comments=" & SQLQuotes(Comments, DBType.DBStringN) &
 			", ProcessedInBy=" & IGWebAppSecure.Main.GetCurrentLoginID &
 			" WHERE (AssetUseID=" & AssetUseID & ") AND (DateIn IS NULL); " &
-			"SELECT UserID, DateOut, DateIn, AssetDue, AssetID FROM tblFAAssetUse WHERE (AssetUseID=" & AssetUseID & ")"
+			"SELECT UserID, DateOut, DateIn, AssetDue, AssetID FROM tblFAAssetUse WHERE (AssetUseID=" & AssetUseID & ") AND (DateIn=@DateIn)"
 		cm = New SqlCommand(SQL, conn)
 
 		conn.Open()

@@ -74,15 +74,31 @@ Public Class JobsFrontDeskTests
 
         web.PostBack("txtInput", "", WebSession.Fields("txtInput", astCode))
         Assert.Contains("FUNC=Return", web.Url)
+        Dim returnAgain = web.Url
         web.PostBack(button:="btnUpdate")
         Assert.Equal("Returned asset successfully", WebSession.Label(web.Html, "lblStatus"))
         web.PostBack("txtInput", "", WebSession.Fields("txtInput", facCode))
         Assert.Contains("FUNC=ChkOut", web.Url)
+        Dim checkOutAgain = web.Url
         web.PostBack(button:="btnUpdate")
         Assert.Equal("Checked-out from facility successfully", WebSession.Label(web.Html, "lblStatus"))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblFAAssetUse WHERE AssetID=@p0 AND DateIn IS NULL", AssetID)))
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblFAFacilityUse WHERE FacilityID=@p0 AND CheckOut IS NULL", FacilityID)))
         Assert.Equal("I", CStr(Scalar("SELECT AssetStatus FROM tblFAAssets WHERE AssetID=@p0", AssetID)))
+
+        ' Loaned and checked in again, the asset and facility stay out and in use when the first
+        ' return and check-out are confirmed a second time.
+        For Each code In {astCode, facCode}
+            web.PostBack("txtInput", "", WebSession.Fields("txtInput", code))
+            web.PostBack(button:="btnUpdate")
+        Next
+        For Each again In {returnAgain, checkOutAgain}
+            web.Get(again)
+            web.PostBack(button:="btnUpdate")
+            Assert.Equal("Unrecognised " & If(again.Contains("AUID"), "AssetUseID!", "FacilityUseID!"), WebSession.Label(web.Html, "lblStatus"))
+        Next
+        Assert.Equal("O", CStr(Scalar("SELECT AssetStatus FROM tblFAAssets WHERE AssetID=@p0", AssetID)))
+        Assert.Equal("I", CStr(Scalar("SELECT FacilityStatus FROM tblFAFacilities WHERE FacilityID=@p0", FacilityID)))
 
         Dim fresh As New WebSession("admin")
         fresh.Get("/FacAssetMgmt/FATracking.aspx")
