@@ -335,10 +335,12 @@ Partial Public Class ModuleScheduling
                     WhereClause = ""
                     UpdFldFull = ""
                     UpdFldRes = ""
-                    ' The room type is added only to the fallback update, never to the update that
-                    ' keeps the room.
+                    ' The update that keeps the room runs only when the booking already has this
+                    ' room type, so writing it there changes nothing but keeps its SET list from
+                    ' being empty when no capacity is given.
                     If Len(ddlRoomType.SelectedValue) > 0 Then
                         WhereClause &= " AND FB.RoomType = " & SQLQuotes(ddlRoomType.SelectedValue, DBType.DBStringN)
+                        AddUpdField(UpdFldFull, ddlRoomType.SelectedValue, "RoomType", DBType.DBStringN, False)
                         AddUpdField(UpdFldRes, ddlRoomType.SelectedValue, "RoomType", DBType.DBStringN, False)
 
                     End If
