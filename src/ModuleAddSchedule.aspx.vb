@@ -314,9 +314,10 @@ Public Class ModuleAddSchedule
         Dim ModStartDate As Date
         Dim ModEndDate As Date
 
-        ' Only the first module row's run dates bound the schedule, even when more rows are filled
-        ' in. If that run is not found, both dates keep their zero value.
-        Call GetModuleRunDates(Mod0.Text, Run0.Text, ModStartDate, ModEndDate)
+        ' Only the run dates of the first row that GetModuleStr takes bound the schedule, even
+        ' when more rows are filled in. If that run is not found, both dates keep their zero value.
+        Dim FirstModule() As String = Split(GetModuleStr(), "|")
+        Call GetModuleRunDates(FirstModule(0), FirstModule(1), ModStartDate, ModEndDate)
 
         If txtStartDate.xDate < ModStartDate Then
             lblError.Text = "Your start date has to be on or after the module start date (" & Format(ModStartDate, "dd MMM yyyy") & ")"

@@ -114,6 +114,21 @@ Public Class JobsModulesTests
         Assert.Contains("SR-101", web.Html)
     End Sub
 
+    ' A module confirmed in an added row, with the first row left empty, bounds the schedule by its run.
+    <Fact>
+    Public Sub ModuleAddScheduleTakesTheRunOfAnAddedRow()
+        Dim web As New WebSession("admin")
+        web.Get("/FacAssetMgmt/Facility/ModuleAddSchedule.aspx")
+        web.PostBack("rblRepeatType$1", "", New Dictionary(Of String, String) From {{"rblRepeatType", "Weekly"}})
+        web.PostBack(button:="btnAddModuleClasses")
+        web.PostBack("", "", New Dictionary(Of String, String) From {{"Mod1", ModCode}, {"Run1", RunCode}}, "btnChkMod1")
+        web.PostBack("", "", New Dictionary(Of String, String) From {
+            {"cblClasses1$0", "X1"}, {"txtStartDate", D(Monday)}, {"txtEndDate", D(Monday.AddDays(6))}, {"cblDays$0", "1"},
+            {"ddlFromHH", "09"}, {"ddlTillHH", "11"}, {"ddlLLessonType", "LEC"}, {"ddlLRoomType", "SEM"}, {"txtLCapacity", "25"}}, "btnSubmit")
+        Assert.Contains("Schedule added.", web.Html)
+        Assert.Equal(1, Lessons().Rows.Count)
+    End Sub
+
     ' The three reports over the dates entered, their CSV files, and the term summary's
     ' message for an end date before the start.
     <Fact>
