@@ -73,8 +73,8 @@ Partial Class ModuleAssignFacility
             strSQL = "SELECT F.FacilityID, F.Facility, F.SeatingCapacity, COUNT(DISTINCT FBL.FacilityBookingID) AS Total, COUNT(DISTINCT FBL.FacilityBookingID) - ISNULL(Unmatch,0) AS Match" _
                     & " FROM tblFAFacilities F LEFT OUTER JOIN (SELECT FB.FacilityID, COUNT(DISTINCT CASE WHEN FB.DateFrom < FBL.DateTo AND FB.DateTo > FBL.DateFrom THEN FBL.FacilityBookingID ELSE NULL END) AS Unmatch" _
                     & " FROM tblFAFacilityBooking FB INNER JOIN tblFAFacilityBooking FBL ON FB.FacilityID > 0 AND (FB.ApprovalStatus IN ('A','P','L')) AND FB.RoomType = FBL.RoomType AND FB.Area = FBL.Area" & strModCond _
-                    & " GROUP BY FB.FacilityID) MC ON MC.FacilityID = F.FacilityID AND F.FacilityStatus = 'A' CROSS JOIN tblFAFacilityBooking FBL" & strModCond _
-                    & " WHERE F.FacilityID > 0 AND FacilityType = " & SQLQuotes(Me.ddlRoomType.SelectedValue, modData.DBType.DBStringN) & " AND CASE WHEN ISNULL(F.SeatingCapacity,0) = 0 THEN FBL.SeatingCapacity ELSE F.Capacity END >= FBL.SeatingCapacity" _
+                    & " GROUP BY FB.FacilityID) MC ON MC.FacilityID = F.FacilityID CROSS JOIN tblFAFacilityBooking FBL" & strModCond _
+                    & " WHERE F.FacilityID > 0 AND F.FacilityStatus = 'A' AND FacilityType = " & SQLQuotes(Me.ddlRoomType.SelectedValue, modData.DBType.DBStringN) & " AND CASE WHEN ISNULL(F.SeatingCapacity,0) = 0 THEN FBL.SeatingCapacity ELSE F.SeatingCapacity END >= FBL.SeatingCapacity" _
                     & " AND FBL.RoomType = " & SQLQuotes(Me.ddlRoomType.SelectedValue, modData.DBType.DBStringN) & " AND F.Area = FBL.Area" _
                     & " GROUP BY F.FacilityID, MC.Unmatch, F.Facility, F.SeatingCapacity " _
                     & " HAVING COUNT(DISTINCT FBL.FacilityBookingID) - ISNULL(Unmatch,0) > 0 ORDER BY F.SeatingCapacity, Match DESC, F.Facility"
@@ -83,6 +83,8 @@ Partial Class ModuleAssignFacility
                 Me.dgFacilities.DataSource = objData
                 Me.dgFacilities.DataBind()
             Else
+                Me.dgFacilities.DataSource = objData
+                Me.dgFacilities.DataBind()
                 Me.lblError.Text = "There are no matching facility of type " & Me.ddlRoomType.SelectedItem.Text & " with requested seating capacity available on the requested booking date and time"
             End If
         Else

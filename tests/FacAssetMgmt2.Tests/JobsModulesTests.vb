@@ -32,10 +32,10 @@ Public Class JobsModulesTests
     End Function
 
     ''' <summary>A lesson of class X1 as ModuleAddSchedule leaves it, with the area the booking form gives.</summary>
-    Private Function AddLesson(day As Date, fromHour As Integer, tillHour As Integer, seats As Integer, Optional facilityID As Integer = 0, Optional status As String = "L") As Integer
+    Private Function AddLesson(day As Date, fromHour As Integer, tillHour As Integer, seats As Integer, Optional facilityID As Integer = 0, Optional status As String = "L", Optional roomType As String = "SEM") As Integer
         Dim id = CInt(Query("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus, BookingTitle, RoomType, SeatingCapacity, BookingType, UDF1, Area) " &
-                            "VALUES (@p0, @p1, @p2, 1, @p3, @p4, 'SEM', @p5, 'L', 'LEC', 'North'); SELECT SCOPE_IDENTITY() AS ID",
-                            facilityID, day.AddHours(fromHour), day.AddHours(tillHour), status, "Test " & ModCode, seats).Rows(0)(0))
+                            "VALUES (@p0, @p1, @p2, 1, @p3, @p4, @p6, @p5, 'L', 'LEC', 'North'); SELECT SCOPE_IDENTITY() AS ID",
+                            facilityID, day.AddHours(fromHour), day.AddHours(tillHour), status, "Test " & ModCode, seats, roomType).Rows(0)(0))
         Exec("INSERT INTO tblFAFacilityBookingModules (FacilityBookingID, ModuleCode, RunCode, ClassCode) VALUES (@p0, @p1, @p2, 'X1')", id, ModCode, RunCode)
         Return id
     End Function
@@ -208,6 +208,29 @@ Public Class JobsModulesTests
         Dim rows = Regex.Matches(web.Html, "<td>Seminar Room (SR-\d+)</td><td>\d*</td><td>\d+</td><td>(\d+)</td>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value & " " & m.Groups(2).Value)
         Assert.Equal(offered, String.Join(",", rows))
         If offered = "" Then Assert.Contains("There are no matching facility of type Seminar Room", web.Html)
+    End Sub
+
+    ' Only available rooms are offered, by their seating capacity; a room type with no room in the
+    ' area empties the list.
+    <Fact>
+    Public Sub AssignFacilityOffersAvailableRoomsBySeatsAndClearsForATypeWithNone()
+        AddLesson(Monday, 9, 11, 35)
+        AddLesson(Monday.AddDays(7), 9, 11, 35, roomType:="LT")
+        Exec("INSERT INTO tblFAFacilities (Facility, FacilityStatus, FacilityType, Location, Capacity, SeatingCapacity, Target, AdminTarget, UDF1, CreatedBy) VALUES " &
+             "(@p0, 'A', 'SEM', 'North\B1', 20, 40, '{Everyone}', '{Facility Admin}', 'North', 1), (@p1, 'X', 'SEM', 'North\B1', 50, 50, '{Everyone}', '{Facility Admin}', 'North', 1)",
+             ModCode & "A", ModCode & "X")
+        Try
+            Dim web As New WebSession("admin")
+            web.Get("/FacAssetMgmt/Facility/ModuleAssignFacility.aspx?MC=" & ModCode & "&RC=" & RunCode & "&CC=X1")
+            Dim sem = web.PostBack("ddlRoomType", "", New Dictionary(Of String, String) From {{"ddlRoomType", "SEM"}})
+            Assert.Contains(">" & ModCode & "A<", sem)
+            Assert.DoesNotContain(ModCode & "X", sem)
+            Dim lt = web.PostBack("ddlRoomType", "", New Dictionary(Of String, String) From {{"ddlRoomType", "LT"}})
+            Assert.Contains("There are no matching facility of type Lecture Theatre", lt)
+            Assert.DoesNotContain("SR-102", lt)
+        Finally
+            Exec("DELETE FROM tblFAFacilities WHERE Facility IN (@p0, @p1)", ModCode & "A", ModCode & "X")
+        End Try
     End Sub
 
     ' Capacity against demand in ModuleScheduling: a lesson keeps its room while the room seats the new
