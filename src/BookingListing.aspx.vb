@@ -81,7 +81,7 @@ Public Class BookingListing
             Else
 
                 If txtDateEnd.SelectedDate <> Date.MinValue Then
-                    SQLWhere &= " AND DateFrom < " & SQLQuotes(txtDateEnd.SelectedDate, modData.DBType.DBDateTime)
+                    SQLWhere &= " AND DateFrom < " & SQLQuotes(ExtDateTo, modData.DBType.DBDateTime)
                     strToDate = CType(txtDateEnd.SelectedDate, String)
                 ElseIf txtDateStart.SelectedDate <> Date.MinValue Then
                     SQLWhere &= " AND DateFrom >= " & SQLQuotes(txtDateStart.SelectedDate, modData.DBType.DBDateTime)
@@ -137,7 +137,7 @@ Public Class BookingListing
             For Each sStatus In ddlStatus.SelectedValue.Split("|"c)
                 lblStatus = lblStatus & " OR ApprovalStatus = " & SQLQuotes(sStatus, modData.DBType.DBStringN)
             Next
-            SQLWhere &= " AND (" & Mid(lblStatus, 5) & ")"
+            lblStatus = " AND (" & Mid(lblStatus, 5) & ")"
         End If
 
         Paging = New DGPaging(dgBookings, pnlPaging, lblNoRecords, New SqlClient.SqlConnection(ConnStr))
@@ -163,7 +163,9 @@ Public Class BookingListing
             " INNER JOIN vwFASecLogins RQ ON FB.RequestedBy = RQ.LoginID" & _
             " INNER JOIN vwFASecLogins LMB ON ISNULL(FB.ModifiedBy,FB.CreatedBy) = LMB.LoginID" & _
             " INNER JOIN tblFALookup LKN ON LKN.LookupKey = FB.NotificationStatus AND LKN.LookupCat = 'NOTSTAT'"
-        Paging.strWhere = "FB.BookingType IN ('B','M')" & SQLWhere
+        ' The status filter narrows the list only; the counts of pending, approved and cancelled
+        ' bookings below keep to the other filters.
+        Paging.strWhere = "FB.BookingType IN ('B','M')" & SQLWhere & lblStatus
 
         Paging.strKeyField = "FacilityBookingID"
         Paging.strOrderBy = ViewState("Sort") & ViewState("Order") & IIf(ViewState("Sort") <> "FB.FacilityBookingID", ", FB.FacilityBookingID" & ViewState("Order"), "")

@@ -104,6 +104,24 @@ Public Class JobsScheduleTests
         End Try
     End Sub
 
+    ' The counts beside the list keep to the filters but not to the status listed; an end date alone takes in its whole day.
+    <Fact>
+    Public Sub Listing_CountsEachStatusAndTakesInTheWholeEndDay()
+        Dim t = Tag(), id = Book(3, 20, 1, "P", t)
+        Try
+            Dim web As New WebSession("admin")
+            web.Get(F & "BookingListing.aspx")
+            Filter(web, t)
+            Post(web, "btnCancelChecked", id)
+            Post(web, "btnGenerate", 0, WebSession.Fields("txtTitle", t, "ddlStatus", "P|A"))
+            Assert.Matches("id=""lbnCancelledBK""[^>]*><div>1</div>", web.Html)
+            Post(web, "btnGenerate", 0, WebSession.Fields("txtTitle", t, "ddlStatus", "", "txtDateEnd", Day.ToString("d MMM yyyy")))
+            Assert.NotEmpty(Row(web.Html, id))
+        Finally
+            Drop(id)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Listing_SortsPagesAndExports()
         Dim t = Tag(), ids = Enumerable.Range(0, 21).Select(Function(i) Book(3, 7 + i * 0.5, 0.5, "A", t & i.ToString("00"))).ToList()
