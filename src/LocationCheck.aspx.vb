@@ -95,7 +95,7 @@ Public Class LocationCheck
             dgFacilities.Visible = True
             ' This must be set before DataBind, because ItemDataBound reads it for each row.
             CanSeeDetails = sqlFAMgmtFunctions.IsOverallFacAdmin()
-            dgFacilities.Columns(4).Visible = (CanSeeDetails And dgFacilities.Columns(3).Visible)
+            dgFacilities.Columns(5).Visible = (CanSeeDetails And dgFacilities.Columns(4).Visible)
             dgFacilities.DataSource = FacilityResv
             dgFacilities.DataBind()
         Else

@@ -73,6 +73,7 @@ Public Class JobsBookingTests
             Where(Function(m) m.Contains("To: admin@example.org") AndAlso m.Contains("Subject: Facility Booking Notification"))
         Assert.Single(adminMail)
         Assert.DoesNotContain("PickFacility('Seminar Room SR-101')", web.Get(checkUrl))   ' a pending booking holds the room
+        Assert.Contains("<td>Seminar Room SR-101</td><td>North\B1</td><td>30</td><td>Pending</td>", web.PostBack("cbxShowPending", "", WebSession.Fields("cbxShowPending", "on")))
 
         Assert.Contains("The facility is not available for this period", WebSession.Label(Book(web, dFrom, dTill, "Seminar Room SR-101", "t-job8 again"), "lblError"))
         Assert.Contains("Booking Title is required.", WebSession.Label(Book(web, dFrom.AddHours(2), dTill.AddHours(2), "Seminar Room SR-101", ""), "lblError"))
