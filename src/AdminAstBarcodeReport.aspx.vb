@@ -73,9 +73,9 @@ Public Class AdminAstBarcodeReport
         DS2.Tables(0).Columns.Add(New DataColumn("BarcodeDisp"))
 
         For intRow = 0 To DS.Tables(0).Rows.Count - 1
-            ' For example, AssetID 42 gives A0042 followed by GenAstChkSum(42). IDs above 9999
-            ' keep all their digits.
-            strBarcode = "A" & Format(CInt(DS.Tables(0).Rows(intRow)("AssetID")), "0000") & GenAstChkSum(CInt(DS.Tables(0).Rows(intRow)("AssetID")))
+            ' For example, AssetID 42 gives A000042 followed by GenAstChkSum(42), as the barcode
+            ' list shows it. IDs above 999999 keep all their digits.
+            strBarcode = "A" & Format(CInt(DS.Tables(0).Rows(intRow)("AssetID")), "000000") & GenAstChkSum(CInt(DS.Tables(0).Rows(intRow)("AssetID")))
             ' The asterisk form must be built before strBarcode is reused for the asset name label
             ' below.
             strBarcodeDisp = "*" & strBarcode & "*"

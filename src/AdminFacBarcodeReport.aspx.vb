@@ -71,9 +71,9 @@ Public Class AdminFacBarcodeReport
         DS2.Tables(0).Columns.Add(New DataColumn("BarcodeDisp"))
 
         For RowNdx = 0 To (DS.Tables(0).Rows.Count - 1)
-            ' Facility 42 gives F0042 followed by its check characters; IDs above 9999 keep all
-            ' their digits, so the ID simply grows longer.
-            FacID = "F" & Format(CInt(DS.Tables(0).Rows(RowNdx).Item("FacilityID")), "0000") & _
+            ' Facility 42 gives F000042 followed by its check characters, as the barcode list shows
+            ' it; IDs above 999999 keep all their digits, so the ID simply grows longer.
+            FacID = "F" & Format(CInt(DS.Tables(0).Rows(RowNdx).Item("FacilityID")), "000000") & _
                 sqlFAMgmtFunctions.GenFacChkSum(CInt(DS.Tables(0).Rows(RowNdx).Item("FacilityID")))
             ' Only the barcode value carries the asterisks; the caption text shows the bare ID
             ' after the facility name.

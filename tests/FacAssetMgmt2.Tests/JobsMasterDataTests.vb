@@ -165,8 +165,9 @@ Public Class JobsMasterDataTests
 
         For Each page In {"Facility/AdminFacBarcodes.aspx", "Asset/AdminAstBarcodes.aspx"}
             web = New WebSession("admin")
-            web.Get("/FacAssetMgmt/" & page)
+            Dim list = web.Get("/FacAssetMgmt/" & page)
             Dim label = Regex.Match(web.PostBack(, , , "btnPrint"), "<td>\*([AF]\d+[A-Z])\*</td><td>(" & Tag & "|" & code & ") - ").Groups(1).Value
+            Assert.Contains("<td>" & label & "</td>", list)
             Dim scan As New WebSession("admin")
             scan.Get("/FacAssetMgmt/FATracking.aspx")
             scan.PostBack("txtInput", , WebSession.Fields("txtInput", "requester"))
