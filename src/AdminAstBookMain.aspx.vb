@@ -140,7 +140,7 @@ Public Class AdminAstBookMain
         Rdr = Cmmd.ExecuteReader()
 
         While Rdr.Read
-            AddRow(CStr(Rdr("Asset")), CInt(Rdr("AssetID")), CInt(Rdr("AssetBookingID")), CStr(Rdr("DispName")), CInt(Rdr("LoginID")), CDate(Rdr("DateFrom")), CDate(Rdr("DateTo")), CStr(Rdr("ApprovalStatus")), Res, dtStart, tbl)
+            AddRow(CStr(Rdr("Asset")), CInt(Rdr("AssetID")), CInt(Rdr("AssetBookingID")), NZStr(Rdr("DispName"), ""), NZInt(Rdr("LoginID"), 0), CDate(Rdr("DateFrom")), CDate(Rdr("DateTo")), CStr(Rdr("ApprovalStatus")), Res, dtStart, tbl)
         End While
 
         Rdr.Close()
@@ -171,7 +171,7 @@ Public Class AdminAstBookMain
 
         If AppStatus = "P" And dtTo > Now Then strSpan = "<a href='AdminAstBookMain.aspx?APP=" & AstBookID & "&DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&VWH=" & Res & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/check.gif border=0></a>"
 
-        strSpan &= "<a href='UserAstBookEdit.aspx?ABID=" & AstBookID & "&DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&FT=" & cmbAstType.SelectedValue & "&VWH=" & Res & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/edit.gif border=0></a>" & DispName & " (" & AstBookID & ")"
+        strSpan &= "<a href='UserAstBookEdit.aspx?ABID=" & AstBookID & "&DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&FT=" & cmbAstType.SelectedValue & "&VWH=" & Res & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/edit.gif border=0></a>" & HttpUtility.HtmlEncode(DispName) & " (" & AstBookID & ")"
         dr(0) = strSpan
         dr(1) = "[SPAN]|" & AppStatus & "|" & colStart & "|" & colEnd
         dt.Rows.Add(dr)

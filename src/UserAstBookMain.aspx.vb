@@ -193,7 +193,7 @@ Public Class UserAstBookMain
         sqlDR = sqlComm.ExecuteReader()
 
         Do While sqlDR.Read
-            AddRow(sqlDR("Asset"), sqlDR("AssetID"), sqlDR("AssetBookingID"), sqlDR("DispName"), sqlDR("LoginID"), sqlDR("DateFrom"), sqlDR("DateTo"), sqlDR("ApprovalStatus"), Res, dtStart, tbl)
+            AddRow(sqlDR("Asset"), sqlDR("AssetID"), sqlDR("AssetBookingID"), NZStr(sqlDR("DispName"), ""), NZInt(sqlDR("LoginID"), 0), sqlDR("DateFrom"), sqlDR("DateTo"), sqlDR("ApprovalStatus"), Res, dtStart, tbl)
         Loop
         sqlDR.Close()
         sqlConn.Close()

@@ -180,7 +180,7 @@ Public Class UserFacBookMain
         Dim i As Integer
         FacBookDReader = FacBookCommand.ExecuteReader()
         Do While FacBookDReader.Read()
-            AddRow(FacBookDReader.Item("Facility"), CInt(FacBookDReader.Item("FacilityID")), CInt(FacBookDReader.Item("FacilityBookingID")), FacBookDReader.Item("DispName"), CInt(FacBookDReader.Item("LoginID")), CDate(FacBookDReader.Item("DateFrom")), CDate(FacBookDReader.Item("DateTo")), CStr(FacBookDReader.Item("ApprovalStatus")), Res, dtStart, tbl)
+            AddRow(FacBookDReader.Item("Facility"), CInt(FacBookDReader.Item("FacilityID")), CInt(FacBookDReader.Item("FacilityBookingID")), NZStr(FacBookDReader.Item("DispName"), ""), NZInt(FacBookDReader.Item("LoginID"), 0), CDate(FacBookDReader.Item("DateFrom")), CDate(FacBookDReader.Item("DateTo")), CStr(FacBookDReader.Item("ApprovalStatus")), Res, dtStart, tbl)
         Loop
         FacBookDReader.Close()
         FacBookConnection.Close()
@@ -224,7 +224,7 @@ Public Class UserFacBookMain
         If LoginID = IGWebAppSecure.Main.GetCurrentLoginID() Then
             c = "<a href='UserFacBookEdit.aspx?FBID=" & FacBookID & "&DF=" & Format(dtStart, "d MMM yyyy") & "&SF=" & cmbSort.SelectedValue & "&FT=" & cmbFacType.SelectedValue & "&VWH=" & Res & "&VWR=" & rblViewRecords.SelectedValue & "&VWT=" & cmbStatus.SelectedValue & "'><img src=../images/edit.gif border=0></a>"
         End If
-        dr(0) = c & DispName & " (" & FacBookID & ")"
+        dr(0) = c & HttpUtility.HtmlEncode(DispName) & " (" & FacBookID & ")"
         ' This marker is split on "|" in DataGrid1_ItemDataBound. The field order must match:
         ' marker, status, first column, last column.
         dr(1) = "[SPAN]" & "|" & AppStatus & "|" & iColFrom & "|" & iColTo

@@ -184,6 +184,27 @@ Public Class JobsFrontDeskTests
         Assert.Matches("Requester One \(" & id & "\)</td><td colspan=""1"" style=""background-color:Green;"">", admin.Html)
     End Sub
 
+    ' The timelines show a requester's name as text, and still show a booking whose requester's login is gone.
+    <Fact>
+    Public Sub Timelines_ShowTheRequestersNameAsText_AndBookingsOfARemovedLogin()
+        Dim login = CInt(Scalar("INSERT INTO tblSecLogins (LoginName, DispName) VALUES (@p0, @p1); SELECT SCOPE_IDENTITY();", Tag, "<i>" & Tag & "</i>"))
+        Try
+            Exec("INSERT INTO tblSecGroupPersons (SecGroupID, LoginID) VALUES (2, @p0)", login)
+            Dim id = RequestAsset(New WebSession(Tag))
+            Dim fb = CInt(Scalar("INSERT INTO tblFAFacilityBooking (FacilityID, DateFrom, DateTo, RequestedBy, ApprovalStatus) VALUES (@p0, @p1, @p2, @p3, 'P'); SELECT SCOPE_IDENTITY();",
+                                 FacilityID, Day.AddHours(9), Day.AddHours(10), login))
+            Dim admin As New WebSession("admin")
+            For Each removed In {False, True}
+                If removed Then Exec("DELETE FROM tblSecGroupPersons WHERE LoginID = @p0; DELETE FROM tblSecLogins WHERE LoginID = @p0", login)
+                For Each page In {AstBookMain.Replace("UserAstBookMain", "AdminAstBookMain"), AstBookMain & "&VWR=A", "/FacAssetMgmt/Facility/UserFacBookMain.aspx?FT=SEM&VWR=A&DF=" & Format(Day, "d MMM yyyy")}
+                    Assert.Contains(If(removed, "", "&lt;i&gt;" & Tag & "&lt;/i&gt;") & " (" & If(page.Contains("UserFac"), fb, id) & ")", admin.Get(page))
+                Next
+            Next
+        Finally
+            Exec("DELETE FROM tblSecGroupPersons WHERE LoginID = @p0; DELETE FROM tblSecLogins WHERE LoginID = @p0", login)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AssetBooking_AdminResubmitsTheRequestersBooking_ItStaysTheRequesters()
         Dim req As New WebSession("requester")
