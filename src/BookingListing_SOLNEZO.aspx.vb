@@ -60,7 +60,7 @@ Partial Class BookingListing_SOLNEZO : Inherits System.Web.UI.Page
 
         Dim DG As DGPaging, DateEnd As Date
         ' Each clause starts with " AND " so it can be appended to the fixed WHERE condition.
-        Dim strPassFilterStr As String = Nothing
+        Dim strPassFilterStr As String = Nothing, strStatusFilter As String = Nothing
 
         '//Process Params...
         If Trim(txtRequestor.Text) <> "" Then
@@ -111,8 +111,8 @@ Partial Class BookingListing_SOLNEZO : Inherits System.Web.UI.Page
 
             ' Mid from position 5 drops the leading " OR " of the first test. "P|A" gives two
             ' ApprovalStatus tests joined by OR. The parentheses keep them from mixing with the
-            ' other AND clauses.
-            strPassFilterStr &= " AND (" & Mid(filter, 5) & ")"
+            ' other AND clauses. The status filter narrows the list only, not the counts below.
+            strStatusFilter = " AND (" & Mid(filter, 5) & ")"
         End If
 
         DG = New DGPaging(dgBookings, pnlPaging, lblNoRecords, New SqlConnection(ConnStr))
@@ -129,7 +129,7 @@ Partial Class BookingListing_SOLNEZO : Inherits System.Web.UI.Page
                      "INNER JOIN vwFASecLogins RQ ON FB.RequestedBy = RQ.LoginID " &
                      "INNER JOIN vwFASecLogins LMB ON ISNULL(FB.ModifiedBy,FB.CreatedBy) = LMB.LoginID " &
                      "INNER JOIN tblFALookup LKN ON LKN.LookupKey = FB.NotificationStatus AND LKN.LookupCat = 'NOTSTAT'"
-        DG.strWhere = "FB.BookingType IN ('B','M')" & strPassFilterStr
+        DG.strWhere = "FB.BookingType IN ('B','M')" & strPassFilterStr & strStatusFilter
         DG.strKeyField = "FacilityBookingID"
         ' The key column is appended with the same direction as a tie-breaker, so rows with equal
         ' sort values keep a fixed order across pages. With Sort "FB.DateFrom" and Order " DESC"
@@ -152,9 +152,8 @@ Partial Class BookingListing_SOLNEZO : Inherits System.Web.UI.Page
         End If
 
         ' The three counts repeat the grid's joins and add strPassFilterStr, so they follow the
-        ' current filter. Keep these joins in step with DG.strFrom. The status filter is ANDed
-        ' with the fixed status here, so a count whose status is outside the selected statuses is
-        ' always 0.
+        ' current filter but for the status, which each count fixes. Keep these joins in step
+        ' with DG.strFrom.
         lbnPendBK.Text = "<div>" & NZInt(ExecSQLScalar("SELECT COUNT(FacilityBookingID) FROM tblFAFacilityBooking FB INNER JOIN tblFAFacilities F ON FB.FacilityID = F.FacilityID AND " &
                      GenerateRecipientQueryStringForLoginID(iGWebAppSecure.GetCurrentLoginID, "F.AdminTarget") & " " &
                      "INNER JOIN tblFALookup LKS ON FB.ApprovalStatus = LKS.LookupKey AND LKS.LookupCat = 'FBStatus' " &

@@ -107,14 +107,14 @@ Public Class JobsScheduleTests
     ' The counts beside the list keep to the filters but not to the status listed; an end date alone takes in its whole day.
     <Fact>
     Public Sub Listing_CountsEachStatusAndTakesInTheWholeEndDay()
-        Dim t = Tag(), id = Book(3, 20, 1, "P", t)
+        Dim t = Tag(), id = Book(3, 20, 1, "C", t), web As WebSession = Nothing
         Try
-            Dim web As New WebSession("admin")
-            web.Get(F & "BookingListing.aspx")
-            Filter(web, t)
-            Post(web, "btnCancelChecked", id)
-            Post(web, "btnGenerate", 0, WebSession.Fields("txtTitle", t, "ddlStatus", "P|A"))
-            Assert.Matches("id=""lbnCancelledBK""[^>]*><div>1</div>", web.Html)
+            For Each page In {"BookingListing_SOLNEZO.aspx", "BookingListing.aspx"}
+                web = New WebSession("admin")
+                web.Get(F & page)
+                Post(web, "btnGenerate", 0, WebSession.Fields("txtTitle", t, "ddlStatus", "P|A"))
+                Assert.Matches("id=""lbnCancelledBK""[^>]*><div>1</div>", web.Html)
+            Next
             Post(web, "btnGenerate", 0, WebSession.Fields("txtTitle", t, "ddlStatus", "", "txtDateEnd", Day.ToString("d MMM yyyy")))
             Assert.NotEmpty(Row(web.Html, id))
         Finally
